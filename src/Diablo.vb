@@ -28,7 +28,7 @@ Public Partial Class Diablo
 
     Private Sub Diablo_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim LineCount As Byte = 1
-        Dim ConfigName As String = System.IO.Path.Combine(System.IO.Path.GetDirectoryName([System].Reflection.Assembly.GetExecutingAssembly.GetName.CodeBase), "config.txt")
+        Dim ConfigName As String = System.IO.Path.Combine(System.IO.Path.GetDirectoryName([System].Reflection.Assembly.GetExecutingAssembly.Location), "config.txt")
 
         If IO.File.Exists(ConfigName) Then
             Dim ConfigFile As New System.IO.StreamReader(ConfigName)
@@ -60,7 +60,7 @@ Public Partial Class Diablo
                 LineCount = LineCount + 1
             End While
             ' Paths are built by plain concatenation, so MainLoc must end in a backslash.
-            MainLoc = System.IO.Path.GetDirectoryName([System].Reflection.Assembly.GetExecutingAssembly.GetName.CodeBase) + "\"
+            MainLoc = System.IO.Path.GetDirectoryName([System].Reflection.Assembly.GetExecutingAssembly.Location) + "\"
         Else
             PlaySounds = False
             PlayMusic = False
@@ -78,7 +78,7 @@ Public Partial Class Diablo
         'FOR DISPLAY RESOLUTION
         If Me.Width <= 320 Then ResType = 1 Else ResType = 2
 
-        If IO.File.Exists(MainLoc & "diabloui.dll") = False Then
+        If IO.File.Exists((MainLoc & "diabloui.dll").Replace("\", "/")) = False Then
             Status = 12
         ElseIf (FileLength(MainLoc & "diabloui.dll") < 257000 Or FileLength(MainLoc & "diabloui.dll") > 266300) And FileLength(MainLoc & "diabloui.dll") <> 272384 Then
             Status = 13
@@ -105,7 +105,7 @@ Public Partial Class Diablo
     End Sub
 
     Private Sub Diablo_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Click
-        Dim MousePos As Point = Windows.Forms.Control.MousePosition
+        Dim MousePos As Point = PointToClient(Windows.Forms.Control.MousePosition)
         Dim MouseX As Short = MousePos.X
         Dim MouseY As Short = MousePos.Y
 
@@ -282,6 +282,7 @@ Public Partial Class Diablo
             LoadChar()
             LoadItems()
             LoadDefaults(CharVar.CharPrefix)
+            GetAttFrames(CharVar.CharWeapPrefix)
             Magic.LoadSpells()
         Else
             QuestGen()
@@ -362,6 +363,7 @@ Public Partial Class Diablo
                     ' Saving happens only while the character is alive. A dead character's taps on
                     ' this band do nothing.
                     If CharVar.CurrHP > 0 Then
+                        CloseMenus()
                         SoundPlay("titlslct.wav")
                         SaveMon()
                         SaveItems()
@@ -370,7 +372,6 @@ Public Partial Class Diablo
                         SaveMap()
                         Magic.SaveSpells()
                         SaveAllFiles()
-                        CloseMenus()
                     End If
                 End If
 
@@ -483,13 +484,13 @@ Public Partial Class Diablo
 
     Public Sub StatusThreeClick(ByVal x As Short, ByVal y As Short)
         If x >= (100 * ResType) And x < (164 * ResType) Then
-            If y >= (115 * ResType) And y < (133 * ResType) Then
+            If y >= (115 * ResType) And y < (133 * ResType) And PName.Text <> "" Then
                 ' The name is stored before the existence check, so it is also used if the player
                 ' chooses to overwrite.
                 CharVar.CharName = PName.Text
                 ' An existing Char.dia under this name leads to the confirmation screen instead of
                 ' starting the game.
-                If System.IO.File.Exists(MainLoc & "Save\" & PName.Text & "\Char.dia") = True Then
+                If System.IO.File.Exists((MainLoc & "Save\" & PName.Text & "\Char.dia").Replace("\", "/")) = True Then
                     Status = 6
                     DrGr.FillRectangle(New SolidBrush(Color.Black), New Rectangle(0, 0, Me.Width, Me.Height))
                     DrGr.DrawString("CHARACTER NAME PROFILE ALREADY EXISTS", New Font("Arial", 9, FontStyle.Regular), New SolidBrush(Color.Gold), 20 * ResType, 7 * ResType)
@@ -508,16 +509,23 @@ Public Partial Class Diablo
 
     Public Sub StatusFiveClick(ByVal x As Short, ByVal y As Short)
         If x > (150 * ResType) And y > (220 * ResType) Then
-            Status = 0
-            DiabDrawImage(Background, 0, 0)
+            If Background Is Nothing Then
+                ' Opened from the in-game menu: back to it, over the game (red once the hero died).
+                Status = 4
+                DrawMain(If(CharVar.CurrHP > 0, 1, 3))
+            Else
+                Status = 0
+                DiabDrawImage(Background, 0, 0)
+            End If
             DrawOverlay(DrGr, New Rectangle(0, 0, MainMenu.Width, MainMenu.Height), MainMenu, 96, 87)
             DrawToScreen()
         ElseIf x > (80 * ResType) AndAlso y > (50 * ResType) Then
             ' Maps the tapped row back to a list index. Rows are drawn at (50 + n*12)*ResType for
             ' n starting at 1. For example, with ResType 1 and y = 75, the offset is 25, it rounds
-            ' down to 24, 24/12 = 2, and minus 1 gives index 1, the second name.
-            Dim CharNo As Byte = ((y - (50 * ResType) - ((y - (50 * ResType)) Mod (12))) / 12) - 1
-            If CharNo < LoadCharName.Count Then
+            ' down to 24, 24/12 = 2, and minus 1 gives index 1, the second name. A tap above the
+            ' first name gives -1.
+            Dim CharNo As Short = ((y - (50 * ResType) - ((y - (50 * ResType)) Mod (12 * ResType))) / (12 * ResType)) - 1
+            If CharNo >= 0 And CharNo < LoadCharName.Count Then
                 LoadAllFiles(LoadCharName.Item(CharNo))
                 Initialisegame("L")
             End If
@@ -543,7 +551,7 @@ Public Partial Class Diablo
     ''' Returns the size in bytes, used for the data-file check.
     ''' </summary>
     Public Function FileLength(ByVal filepath As String) As Long
-        Dim MyFileinfo As New System.IO.FileInfo(filepath)
+        Dim MyFileinfo As New System.IO.FileInfo(filepath.Replace("\", "/"))
         FileLength = MyFileinfo.Length
     End Function
 

@@ -1,20 +1,6 @@
 Namespace PDiablo
-Public Module DiaMain
+Partial Public Module DiaMain
     Public GameVars As GameInfo
-    ''' <summary>
-    ''' Counts frames of the current CharAction and is reset to 0 when an action starts.
-    ''' </summary>
-    Public CharActCounter As Byte
-    Public TalkAction As Byte
-    ''' <summary>
-    ''' Conversation id. In town -1 means none; in dungeons values above 0 route clicks to
-    ''' TalkClick.
-    ''' </summary>
-    Public PerTalk As SByte
-    ''' <summary>
-    ''' Set when a coffin's background picture changes.
-    ''' </summary>
-    Public ObjRedraw As Boolean
 
     'CLICK CONTROLS--------------------------------------------
     Public Sub MainClick(ByVal x As Short, ByVal y As Short)
@@ -85,7 +71,6 @@ Public Module DiaMain
                 ElseIf CharActCounter < 6 / Diablo.FrameSkip Then
                     CharActCounter = 0
                 End If
-                WriteMonsterInfo(GameVars.ScrLhsX + GameVars.RangedX, GameVars.ScrTopY + GameVars.RangedY)
             ElseIf .HasMonster Or Diablo.SwingOnly Then
                 ' A melee character needs the monster next to it. Otherwise nothing here changes
                 ' the action, and DestX/DestY stay on the clicked cell.
@@ -189,92 +174,85 @@ Public Module DiaMain
                     GameVars.DestY = GameVars.CharY
                     AddTreasure(GameVars.ScrLhsX + Temp.x, GameVars.ScrTopY + Temp.y, GenerateBookItem(GameVars.LevelNo, "Stand"))
                     DrawMain(1)
-                ElseIf GameVars.LevelNo = 35 Then
-                    If .HasObject = 22 And CellIsAdjacent = True Then
-                        MapList(GameVars.ScrLhsX + Temp.x, GameVars.ScrTopY + Temp.y).HasObject = MapList(GameVars.ScrLhsX + Temp.x, GameVars.ScrTopY + Temp.y).HasObject + 1
-                        GameVars.DestX = GameVars.CharX
-                        GameVars.DestY = GameVars.CharY
-                        DrawMain(1)
-                        PerTalk = 14
-                        TalkAction = 6
-                        ' A fixed point scaled by ResType, e.g. ResType 2 gives (170, 112).
-                        ' PerTalk and TalkAction are set first so the call sees them.
-                        TalkClick(85 * Diablo.ResType, 56 * Diablo.ResType)
-                    ElseIf (.HasObject = 19 Or .HasObject = 20) And InInv("Blood Stone") And CellIsAdjacent = True Then
-                        ' A pedestal at 19 becomes 20, which still matches this test and takes
-                        ' another Blood Stone. Only at 21 does it stop accepting stones.
-                        MapList(GameVars.ScrLhsX + Temp.x, GameVars.ScrTopY + Temp.y).HasObject = MapList(GameVars.ScrLhsX + Temp.x, GameVars.ScrTopY + Temp.y).HasObject + 1
-                        GameVars.DestX = GameVars.CharX
-                        GameVars.DestY = GameVars.CharY
-                        RemoveFromInvType("Blood Stone")
+                ElseIf GameVars.LevelNo = 35 And .HasObject = 22 And CellIsAdjacent = True Then
+                    MapList(GameVars.ScrLhsX + Temp.x, GameVars.ScrTopY + Temp.y).HasObject = MapList(GameVars.ScrLhsX + Temp.x, GameVars.ScrTopY + Temp.y).HasObject + 1
+                    GameVars.DestX = GameVars.CharX
+                    GameVars.DestY = GameVars.CharY
+                    DrawMain(1)
+                    PerTalk = 14
+                    TalkAction = 6
+                    ' A fixed point scaled by ResType, e.g. ResType 2 gives (170, 112).
+                    ' PerTalk and TalkAction are set first so the call sees them.
+                    TalkClick(85 * Diablo.ResType, 56 * Diablo.ResType)
+                ElseIf GameVars.LevelNo = 35 And (.HasObject = 19 Or .HasObject = 20) And InInv("Blood Stone") And CellIsAdjacent = True Then
+                    ' A pedestal at 19 becomes 20, which still matches this test and takes
+                    ' another Blood Stone. Only at 21 does it stop accepting stones.
+                    MapList(GameVars.ScrLhsX + Temp.x, GameVars.ScrTopY + Temp.y).HasObject = MapList(GameVars.ScrLhsX + Temp.x, GameVars.ScrTopY + Temp.y).HasObject + 1
+                    GameVars.DestX = GameVars.CharX
+                    GameVars.DestY = GameVars.CharY
+                    RemoveFromInvType("Blood Stone")
 
-                        If GameVars.ScrLhsX + Temp.x = 14 And GameVars.ScrTopY + Temp.y = 19 Then
-                            MapList(14, 18).CellBg = 1
-                            MapList(14, 18).PicNo = "0"
-                            MapList(15, 18).CellBg = 1
-                            MapList(15, 18).PicNo = "0"
-                        ElseIf MapList(GameVars.ScrLhsX + Temp.x, GameVars.ScrTopY + Temp.y).HasObject = 21 Then
-                            MapList(15, 11).CellBg = 1
-                            MapList(15, 11).PicNo = "0"
-                            MapList(16, 11).CellBg = 1
-                            MapList(16, 11).PicNo = "0"
-                            MapList(14, 11).CellBg = 1
-                            MapList(14, 11).PicNo = "0"
-                        End If
-                        DrawMain(1)
+                    If GameVars.ScrLhsX + Temp.x = 14 And GameVars.ScrTopY + Temp.y = 19 Then
+                        MapList(14, 18).CellBg = 1
+                        MapList(14, 18).PicNo = "0"
+                        MapList(15, 18).CellBg = 1
+                        MapList(15, 18).PicNo = "0"
+                    ElseIf MapList(GameVars.ScrLhsX + Temp.x, GameVars.ScrTopY + Temp.y).HasObject = 21 Then
+                        MapList(15, 11).CellBg = 1
+                        MapList(15, 11).PicNo = "0"
+                        MapList(16, 11).CellBg = 1
+                        MapList(16, 11).PicNo = "0"
+                        MapList(14, 11).CellBg = 1
+                        MapList(14, 11).PicNo = "0"
                     End If
-                ElseIf GameVars.LevelNo = 36 Then
-                    If .HasObject = 22 And CellIsAdjacent Then
-                        MapList(GameVars.ScrLhsX + Temp.x, GameVars.ScrTopY + Temp.y).HasObject = MapList(GameVars.ScrLhsX + Temp.x, GameVars.ScrTopY + Temp.y).HasObject + 1
-                        GameVars.DestX = GameVars.CharX
-                        GameVars.DestY = GameVars.CharY
-                        DrawMain(1)
-                        PerTalk = 15
-                        TalkAction = 6
-                        TalkClick(85 * Diablo.ResType, 56 * Diablo.ResType)
+                    DrawMain(1)
+                ElseIf GameVars.LevelNo = 36 And .HasObject = 22 And CellIsAdjacent Then
+                    MapList(GameVars.ScrLhsX + Temp.x, GameVars.ScrTopY + Temp.y).HasObject = MapList(GameVars.ScrLhsX + Temp.x, GameVars.ScrTopY + Temp.y).HasObject + 1
+                    GameVars.DestX = GameVars.CharX
+                    GameVars.DestY = GameVars.CharY
+                    DrawMain(1)
+                    PerTalk = 15
+                    TalkAction = 6
+                    TalkClick(85 * Diablo.ResType, 56 * Diablo.ResType)
+                ElseIf GameVars.LevelNo = 37 And .HasObject = 22 And CellIsAdjacent = True Then
+                    MapList(GameVars.ScrLhsX + Temp.x, GameVars.ScrTopY + Temp.y).HasObject = MapList(GameVars.ScrLhsX + Temp.x, GameVars.ScrTopY + Temp.y).HasObject + 1
+                    GameVars.DestX = GameVars.CharX
+                    GameVars.DestY = GameVars.CharY
+                    DrawMain(1)
+                    ' The object at absolute cell (15, 28) sets BoneQuest 3; any other 22
+                    ' object on this level sets 9.
+                    If GameVars.ScrLhsX + Temp.x = 15 And GameVars.ScrTopY + Temp.y = 28 Then
+                        GameVars.BoneQuest = 3
+                    Else
+                        GameVars.BoneQuest = 9
                     End If
-                ElseIf GameVars.LevelNo = 37 Then
-                    If .HasObject = 22 And CellIsAdjacent = True Then
-                        MapList(GameVars.ScrLhsX + Temp.x, GameVars.ScrTopY + Temp.y).HasObject = MapList(GameVars.ScrLhsX + Temp.x, GameVars.ScrTopY + Temp.y).HasObject + 1
-                        GameVars.DestX = GameVars.CharX
-                        GameVars.DestY = GameVars.CharY
-                        DrawMain(1)
-                        ' The object at absolute cell (15, 28) sets BoneQuest 3; any other 22
-                        ' object on this level sets 9.
-                        If GameVars.ScrLhsX + Temp.x = 15 And GameVars.ScrTopY + Temp.y = 28 Then
-                            GameVars.BoneQuest = 3
-                        Else
-                            GameVars.BoneQuest = 9
-                        End If
-                        PerTalk = 16
-                        TalkAction = 6
-                        TalkClick(85 * Diablo.ResType, 56 * Diablo.ResType)
-                    ElseIf .HasObject = 24 And CellIsAdjacent = True Then
-                        MapList(GameVars.ScrLhsX + Temp.x, GameVars.ScrTopY + Temp.y).HasObject = MapList(GameVars.ScrLhsX + Temp.x, GameVars.ScrTopY + Temp.y).HasObject + 1
-                        GameVars.DestX = GameVars.CharX
-                        GameVars.DestY = GameVars.CharY
-                        ' Each lever opens one of the cells (10, 18) or (20, 18). Row 15 opens
-                        ' only once both are open, whichever order they are pulled in.
-                        If GameVars.ScrLhsX + Temp.x = 12 And GameVars.ScrTopY + Temp.y = 13 Then
-                            MapList(10, 18).CellBg = 1
-                            MapList(10, 18).PicNo = "0"
-                        Else
-                            MapList(20, 18).CellBg = 1
-                            MapList(20, 18).PicNo = "0"
-                        End If
-                        If MapList(10, 18).CellBg = 1 And MapList(20, 18).CellBg = 1 Then
-                            MapList(14, 15).CellBg = 1
-                            MapList(14, 15).PicNo = "0"
-                            MapList(15, 15).CellBg = 1
-                            MapList(15, 15).PicNo = "0"
-                            MapList(16, 15).CellBg = 1
-                            MapList(16, 15).PicNo = "0"
-                        End If
-                        DrawMain(1)
+                    PerTalk = 16
+                    TalkAction = 6
+                    TalkClick(85 * Diablo.ResType, 56 * Diablo.ResType)
+                ElseIf GameVars.LevelNo = 37 And .HasObject = 24 And CellIsAdjacent = True Then
+                    MapList(GameVars.ScrLhsX + Temp.x, GameVars.ScrTopY + Temp.y).HasObject = MapList(GameVars.ScrLhsX + Temp.x, GameVars.ScrTopY + Temp.y).HasObject + 1
+                    GameVars.DestX = GameVars.CharX
+                    GameVars.DestY = GameVars.CharY
+                    ' Each lever opens one of the cells (10, 18) or (20, 18). Row 15 opens
+                    ' only once both are open, whichever order they are pulled in.
+                    If GameVars.ScrLhsX + Temp.x = 12 And GameVars.ScrTopY + Temp.y = 13 Then
+                        MapList(10, 18).CellBg = 1
+                        MapList(10, 18).PicNo = "0"
+                    Else
+                        MapList(20, 18).CellBg = 1
+                        MapList(20, 18).PicNo = "0"
                     End If
+                    If MapList(10, 18).CellBg = 1 And MapList(20, 18).CellBg = 1 Then
+                        MapList(14, 15).CellBg = 1
+                        MapList(14, 15).PicNo = "0"
+                        MapList(15, 15).CellBg = 1
+                        MapList(15, 15).PicNo = "0"
+                        MapList(16, 15).CellBg = 1
+                        MapList(16, 15).PicNo = "0"
+                    End If
+                    DrawMain(1)
 
-                ' Starts walk action 2 with a fresh counter toward DestX/DestY. Reached only on
-                ' levels other than 35, 36 and 37.
+                ' Starts walk action 2 with a fresh counter toward DestX/DestY.
                 ElseIf .HasMonster = False Then
                     CharActCounter = 0
                     CharAction = 2
@@ -316,7 +294,7 @@ Public Module DiaMain
                         TalkAction = 6
                         TalkClick(85 * Diablo.ResType, 56 * Diablo.ResType)
                         Exit Sub
-                    ElseIf GameVars.OgdenQuest = 1 Or (GameVars.OgdenQuest = 9 And InInv("Ogden's Sign")) Then
+                    ElseIf (GameVars.OgdenQuest = 1 And GameVars.BeenChurch) Or (GameVars.OgdenQuest = 9 And InInv("Ogden's Sign")) Then
                         PerTalk = 10
                         TalkAction = 6
                         TalkClick(85 * Diablo.ResType, 56 * Diablo.ResType)

@@ -23,8 +23,8 @@ Partial Public Module DiaMain
                             ' Buys
                             TalkAction = 2
                         Case 3
-                            ' Cain identifies items only when RemInvGold(100) returns True.
-                            If RemInvGold(100) = True Then
+                            ' Cain identifies items only when the gold covers his fee.
+                            If CalcGold() >= 100 AndAlso RemInvGold(100) = True Then
                                 ' Identify Items
                                 SoundPlay("Misc\cast9.wav")
                                 ' Covers the 10 by 4 inventory grid; cells of 0 or less are empty.
@@ -51,7 +51,7 @@ Partial Public Module DiaMain
                             TalkAction = 1
                         Case 7
                             'wirt Buys
-                            If RemInvGold(50) = True Then
+                            If CalcGold() >= 50 AndAlso RemInvGold(50) = True Then
                                 TalkAction = 5
                             End If
                         Case 5
@@ -119,14 +119,14 @@ Partial Public Module DiaMain
             Else
                 If y > (120) * Diablo.ResType And y < (131) * Diablo.ResType Then
                     ' Speakers 8 and above have no menu of their own, so back closes the
-                    ' conversation. Townsfolk 0 to 7 return to their main menu with paging and
-                    ' string reset.
+                    ' conversation. Townsfolk 0 to 7 return to their main menu with the string
+                    ' reset. Paging starts again either way.
                     If PerTalk >= 8 Then
                         PerTalk = -1 ' exit
                     Else
-                        TalkCounter = 0
                         TalkString = 0
                     End If
+                    TalkCounter = 0
                     TalkAction = 0
                     DrawMain(1)
                 ElseIf TalkAction <= 5 Then
@@ -372,8 +372,8 @@ Partial Public Module DiaMain
                         ' branch set one, the previous value is reloaded.
                         LoadTalkString()
                         ' 7 marks a dialogue on screen; a later click in the 120 to 131 band
-                        ' leaves it.
-                        TalkAction = 7
+                        ' leaves it. A talk that ended the conversation leaves none.
+                        If PerTalk <> -1 Then TalkAction = 7
                     ElseIf y > Diablo.ResType * 66 And y < 132 * Diablo.ResType Then ' quest click
                         ' Maps the click to a quest row 11 units high, starting at 66. Since y /
                         ' ResType is floating, subtracting the Mod leaves a whole multiple of 11.
@@ -448,10 +448,10 @@ Partial Public Module DiaMain
                     chr -= 1
                 End If
             Loop
-            ' When the window reaches past the end, chr is sized from the remaining length, so
-            ' splitcnt lands on line.Length and the loop ends.
+            ' When the window reaches past the end, chr takes the rest of the line, so splitcnt
+            ' passes line.Length and the loop ends.
             If splitcnt + chr >= line.Length Then
-                chr = line.Length - splitcnt - 1
+                chr = line.Length - splitcnt
             End If
             TalkStrArr.Add(line.Substring(splitcnt, chr))
             splitcnt += chr + 1
@@ -473,10 +473,8 @@ Partial Public Module DiaMain
             If currIdx = target Then outp = 78 + PerTalk
             currIdx += 1
         End If
-        ' gharbad
-        If GameVars.GharbadQuest = 2 Then currIdx += 1
         ' ogden
-        If GameVars.OgdenQuest > 0 And GameVars.OgdenQuest < 9 Then
+        If GameVars.OgdenQuest = 2 Then
             If currIdx = target Then outp = 110 + PerTalk
             currIdx += 1
         End If
@@ -505,17 +503,13 @@ Partial Public Module DiaMain
             If currIdx = target Then outp = 142 + PerTalk
             currIdx += 1
         End If
-        ' zhar
-        If GameVars.ZharQuest = 2 Then
-            currIdx += 1
-        End If
         ' mushroom
         If GameVars.MushroomQuest > 2 And GameVars.MushroomQuest < 10 Then
             If currIdx = target Then outp = 162 + PerTalk
             currIdx += 1
         End If
         ' anvil
-        If GameVars.AnvilQuest = 2 Then
+        If GameVars.AnvilQuest > 2 And GameVars.AnvilQuest < 10 Then
             currIdx += 1
         End If
         ' warlord
@@ -541,10 +535,6 @@ Partial Public Module DiaMain
         End If
         Return outp
     End Function
-    Structure CellLoc
-        Dim x As Short
-        Dim y As Short
-    End Structure
     ''' <summary>
     ''' Converts a screen point into map cell coordinates. The screen is cut into half-tile
     ''' rectangles, 10 columns by 11 rows, and the point's rectangle plus its side of the diagonal

@@ -11,8 +11,8 @@ Partial Public Module DiaMain
         ' Char.dia in the save folder serves as the marker that the folder exists. If the folder
         ' exists without Char.dia, CreateSubdirectory runs on an existing folder, which is not an
         ' error.
-        If File.Exists(Diablo.MainLoc & "Save\" & DiabChar.CharVar.CharName & "\Char.dia") = False Then
-            Dim SaveDir As New DirectoryInfo(Diablo.MainLoc & "Save")
+        If File.Exists((Diablo.MainLoc & "Save\" & DiabChar.CharVar.CharName & "\Char.dia").Replace("\", "/")) = False Then
+            Dim SaveDir As New DirectoryInfo((Diablo.MainLoc & "Save").Replace("\", "/"))
             SaveDir.CreateSubdirectory(DiabChar.CharVar.CharName)
         End If
 

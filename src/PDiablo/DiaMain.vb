@@ -82,7 +82,7 @@ Partial Public Module DiaMain
                     ' These spell numbers deal damage at this frame through AttackMonster. All
                     ' others go through CastSpell.
                     If ActiveSpell = 1 Or ActiveSpell = 2 Or ActiveSpell = 3 Or
-                        ActiveSpell = 6 Or ActiveSpell = 8 Or ActiveSpell = 9 Or
+                        ActiveSpell = 6 Or ActiveSpell = 8 Or
                         ActiveSpell = 10 Or ActiveSpell = 12 Or ActiveSpell = 13 Or
                         ActiveSpell = 17 Or ActiveSpell = 18 Or ActiveSpell = 23 Or
                         ActiveSpell = 25 Or ActiveSpell = 26 Or ActiveSpell = 27 Or

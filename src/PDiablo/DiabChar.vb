@@ -40,9 +40,9 @@ Public Module DiabChar
         Dim ToHit As Short
         Dim MinDam As Short
         Dim MaxDam As Short
-        Dim ResMagic As Byte
-        Dim ResFire As Byte
-        Dim ResLgtning As Byte
+        Dim ResMagic As Short
+        Dim ResFire As Short
+        Dim ResLgtning As Short
         ''' <summary>
         ''' Indexes into ItemList for equipped items, read by UpdateAC, UpdateDam and UpdateStats.
         ''' </summary>
@@ -176,11 +176,11 @@ Public Module DiabChar
         Dim PicCounter As Byte, PicFrames As Byte
 
         If CharAction = 5 Then 'Set per-character data
-            ' CByte rounds halves to even: 10 block frames with FrameSkip 2 give 10 / 2 / 2 = 2.5,
-            ' stored as 2.
-            PicFrames = CByte(CharVar.CBlockFrames / 2 / Diablo.FrameSkip)
+            ' Each direction holds CBlockFrames frames, cut every FrameSkip by LoadCharPics: 10
+            ' block frames with FrameSkip 2 give 5 per direction.
+            PicFrames = CByte(CharVar.CBlockFrames / Diablo.FrameSkip)
         ElseIf CharAction = 6 Then
-            PicFrames = CByte(CharVar.CHitFrames / 2 / Diablo.FrameSkip)
+            PicFrames = CByte(CharVar.CHitFrames / Diablo.FrameSkip)
         End If
 
         Select Case GameVars.Facing
@@ -445,7 +445,8 @@ Public Module DiabChar
                         ExitLevel(2)
                     End If
                 ElseIf GetMapSquare(GameVars.ScrLhsX + GameVars.CharX, GameVars.ScrTopY + GameVars.CharY).CellBg = 15 Then
-                    If GameVars.LevelNo = 5 Then ExitLevel(2)
+                    ' The hidden door leads to Valor's area only in a game that has that quest.
+                    If GameVars.LevelNo = 5 And GameVars.ValorQuest > 0 Then ExitLevel(2)
                 End If
             End If
         End If
@@ -832,7 +833,7 @@ Public Module DiabChar
     ''' Negative XP is ignored. At most one level is gained per call, even if XP passes several
     ''' thresholds. Above level 50, NextLevelXP returns 0, so no XP is added.
     ''' </summary>
-    Sub AddXP(ByVal XP As Short)
+    Sub AddXP(ByVal XP As Long)
         If XP < 0 Then XP = 0
         Dim XPReq As Long
         XPReq = NextLevelXP()

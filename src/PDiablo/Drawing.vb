@@ -79,7 +79,7 @@ Public Module Drawing
   Public Function DiabGetImage(ByVal ImgPath As String) As Image
     ' Images are read at full size and halved for ResType 1, so 64x48 becomes 32x24 to match the
     ' 320x240 frame.
-    Dim DiabImg As New Bitmap(Diablo.ImgLoc & ImgPath)
+    Dim DiabImg As New Bitmap((Diablo.ImgLoc & ImgPath).Replace("\", "/"))
     If Diablo.ResType = 1 Then
       DiabImg = PicScale(0.5, DiabImg)
     End If

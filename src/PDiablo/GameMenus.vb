@@ -51,24 +51,25 @@ Public Module GameMenus
     Private IdentifyIt As Boolean = False
 
     ''' <summary>
-    ''' This loads the panel images and cuts the spell icon strip. It runs only once because CharScr
-    ''' doubles as the loaded flag, so InvScr keeps the class prefix that was in effect at the first
-    ''' call.
+    ''' This loads the panel images and cuts the spell icon strip. The class's inventory picture and
+    ''' the closed panels are set at every game start; the rest loads once, as CharScr doubles as
+    ''' the loaded flag.
     ''' </summary>
     Public Sub LoadGameMenus()
-        'If gameMenus has already been loaded then exit sub
-        If CharScr IsNot Nothing Then Return
-
-        CharScr = DiabGetImage("Main\Char.gif")
         InvScr = DiabGetImage("Main\Inv" & CharVar.CharPrefix & ".gif")
-        SpellScr = DiabGetImage("Main\SpellBk.gif")
-        QuestScr = DiabGetImage("Main\Quest.gif")
-        StatsUp = DiabGetImage("Main\LvlButton.gif")
-
         CharScrOpen = False
         InvScrOpen = False
         SpellScrOpen = False
         QuestScrOpen = False
+        SelectedItem = 0
+
+        'If gameMenus has already been loaded then exit sub
+        If CharScr IsNot Nothing Then Return
+
+        CharScr = DiabGetImage("Main\Char.gif")
+        SpellScr = DiabGetImage("Main\SpellBk.gif")
+        QuestScr = DiabGetImage("Main\Quest.gif")
+        StatsUp = DiabGetImage("Main\LvlButton.gif")
 
         ReDim SpellBtns(42)
 
@@ -235,8 +236,7 @@ Public Module GameMenus
                    Magic.ActiveSpell = 25 Or Magic.ActiveSpell = 26 Or Magic.ActiveSpell = 27 Or _
                    Magic.ActiveSpell = 28 Then
                     ' For the listed spell numbers the button toggles SpellOnly and redraws the
-                    ' bar when it turns off. Any other spell clears SpellOnly and leaves the
-                    ' character standing.
+                    ' bar when it turns off. Any other spell clears SpellOnly and is cast at once.
                     If Diablo.SpellOnly Then
                         Diablo.SpellOnly = False
                         DrawMainBottom(True)
@@ -245,7 +245,8 @@ Public Module GameMenus
                     End If
                 Else
                     Diablo.SpellOnly = False
-                    CharAction = PlayerAction.Standing
+                    CharActCounter = 0
+                    CharAction = PlayerAction.Casting
                 End If
             End If
         ElseIf Y >= 3 * Diablo.ResType And Y < 18 * Diablo.ResType Then
@@ -384,7 +385,7 @@ Public Module GameMenus
                     DrawToScreen()
                 End If
 
-            Else
+            ElseIf SpellScrOpen Then
                 'Spell Book Clicked
                 If X >= 4 And X < 41 And Y >= 161 And Y < 174 Then
                     SpellBookPage = 1
@@ -415,9 +416,10 @@ Public Module GameMenus
                         Magic.ActiveSpell = 6 + 7 * (SpellBookPage - 1)
                     End If
                     UpdateStats = True
-                    ' A row whose spell is at level 0 clears the selection to -1. A learned spell
-                    ' also switches the sprite prefixes that CloseMenus compares.
-                    If Magic.Spells(Magic.ActiveSpell).SpellLvl = 0 Then
+                    ' A row whose spell is at level 0, or a tap between rows with no spell chosen,
+                    ' clears the selection to -1. A learned spell also switches the sprite
+                    ' prefixes that CloseMenus compares.
+                    If Magic.ActiveSpell = -1 OrElse Magic.Spells(Magic.ActiveSpell).SpellLvl = 0 Then
                         Magic.ActiveSpell = -1
                     Else
                         Magic.CharMagPrefix = Magic.Spells(Magic.ActiveSpell).PicName
@@ -1115,14 +1117,15 @@ Public Module GameMenus
     Public Sub QuestClick(ByVal X As Int16, ByVal Y As Int16)
 
         Dim counter As Byte = 0
-        Dim Selected As Byte
+        Dim Selected As Short
 
         ' The row index uses DrawQuest's 12-unit spacing from Y 25. Y = 50 gives (25 - 1) / 12 =
-        ' 2, which is the third row.
+        ' 2, which is the third row; a tap above the first row gives -1.
         Selected = Math.Round((((Y - 25) - ((Y - 25) Mod 12)) / 12))
 
         ' counter must step once for every quest DrawQuest lists, in the same order. Quests with
-        ' no talk here only advance it.
+        ' no talk here only advance it. A talk is replayed from the state that opens it, and the
+        ' quest's own state is restored afterwards.
         If GameVars.ButcherQuest = 2 Then
             If counter = Selected Then
                 PerTalk = Person.Pepin
@@ -1132,11 +1135,13 @@ Public Module GameMenus
             End If
             counter += 1
         End If
-        If GameVars.GharbadQuest > 1 And GameVars.GharbadQuest < 10 Then
+        If GameVars.GharbadQuest = 2 Then
             If counter = Selected Then
+                GameVars.GharbadQuest = 1
                 PerTalk = Person.OldHag
                 TalkAction = 6
                 TalkClick(85 * Diablo.ResType, 56 * Diablo.ResType)
+                GameVars.GharbadQuest = 2
                 CloseMenus()
             End If
             counter += 1
@@ -1145,18 +1150,22 @@ Public Module GameMenus
 
         If GameVars.LeoricQuest = 2 Then
             If counter = Selected Then
+                GameVars.LeoricQuest = 1
                 PerTalk = Person.Skelking
                 TalkAction = 6
                 TalkClick(85 * Diablo.ResType, 56 * Diablo.ResType)
+                GameVars.LeoricQuest = 2
                 CloseMenus()
             End If
             counter += 1
         End If
         If GameVars.WaterQuest = 2 Then
             If counter = Selected Then
+                GameVars.WaterQuest = 1
                 PerTalk = Person.Pegboy
                 TalkAction = 6
                 TalkClick(85 * Diablo.ResType, 56 * Diablo.ResType)
+                GameVars.WaterQuest = 2
                 CloseMenus()
             End If
             counter += 1
@@ -1205,9 +1214,10 @@ Public Module GameMenus
         If GameVars.ZharQuest > 1 And GameVars.ZharQuest < 9 Then
             Dim TempZharQuest = GameVars.ZharQuest
 
-            ' Zhar's talk runs one state back, and then the saved state is restored.
+            ' Zhar's talk runs from state 2, which drops no book, and then the saved state is
+            ' restored.
             If counter = Selected Then
-                GameVars.ZharQuest -= 1
+                GameVars.ZharQuest = 2
                 PerTalk = Person.Akara
                 TalkAction = 6
                 TalkClick(85 * Diablo.ResType, 56 * Diablo.ResType)
@@ -1216,9 +1226,9 @@ Public Module GameMenus
             End If
             counter += 1
         End If
-        If GameVars.MushroomQuest = 2 Then counter += 1
+        If GameVars.MushroomQuest > 3 And GameVars.MushroomQuest < 10 Then counter += 1
 
-        If GameVars.AnvilQuest = 2 Then counter += 1
+        If GameVars.AnvilQuest > 3 And GameVars.AnvilQuest < 10 Then counter += 1
 
         If GameVars.WarlordQuest = 2 Then counter += 1
 
@@ -1228,7 +1238,7 @@ Public Module GameMenus
             Dim TempBoneQuest = GameVars.BoneQuest
 
             If counter = Selected Then
-                GameVars.BoneQuest = 2
+                GameVars.BoneQuest = 3
                 PerTalk = Person.Drognan
                 TalkAction = 6
                 TalkClick(85 * Diablo.ResType, 56 * Diablo.ResType)
@@ -1354,22 +1364,24 @@ Public Module GameMenus
                 Else
                     AddTreasure(GameVars.ScrLhsX + GameVars.CharX, GameVars.ScrTopY + GameVars.CharY, SelectedItem)
                     SelectedItem = 0
+                    ReDrawVar = True
                 End If
             End If
         ElseIf X >= 124 And X < 153 And Y >= 10 And Y < 26 Then
             'use
             If SelectedItem Then
                 SelectedItem = UseItem(SelectedItem)
+                ReDrawVar = True
             End If
         Else
             Dim counterX As Byte
             Dim counterY As Byte
             For counterY = 0 To 3
                 For counterX = 0 To 9
-                    ' Each cell is 14 wide with a 1-unit gap, starting at X 8 and Y 112. Cell
-                    ' (3,2) spans X 53 to 67 and Y 140 to 153.
-                    If X >= 8 + (counterX * 14) + (counterX * 1) And _
-                       X < 8 + ((counterX + 1) * 14) + ((counterX + 1) * 1) And _
+                    ' Cells are 14.5 wide as DrawInv places them, starting at X 8 and Y 112. Cell
+                    ' (3,2) spans X 51.5 to 66 and Y 140 to 153.
+                    If X >= 8 + (counterX * 14) + (counterX / 2) And _
+                       X < 8 + ((counterX + 1) * 14) + ((counterX + 1) / 2) And _
                        Y >= 111 + (counterY * 14) + 1 And _
                        Y < 111 + ((counterY + 1) * 14) + 1 Then
                         ' A covered cell passes a negative number, which InvItClick turns back
@@ -2467,6 +2479,7 @@ Public Module GameMenus
                             ItemList(CharVar.InvCells(counterX, counterY)).Count = 0
                             ItemList(CharVar.InvCells(counterX, counterY)).ItType = ""
                             CharVar.InvCells(counterX, counterY) = 0
+                            If Amount = 0 Then RemInvGold = True : Exit Function
                         Else
                             ItemList(CharVar.InvCells(counterX, counterY)).Count -= Amount
                             If ItemList(CharVar.InvCells(counterX, counterY)).Count = 0 Then

@@ -21,7 +21,7 @@ Partial Public Module Items
         While r.EndOfStream = False
             Dim ln As String = r.ReadLine
             'If the line is a comment, skip it
-            If Left(ln, 1) = "'" Then GoTo Skip
+            If Strings.Left(ln, 1) = "'" Then GoTo Skip
 
             ' Grows the array by one element per data line. SpcCnt is a Short, so a count past
             ' 32767 overflows it.
@@ -112,7 +112,7 @@ Skip:
         While r.EndOfStream = False
             Dim ln As String = r.ReadLine
             'If the line is a comment, skip it
-            If Left(ln, 1) = "'" Then GoTo Skip
+            If Strings.Left(ln, 1) = "'" Then GoTo Skip
             ReDim Preserve Suffix(SpcCnt)
             SPointer = 0
             NxtSpc = InStr(SPointer + 1, ln, ",")
@@ -245,7 +245,7 @@ Skip:
         While r.EndOfStream = False
             Dim ln As String = r.ReadLine
             'If the line is a comment, skip it
-            If Left(ln, 1) = "'" Then GoTo Skip
+            If Strings.Left(ln, 1) = "'" Then GoTo Skip
             ReDim Preserve ItemList(SpcCnt)
             SPointer = 0
             NxtSpc = InStr(SPointer + 1, ln, ",")
@@ -313,7 +313,7 @@ Skip:
         While r.EndOfStream = False
             Dim ln As String = r.ReadLine
             'If the line is a comment, skip it
-            If Left(ln, 1) = "'" Then GoTo SkipAff
+            If Strings.Left(ln, 1) = "'" Then GoTo SkipAff
             ReDim Preserve ItemAff(SpcCnt)
             SPointer = 0
             NxtSpc = InStr(SPointer + 1, ln, ",")

@@ -153,6 +153,8 @@ Partial Public Module Items
         '---Make Griswold Basic Item List---
         '*******************************
         '---pick how many standard items---
+        GriswIt.Clear()
+        GriswPrIt.Clear()
         iBoost = rnd.Next(10, 20)
 
         '---Cycle through Each time---

@@ -13,10 +13,6 @@ Partial Public Module Items
     Public WirtIt As ItemVar
 
     'Ground items for item graphics
-    Public Structure GroundItems
-        Dim GrItName As String
-        Dim GrItPic As Image
-    End Structure
     Public GrItems() As GroundItems
 
     'Item affects list.  This would be defualt item affects for default items and the
@@ -37,7 +33,7 @@ Partial Public Module Items
     Public InvPics() As Image
     Public DurIcons As New List(Of Image)
     Sub LoadItemPics()
-        Dim f() As String = IO.Directory.GetFiles(Diablo.ImgLoc & "GrItems")
+        Dim f() As String = IO.Directory.GetFiles((Diablo.ImgLoc & "GrItems").Replace("\", "/"))
 
         'Load inventory pictures
         If InvPics IsNot Nothing Then Return

@@ -5,7 +5,7 @@ Public Structure SpellStruct
     Dim SpellPic As Byte
     Dim SpellType As String
     Dim SpellLvl As Byte
-    Dim Duration As Short
+    Dim Duration As Integer
     Dim Range As Byte
     Dim Speed As Short
     Dim Blockable As Boolean
@@ -189,6 +189,8 @@ Public Sub InitSpells()
     Spells(18).SpellName = "Flame Wave"
     Spells(18).SpellPic = 13
     Spells(18).PicName = "f"
+    Spells(18).RangedPic = "Missiles\FWall\FWall"
+    Spells(18).SpellFrames = 11
     Spells(18).ManaCost = 35
     Spells(18).ManaSLvlDec = 3
     Spells(18).MinManaCost = 20
@@ -239,6 +241,8 @@ Public Sub InitSpells()
     Spells(25).SpellName = "Bone Spirit"
     Spells(25).SpellPic = 29
     Spells(25).PicName = "q"
+    Spells(25).RangedPic = "Missiles\Holy\Holy"
+    Spells(25).SpellFrames = 15
     Spells(25).ManaCost = 24
     Spells(25).ManaSLvlDec = 1
     Spells(25).MinManaCost = 12
@@ -246,6 +250,8 @@ Public Sub InitSpells()
     Spells(26).SpellName = "Blood Star"
     Spells(26).SpellPic = 35
     Spells(26).PicName = "q"
+    Spells(26).RangedPic = "Missiles\BStar\Blood"
+    Spells(26).SpellFrames = 15
     Spells(26).ManaCost = 25
     Spells(26).ManaSLvlDec = 2
     Spells(26).MinManaCost = 14
@@ -713,7 +719,9 @@ Function GetSpellMin(ByVal SpellType As Byte) As Short
         Case 15  'Mana Shield
         Case 16  'Elemental
         Case 17  'Fireball
+            GetSpellMin = 4 + CharVar.Level * 2
         Case 18  'Flame Wave
+            GetSpellMin = 4 + CharVar.Level * 2
         Case 19  'Chain Lightning
         Case 20  'Guardian
         Case 21  'Nova
@@ -721,7 +729,9 @@ Function GetSpellMin(ByVal SpellType As Byte) As Short
         Case 23  'Teleport
         Case 24  'Apocalypse
         Case 25  'Bone Spirit
+            GetSpellMin = 9 + CharVar.Level
         Case 26  'Blood Star
+            GetSpellMin = CInt(1 + Spells(26).SpellLvl + CharVar.CurrMag / 8)
         Case 27  'Lightning Wall
         Case 28  'Immolation
         Case 29  'Warp
@@ -774,7 +784,9 @@ Function GetSpellMax(ByVal SpellType As Byte) As Short
         Case 15  'Mana Shield
         Case 16  'Elemental
         Case 17  'Fireball
+            GetSpellMax = 40 + CharVar.Level * 2
         Case 18  'Flame Wave
+            GetSpellMax = 40 + CharVar.Level * 2
         Case 19  'Chain Lightning
         Case 20  'Guardian
         Case 21  'Nova
@@ -782,7 +794,9 @@ Function GetSpellMax(ByVal SpellType As Byte) As Short
         Case 23  'Teleport
         Case 24  'Apocalypse
         Case 25  'Bone Spirit
+            GetSpellMax = 18 + CharVar.Level
         Case 26  'Blood Star
+            GetSpellMax = CInt(10 + Spells(26).SpellLvl + CharVar.CurrMag / 8)
         Case 27  'Lightning Wall
         Case 28  'Immolation
         Case 29  'Warp
@@ -896,7 +910,7 @@ Sub LoadSpells()
         Spells(LoopChar).SpellLvl = CByte(ReadString.Substring(PrevComma, NextComma - PrevComma - 1))
         PrevComma = NextComma
         NextComma = InStr(PrevComma + 1, ReadString, ",")
-        Spells(LoopChar).Duration = CShort(ReadString.Substring(PrevComma, NextComma - PrevComma - 1))
+        Spells(LoopChar).Duration = CInt(ReadString.Substring(PrevComma, NextComma - PrevComma - 1))
         PrevComma = NextComma
         NextComma = InStr(PrevComma + 1, ReadString, ",")
         Spells(LoopChar).Range = CByte(ReadString.Substring(PrevComma, NextComma - PrevComma - 1))

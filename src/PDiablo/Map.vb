@@ -666,6 +666,9 @@ Public Module Map
         Dim AnvilRnd As Random
         Dim AnvilIt As Short
 
+        ' Missiles in flight stay on the map they were fired on.
+        Ranged.ResetRangedList(True)
+
         'Set the size of the map
         If Diablo.ResType = 1 Then
             ' The bitmap size follows ResType, and partial redraws are clamped to it.
@@ -2271,11 +2274,10 @@ Public Module Map
     Public Sub ResetMapHasMon()
         Dim y, x As SByte
 
-        ' The box may run off the map, and the guard skips those cells, including negative x. Only
-        ' rows and columns 1 to 29 are cleared.
+        ' The box may run off the map, and the guard skips those cells, including negative x.
         For x = GameVars.ScrLhsX - 5 To GameVars.ScrLhsX + 5
             For y = GameVars.ScrTopY To GameVars.ScrTopY + 10
-                If (x > 0) And (x < MapLen - 1) And (y > 0) And (y < MapLen - 1) Then
+                If (x >= 0) And (x <= MapLen) And (y >= 0) And (y <= MapLen) Then
                     MapList(x, y).HasMonster = False
                 End If
             Next
@@ -2659,7 +2661,8 @@ Public Module Map
 
         For cx = 0 To SarcObj.Length - 1
             x = SarcObj(cx).x : y = SarcObj(cx).y
-            ' The marker appears only when Load_Map found no container.
+            ' The marker appears only when Load_Map found no container. The cell's screen slot is
+            ' found as DrawMapBackgroundCell lays slots out: column ScrLhsX + DrX - DrY.
             If x = -1 Then Exit Sub
             ' Objects 13 and 14 step to the next frame. Object 15 turns the cell into a hatch and
             ' sets ObjRedraw, because the floor picture changes and only a full redraw shows it.
@@ -2668,7 +2671,7 @@ Public Module Map
                 Dim zc As Graphics
                 MapList(x, y).HasObject += CShort(1)
                 zc = Graphics.FromImage(MainTop)
-                DrawCellObjects(zc, x - GameVars.ScrLhsX, y - GameVars.ScrTopY)
+                DrawCellObjects(zc, Math.Ceiling((x - GameVars.ScrLhsX + y - GameVars.ScrTopY) / 2), Math.Ceiling((y - GameVars.ScrTopY - x + GameVars.ScrLhsX) / 2))
                 zc.Dispose()
             ElseIf MapList(x, y).HasObject = 15 Then 'update broken containers
                 MapList(x, y).HasObject = 0
@@ -2683,7 +2686,7 @@ Public Module Map
                 End If
                 Dim zc As Graphics
                 zc = Graphics.FromImage(MainTop)
-                DrawCellObjects(zc, x - GameVars.ScrLhsX, y - GameVars.ScrTopY)
+                DrawCellObjects(zc, Math.Ceiling((x - GameVars.ScrLhsX + y - GameVars.ScrTopY) / 2), Math.Ceiling((y - GameVars.ScrTopY - x + GameVars.ScrLhsX) / 2))
                 zc.Dispose()
             End If
         Next cx

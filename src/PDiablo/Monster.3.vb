@@ -210,10 +210,9 @@ Finish:
 
     Public Function RangeMonDistToChar(ByVal c As Byte) As Boolean
         Dim MD As SByte
-        ' The sum of signed differences is never made absolute, so any sum of 4 or less, negative
-        ' ones included, counts as in range. For example, hero at 5,5 and monster on screen at 3,4
-        ' give 2 + 1 = 3. A sum outside -128 to 127 throws on the SByte conversion.
-        MD = CType(GameVars.CharX - (MonList(c).X - GameVars.ScrLhsX) + (GameVars.CharY - (MonList(c).Y - GameVars.ScrTopY)), SByte)
+        ' The distance is the sum of the absolute differences. For example, hero at 5,5 and
+        ' monster on screen at 3,6 give 2 + 1 = 3.
+        MD = CType(Math.Abs(GameVars.CharX - (MonList(c).X - GameVars.ScrLhsX)) + Math.Abs(GameVars.CharY - (MonList(c).Y - GameVars.ScrTopY)), SByte)
         If MD > 4 Then
             RangeMonDistToChar = False
         Else
@@ -427,8 +426,10 @@ Finish:
             If LevelNo = 15 Then CreateMonster(3, CType(RandXY.x, Byte), CType(RandXY.y, Byte))
         End If
 
-        ' Runs once after all monsters, bosses included, are placed.
+        ' Runs once after all monsters, bosses included, are placed. The map is saved too, with the
+        ' quest items and objects that Load_Map placed.
         SaveMon()
+        SaveMap()
     End Sub
 #End Region
 

@@ -498,134 +498,134 @@ Partial Public Module Monster
                 ' and the unique monster's lists stay empty.
                 For i = 0 To Mon1.MonWalk.Count - 1
                     If GameVars.LevelNo = 1 Then
-                        MonU.MonWalk.Add(RedToBlue(Mon1.MonWalk(i / Diablo.FrameSkip).Clone))
+                        MonU.MonWalk.Add(RedToBlue(Mon1.MonWalk(i).Clone))
                     ElseIf GameVars.LevelNo = 2 Then
-                        MonU.MonWalk.Add(BlueToOrange(Mon1.MonWalk(i / Diablo.FrameSkip).Clone))
+                        MonU.MonWalk.Add(BlueToOrange(Mon1.MonWalk(i).Clone))
                     ElseIf GameVars.LevelNo = 3 Then
-                        MonU.MonWalk.Add(RedToYellow(Mon1.MonWalk(i / Diablo.FrameSkip).Clone))
+                        MonU.MonWalk.Add(RedToYellow(Mon1.MonWalk(i).Clone))
                     ElseIf GameVars.LevelNo = 4 Then
-                        MonU.MonWalk.Add(WhiteToGray(Mon1.MonWalk(i / Diablo.FrameSkip).Clone, False))
+                        MonU.MonWalk.Add(WhiteToGray(Mon1.MonWalk(i).Clone, False))
                     ElseIf GameVars.LevelNo = 5 Then
-                        MonU.MonWalk.Add(RedToBlack(Mon1.MonWalk(i / Diablo.FrameSkip).Clone, False))
+                        MonU.MonWalk.Add(RedToBlack(Mon1.MonWalk(i).Clone, False))
                     ElseIf GameVars.LevelNo = 6 Then
-                        MonU.MonWalk.Add(RedToGreen(Mon1.MonWalk(i / Diablo.FrameSkip).Clone))
+                        MonU.MonWalk.Add(RedToGreen(Mon1.MonWalk(i).Clone))
                     ElseIf GameVars.LevelNo = 7 Then
-                        MonU.MonWalk.Add(RedToGreen(Mon1.MonWalk(i / Diablo.FrameSkip).Clone))
+                        MonU.MonWalk.Add(RedToGreen(Mon1.MonWalk(i).Clone))
                     ElseIf GameVars.LevelNo = 8 Then
-                        MonU.MonWalk.Add(RedToBlue(Mon1.MonWalk(i / Diablo.FrameSkip).Clone))
+                        MonU.MonWalk.Add(RedToBlue(Mon1.MonWalk(i).Clone))
                     ElseIf GameVars.LevelNo = 9 Then
-                        MonU.MonWalk.Add(RedToBlue(Mon1.MonWalk(i / Diablo.FrameSkip).Clone))
+                        MonU.MonWalk.Add(RedToBlue(Mon1.MonWalk(i).Clone))
                     ElseIf GameVars.LevelNo = 10 Then
-                        MonU.MonWalk.Add(RedToGreen(Mon1.MonWalk(i / Diablo.FrameSkip).Clone))
+                        MonU.MonWalk.Add(RedToGreen(Mon1.MonWalk(i).Clone))
                     ElseIf GameVars.LevelNo = 11 Then
-                        MonU.MonWalk.Add(RedToBlue(Mon1.MonWalk(i / Diablo.FrameSkip).Clone))
+                        MonU.MonWalk.Add(RedToBlue(Mon1.MonWalk(i).Clone))
                     ElseIf GameVars.LevelNo = 12 Then
-                        MonU.MonWalk.Add(BlackToGray(Mon1.MonWalk(i / Diablo.FrameSkip).Clone, False))
+                        MonU.MonWalk.Add(BlackToGray(Mon1.MonWalk(i).Clone, False))
                     ElseIf GameVars.LevelNo = 13 Then
-                        MonU.MonWalk.Add(RedToBlue(Mon1.MonWalk(i / Diablo.FrameSkip).Clone))
+                        MonU.MonWalk.Add(RedToBlue(Mon1.MonWalk(i).Clone))
                     ElseIf GameVars.LevelNo = 14 Then
-                        MonU.MonWalk.Add(BlueToGreen(Mon1.MonWalk(i / Diablo.FrameSkip).Clone))
+                        MonU.MonWalk.Add(BlueToGreen(Mon1.MonWalk(i).Clone))
                     ElseIf GameVars.LevelNo = 15 Then
-                        MonU.MonWalk.Add(RedToBlack(Mon1.MonWalk(i / Diablo.FrameSkip).Clone, False))
+                        MonU.MonWalk.Add(RedToBlack(Mon1.MonWalk(i).Clone, False))
                     End If
                 Next
                 For i = 0 To Mon1.MonAttack.Count - 1
                     If GameVars.LevelNo = 1 Then
-                        MonU.MonAttack.Add(RedToBlue(Mon1.MonAttack(i / Diablo.FrameSkip).Clone))
+                        MonU.MonAttack.Add(RedToBlue(Mon1.MonAttack(i).Clone))
                     ElseIf GameVars.LevelNo = 2 Then
-                        MonU.MonAttack.Add(BlueToOrange(Mon1.MonAttack(i / Diablo.FrameSkip).Clone))
+                        MonU.MonAttack.Add(BlueToOrange(Mon1.MonAttack(i).Clone))
                     ElseIf GameVars.LevelNo = 3 Then
-                        MonU.MonAttack.Add(RedToYellow(Mon1.MonAttack(i / Diablo.FrameSkip).Clone))
+                        MonU.MonAttack.Add(RedToYellow(Mon1.MonAttack(i).Clone))
                     ElseIf GameVars.LevelNo = 4 Then
-                        MonU.MonAttack.Add(WhiteToGray(Mon1.MonAttack(i / Diablo.FrameSkip).Clone, False))
+                        MonU.MonAttack.Add(WhiteToGray(Mon1.MonAttack(i).Clone, False))
                     ElseIf GameVars.LevelNo = 5 Then
-                        MonU.MonAttack.Add(RedToBlack(Mon1.MonAttack(i / Diablo.FrameSkip).Clone, False))
+                        MonU.MonAttack.Add(RedToBlack(Mon1.MonAttack(i).Clone, False))
                     ElseIf GameVars.LevelNo = 6 Then
-                        MonU.MonAttack.Add(RedToGreen(Mon1.MonAttack(i / Diablo.FrameSkip).Clone))
+                        MonU.MonAttack.Add(RedToGreen(Mon1.MonAttack(i).Clone))
                     ElseIf GameVars.LevelNo = 7 Then
-                        MonU.MonAttack.Add(RedToGreen(Mon1.MonAttack(i / Diablo.FrameSkip).Clone))
+                        MonU.MonAttack.Add(RedToGreen(Mon1.MonAttack(i).Clone))
                     ElseIf GameVars.LevelNo = 8 Then
-                        MonU.MonAttack.Add(RedToBlue(Mon1.MonAttack(i / Diablo.FrameSkip).Clone))
+                        MonU.MonAttack.Add(RedToBlue(Mon1.MonAttack(i).Clone))
                     ElseIf GameVars.LevelNo = 9 Then
-                        MonU.MonAttack.Add(RedToBlue(Mon1.MonAttack(i / Diablo.FrameSkip).Clone))
+                        MonU.MonAttack.Add(RedToBlue(Mon1.MonAttack(i).Clone))
                     ElseIf GameVars.LevelNo = 10 Then
-                        MonU.MonAttack.Add(RedToGreen(Mon1.MonAttack(i / Diablo.FrameSkip).Clone))
+                        MonU.MonAttack.Add(RedToGreen(Mon1.MonAttack(i).Clone))
                     ElseIf GameVars.LevelNo = 11 Then
-                        MonU.MonAttack.Add(RedToBlue(Mon1.MonAttack(i / Diablo.FrameSkip).Clone))
+                        MonU.MonAttack.Add(RedToBlue(Mon1.MonAttack(i).Clone))
                     ElseIf GameVars.LevelNo = 12 Then
-                        MonU.MonAttack.Add(BlackToGray(Mon1.MonAttack(i / Diablo.FrameSkip).Clone, False))
+                        MonU.MonAttack.Add(BlackToGray(Mon1.MonAttack(i).Clone, False))
                     ElseIf GameVars.LevelNo = 13 Then
-                        MonU.MonAttack.Add(RedToBlue(Mon1.MonAttack(i / Diablo.FrameSkip).Clone))
+                        MonU.MonAttack.Add(RedToBlue(Mon1.MonAttack(i).Clone))
                     ElseIf GameVars.LevelNo = 14 Then
-                        MonU.MonAttack.Add(BlueToGreen(Mon1.MonAttack(i / Diablo.FrameSkip).Clone))
+                        MonU.MonAttack.Add(BlueToGreen(Mon1.MonAttack(i).Clone))
                     ElseIf GameVars.LevelNo = 15 Then
-                        MonU.MonAttack.Add(RedToBlack(Mon1.MonAttack(i / Diablo.FrameSkip).Clone, False))
+                        MonU.MonAttack.Add(RedToBlack(Mon1.MonAttack(i).Clone, False))
                     End If
                 Next
                 For i = 0 To Mon1.MonHit.Count - 1
                     If GameVars.LevelNo = 1 Then
-                        MonU.MonHit.Add(RedToBlue(Mon1.MonHit(i / Diablo.FrameSkip).Clone))
+                        MonU.MonHit.Add(RedToBlue(Mon1.MonHit(i).Clone))
                     ElseIf GameVars.LevelNo = 2 Then
-                        MonU.MonHit.Add(BlueToOrange(Mon1.MonHit(i / Diablo.FrameSkip).Clone))
+                        MonU.MonHit.Add(BlueToOrange(Mon1.MonHit(i).Clone))
                     ElseIf GameVars.LevelNo = 3 Then
-                        MonU.MonHit.Add(RedToYellow(Mon1.MonHit(i / Diablo.FrameSkip).Clone))
+                        MonU.MonHit.Add(RedToYellow(Mon1.MonHit(i).Clone))
                     ElseIf GameVars.LevelNo = 4 Then
-                        MonU.MonHit.Add(WhiteToGray(Mon1.MonHit(i / Diablo.FrameSkip).Clone, False))
+                        MonU.MonHit.Add(WhiteToGray(Mon1.MonHit(i).Clone, False))
                     ElseIf GameVars.LevelNo = 5 Then
-                        MonU.MonHit.Add(RedToBlack(Mon1.MonHit(i / Diablo.FrameSkip).Clone, False))
+                        MonU.MonHit.Add(RedToBlack(Mon1.MonHit(i).Clone, False))
                     ElseIf GameVars.LevelNo = 6 Then
-                        MonU.MonHit.Add(RedToGreen(Mon1.MonHit(i / Diablo.FrameSkip).Clone))
+                        MonU.MonHit.Add(RedToGreen(Mon1.MonHit(i).Clone))
                     ElseIf GameVars.LevelNo = 7 Then
-                        MonU.MonHit.Add(RedToGreen(Mon1.MonHit(i / Diablo.FrameSkip).Clone))
+                        MonU.MonHit.Add(RedToGreen(Mon1.MonHit(i).Clone))
                     ElseIf GameVars.LevelNo = 8 Then
-                        MonU.MonHit.Add(RedToBlue(Mon1.MonHit(i / Diablo.FrameSkip).Clone))
+                        MonU.MonHit.Add(RedToBlue(Mon1.MonHit(i).Clone))
                     ElseIf GameVars.LevelNo = 9 Then
-                        MonU.MonHit.Add(RedToBlue(Mon1.MonHit(i / Diablo.FrameSkip).Clone))
+                        MonU.MonHit.Add(RedToBlue(Mon1.MonHit(i).Clone))
                     ElseIf GameVars.LevelNo = 10 Then
-                        MonU.MonHit.Add(RedToGreen(Mon1.MonHit(i / Diablo.FrameSkip).Clone))
+                        MonU.MonHit.Add(RedToGreen(Mon1.MonHit(i).Clone))
                     ElseIf GameVars.LevelNo = 11 Then
-                        MonU.MonHit.Add(RedToBlue(Mon1.MonHit(i / Diablo.FrameSkip).Clone))
+                        MonU.MonHit.Add(RedToBlue(Mon1.MonHit(i).Clone))
                     ElseIf GameVars.LevelNo = 12 Then
-                        MonU.MonHit.Add(BlackToGray(Mon1.MonHit(i / Diablo.FrameSkip).Clone, False))
+                        MonU.MonHit.Add(BlackToGray(Mon1.MonHit(i).Clone, False))
                     ElseIf GameVars.LevelNo = 13 Then
-                        MonU.MonHit.Add(RedToBlue(Mon1.MonHit(i / Diablo.FrameSkip).Clone))
+                        MonU.MonHit.Add(RedToBlue(Mon1.MonHit(i).Clone))
                     ElseIf GameVars.LevelNo = 14 Then
-                        MonU.MonHit.Add(BlueToGreen(Mon1.MonHit(i / Diablo.FrameSkip).Clone))
+                        MonU.MonHit.Add(BlueToGreen(Mon1.MonHit(i).Clone))
                     ElseIf GameVars.LevelNo = 15 Then
-                        MonU.MonHit.Add(RedToBlack(Mon1.MonHit(i / Diablo.FrameSkip).Clone, False))
+                        MonU.MonHit.Add(RedToBlack(Mon1.MonHit(i).Clone, False))
                     End If
                 Next
                 For i = 0 To Mon1.MonDeath.Count - 1
                     If GameVars.LevelNo = 1 Then
-                        MonU.MonDeath.Add(RedToBlue(Mon1.MonDeath(i / Diablo.FrameSkip).Clone))
+                        MonU.MonDeath.Add(RedToBlue(Mon1.MonDeath(i).Clone))
                     ElseIf GameVars.LevelNo = 2 Then
-                        MonU.MonDeath.Add(BlueToOrange(Mon1.MonDeath(i / Diablo.FrameSkip).Clone))
+                        MonU.MonDeath.Add(BlueToOrange(Mon1.MonDeath(i).Clone))
                     ElseIf GameVars.LevelNo = 3 Then
-                        MonU.MonDeath.Add(RedToYellow(Mon1.MonDeath(i / Diablo.FrameSkip).Clone))
+                        MonU.MonDeath.Add(RedToYellow(Mon1.MonDeath(i).Clone))
                     ElseIf GameVars.LevelNo = 4 Then
-                        MonU.MonDeath.Add(WhiteToGray(Mon1.MonDeath(i / Diablo.FrameSkip).Clone, False))
+                        MonU.MonDeath.Add(WhiteToGray(Mon1.MonDeath(i).Clone, False))
                     ElseIf GameVars.LevelNo = 5 Then
-                        MonU.MonDeath.Add(RedToBlack(Mon1.MonDeath(i / Diablo.FrameSkip).Clone, False))
+                        MonU.MonDeath.Add(RedToBlack(Mon1.MonDeath(i).Clone, False))
                     ElseIf GameVars.LevelNo = 6 Then
-                        MonU.MonDeath.Add(RedToGreen(Mon1.MonDeath(i / Diablo.FrameSkip).Clone))
+                        MonU.MonDeath.Add(RedToGreen(Mon1.MonDeath(i).Clone))
                     ElseIf GameVars.LevelNo = 7 Then
-                        MonU.MonDeath.Add(RedToGreen(Mon1.MonDeath(i / Diablo.FrameSkip).Clone))
+                        MonU.MonDeath.Add(RedToGreen(Mon1.MonDeath(i).Clone))
                     ElseIf GameVars.LevelNo = 8 Then
-                        MonU.MonDeath.Add(RedToBlue(Mon1.MonDeath(i / Diablo.FrameSkip).Clone))
+                        MonU.MonDeath.Add(RedToBlue(Mon1.MonDeath(i).Clone))
                     ElseIf GameVars.LevelNo = 9 Then
-                        MonU.MonDeath.Add(RedToBlue(Mon1.MonDeath(i / Diablo.FrameSkip).Clone))
+                        MonU.MonDeath.Add(RedToBlue(Mon1.MonDeath(i).Clone))
                     ElseIf GameVars.LevelNo = 10 Then
-                        MonU.MonDeath.Add(RedToGreen(Mon1.MonDeath(i / Diablo.FrameSkip).Clone))
+                        MonU.MonDeath.Add(RedToGreen(Mon1.MonDeath(i).Clone))
                     ElseIf GameVars.LevelNo = 11 Then
-                        MonU.MonDeath.Add(RedToBlue(Mon1.MonDeath(i / Diablo.FrameSkip).Clone))
+                        MonU.MonDeath.Add(RedToBlue(Mon1.MonDeath(i).Clone))
                     ElseIf GameVars.LevelNo = 12 Then
-                        MonU.MonDeath.Add(BlackToGray(Mon1.MonDeath(i / Diablo.FrameSkip).Clone, False))
+                        MonU.MonDeath.Add(BlackToGray(Mon1.MonDeath(i).Clone, False))
                     ElseIf GameVars.LevelNo = 13 Then
-                        MonU.MonDeath.Add(RedToBlue(Mon1.MonDeath(i / Diablo.FrameSkip).Clone))
+                        MonU.MonDeath.Add(RedToBlue(Mon1.MonDeath(i).Clone))
                     ElseIf GameVars.LevelNo = 14 Then
-                        MonU.MonDeath.Add(BlueToGreen(Mon1.MonDeath(i / Diablo.FrameSkip).Clone))
+                        MonU.MonDeath.Add(BlueToGreen(Mon1.MonDeath(i).Clone))
                     ElseIf GameVars.LevelNo = 15 Then
-                        MonU.MonDeath.Add(RedToBlack(Mon1.MonDeath(i / Diablo.FrameSkip).Clone, False))
+                        MonU.MonDeath.Add(RedToBlack(Mon1.MonDeath(i).Clone, False))
                     End If
                 Next
             Else
@@ -643,118 +643,118 @@ Partial Public Module Monster
                 ' MonU's lists empty.
                 For i = 0 To Mon2.MonWalk.Count - 1
                     If GameVars.LevelNo = 1 Or GameVars.LevelNo = 2 Then
-                        MonU.MonWalk.Add(RedToBlue(Mon2.MonWalk(i / Diablo.FrameSkip).Clone))
+                        MonU.MonWalk.Add(RedToBlue(Mon2.MonWalk(i).Clone))
                     ElseIf GameVars.LevelNo = 3 Then
-                        MonU.MonWalk.Add(RedToYellow(Mon2.MonWalk(i / Diablo.FrameSkip).Clone))
+                        MonU.MonWalk.Add(RedToYellow(Mon2.MonWalk(i).Clone))
                     ElseIf GameVars.LevelNo = 4 Then
-                        MonU.MonWalk.Add(BlueToBlack(Mon2.MonWalk(i / Diablo.FrameSkip).Clone, False))
+                        MonU.MonWalk.Add(BlueToBlack(Mon2.MonWalk(i).Clone, False))
                     ElseIf GameVars.LevelNo = 5 Then
-                        MonU.MonWalk.Add(WhiteToGray(Mon2.MonWalk(i / Diablo.FrameSkip).Clone, True))
+                        MonU.MonWalk.Add(WhiteToGray(Mon2.MonWalk(i).Clone, True))
                     ElseIf GameVars.LevelNo = 6 Then
-                        MonU.MonWalk.Add(RedToBlue(Mon2.MonWalk(i / Diablo.FrameSkip).Clone))
+                        MonU.MonWalk.Add(RedToBlue(Mon2.MonWalk(i).Clone))
                     ElseIf GameVars.LevelNo = 7 Then
-                        MonU.MonWalk.Add(RedToGreen(Mon2.MonWalk(i / Diablo.FrameSkip).Clone))
+                        MonU.MonWalk.Add(RedToGreen(Mon2.MonWalk(i).Clone))
                     ElseIf GameVars.LevelNo = 8 Then
-                        MonU.MonWalk.Add(BlueToBlack(Mon2.MonWalk(i / Diablo.FrameSkip).Clone, True))
+                        MonU.MonWalk.Add(BlueToBlack(Mon2.MonWalk(i).Clone, True))
                     ElseIf GameVars.LevelNo = 9 Then
-                        MonU.MonWalk.Add(RedToGreen(Mon2.MonWalk(i / Diablo.FrameSkip).Clone))
+                        MonU.MonWalk.Add(RedToGreen(Mon2.MonWalk(i).Clone))
                     ElseIf GameVars.LevelNo = 10 Then
-                        MonU.MonWalk.Add(GreenToBlue(Mon2.MonWalk(i / Diablo.FrameSkip).Clone))
+                        MonU.MonWalk.Add(GreenToBlue(Mon2.MonWalk(i).Clone))
                     ElseIf GameVars.LevelNo = 11 Then
-                        MonU.MonWalk.Add(GreenToRed(Mon2.MonWalk(i / Diablo.FrameSkip).Clone))
+                        MonU.MonWalk.Add(GreenToRed(Mon2.MonWalk(i).Clone))
                     ElseIf GameVars.LevelNo = 12 Then
-                        MonU.MonWalk.Add(RedToGreen(Mon2.MonWalk(i / Diablo.FrameSkip).Clone))
+                        MonU.MonWalk.Add(RedToGreen(Mon2.MonWalk(i).Clone))
                     ElseIf GameVars.LevelNo = 13 Then
-                        MonU.MonWalk.Add(BlackToGray(Mon2.MonWalk(i / Diablo.FrameSkip).Clone, False))
+                        MonU.MonWalk.Add(BlackToGray(Mon2.MonWalk(i).Clone, False))
                     ElseIf GameVars.LevelNo = 14 Then
-                        MonU.MonWalk.Add(BlackToGray(Mon2.MonWalk(i / Diablo.FrameSkip).Clone, False))
+                        MonU.MonWalk.Add(BlackToGray(Mon2.MonWalk(i).Clone, False))
                     End If
                 Next
                 For i = 0 To Mon2.MonAttack.Count - 1
                     If GameVars.LevelNo = 1 Or GameVars.LevelNo = 2 Then
-                        MonU.MonAttack.Add(RedToBlue(Mon2.MonAttack(i / Diablo.FrameSkip).Clone))
+                        MonU.MonAttack.Add(RedToBlue(Mon2.MonAttack(i).Clone))
                     ElseIf GameVars.LevelNo = 3 Then
-                        MonU.MonAttack.Add(RedToYellow(Mon2.MonAttack(i / Diablo.FrameSkip).Clone))
+                        MonU.MonAttack.Add(RedToYellow(Mon2.MonAttack(i).Clone))
                     ElseIf GameVars.LevelNo = 4 Then
-                        MonU.MonAttack.Add(BlueToBlack(Mon2.MonAttack(i / Diablo.FrameSkip).Clone, False))
+                        MonU.MonAttack.Add(BlueToBlack(Mon2.MonAttack(i).Clone, False))
                     ElseIf GameVars.LevelNo = 5 Then
-                        MonU.MonAttack.Add(WhiteToGray(Mon2.MonAttack(i / Diablo.FrameSkip).Clone, True))
+                        MonU.MonAttack.Add(WhiteToGray(Mon2.MonAttack(i).Clone, True))
                     ElseIf GameVars.LevelNo = 6 Then
-                        MonU.MonAttack.Add(RedToBlue(Mon2.MonAttack(i / Diablo.FrameSkip).Clone))
+                        MonU.MonAttack.Add(RedToBlue(Mon2.MonAttack(i).Clone))
                     ElseIf GameVars.LevelNo = 7 Then
-                        MonU.MonAttack.Add(RedToGreen(Mon2.MonAttack(i / Diablo.FrameSkip).Clone))
+                        MonU.MonAttack.Add(RedToGreen(Mon2.MonAttack(i).Clone))
                     ElseIf GameVars.LevelNo = 8 Then
-                        MonU.MonAttack.Add(BlueToBlack(Mon2.MonAttack(i / Diablo.FrameSkip).Clone, True))
+                        MonU.MonAttack.Add(BlueToBlack(Mon2.MonAttack(i).Clone, True))
                     ElseIf GameVars.LevelNo = 9 Then
-                        MonU.MonAttack.Add(RedToGreen(Mon2.MonAttack(i / Diablo.FrameSkip).Clone))
+                        MonU.MonAttack.Add(RedToGreen(Mon2.MonAttack(i).Clone))
                     ElseIf GameVars.LevelNo = 10 Then
-                        MonU.MonAttack.Add(GreenToBlue(Mon2.MonAttack(i / Diablo.FrameSkip).Clone))
+                        MonU.MonAttack.Add(GreenToBlue(Mon2.MonAttack(i).Clone))
                     ElseIf GameVars.LevelNo = 11 Then
-                        MonU.MonAttack.Add(GreenToRed(Mon2.MonAttack(i / Diablo.FrameSkip).Clone))
+                        MonU.MonAttack.Add(GreenToRed(Mon2.MonAttack(i).Clone))
                     ElseIf GameVars.LevelNo = 12 Then
-                        MonU.MonAttack.Add(RedToGreen(Mon2.MonAttack(i / Diablo.FrameSkip).Clone))
+                        MonU.MonAttack.Add(RedToGreen(Mon2.MonAttack(i).Clone))
                     ElseIf GameVars.LevelNo = 13 Then
-                        MonU.MonAttack.Add(BlackToGray(Mon2.MonAttack(i / Diablo.FrameSkip).Clone, False))
+                        MonU.MonAttack.Add(BlackToGray(Mon2.MonAttack(i).Clone, False))
                     ElseIf GameVars.LevelNo = 14 Then
-                        MonU.MonAttack.Add(BlackToGray(Mon2.MonAttack(i / Diablo.FrameSkip).Clone, False))
+                        MonU.MonAttack.Add(BlackToGray(Mon2.MonAttack(i).Clone, False))
                     End If
                 Next
                 For i = 0 To Mon2.MonHit.Count - 1
                     If GameVars.LevelNo = 1 Or GameVars.LevelNo = 2 Then
-                        MonU.MonHit.Add(RedToBlue(Mon2.MonHit(i / Diablo.FrameSkip).Clone))
+                        MonU.MonHit.Add(RedToBlue(Mon2.MonHit(i).Clone))
                     ElseIf GameVars.LevelNo = 3 Then
-                        MonU.MonHit.Add(RedToYellow(Mon2.MonHit(i / Diablo.FrameSkip).Clone))
+                        MonU.MonHit.Add(RedToYellow(Mon2.MonHit(i).Clone))
                     ElseIf GameVars.LevelNo = 4 Then
-                        MonU.MonHit.Add(BlueToBlack(Mon2.MonHit(i / Diablo.FrameSkip).Clone, False))
+                        MonU.MonHit.Add(BlueToBlack(Mon2.MonHit(i).Clone, False))
                     ElseIf GameVars.LevelNo = 5 Then
-                        MonU.MonHit.Add(WhiteToGray(Mon2.MonHit(i / Diablo.FrameSkip).Clone, True))
+                        MonU.MonHit.Add(WhiteToGray(Mon2.MonHit(i).Clone, True))
                     ElseIf GameVars.LevelNo = 6 Then
-                        MonU.MonHit.Add(RedToBlue(Mon2.MonHit(i / Diablo.FrameSkip).Clone))
+                        MonU.MonHit.Add(RedToBlue(Mon2.MonHit(i).Clone))
                     ElseIf GameVars.LevelNo = 7 Then
-                        MonU.MonHit.Add(RedToGreen(Mon2.MonHit(i / Diablo.FrameSkip).Clone))
+                        MonU.MonHit.Add(RedToGreen(Mon2.MonHit(i).Clone))
                     ElseIf GameVars.LevelNo = 8 Then
-                        MonU.MonHit.Add(BlueToBlack(Mon2.MonHit(i / Diablo.FrameSkip).Clone, True))
+                        MonU.MonHit.Add(BlueToBlack(Mon2.MonHit(i).Clone, True))
                     ElseIf GameVars.LevelNo = 9 Then
-                        MonU.MonHit.Add(BlueToBlack(Mon2.MonHit(i / Diablo.FrameSkip).Clone, False))
+                        MonU.MonHit.Add(BlueToBlack(Mon2.MonHit(i).Clone, False))
                     ElseIf GameVars.LevelNo = 10 Then
-                        MonU.MonHit.Add(GreenToBlue(Mon2.MonHit(i / Diablo.FrameSkip).Clone))
+                        MonU.MonHit.Add(GreenToBlue(Mon2.MonHit(i).Clone))
                     ElseIf GameVars.LevelNo = 11 Then
-                        MonU.MonHit.Add(GreenToRed(Mon2.MonHit(i / Diablo.FrameSkip).Clone))
+                        MonU.MonHit.Add(GreenToRed(Mon2.MonHit(i).Clone))
                     ElseIf GameVars.LevelNo = 12 Then
-                        MonU.MonHit.Add(RedToGreen(Mon2.MonHit(i / Diablo.FrameSkip).Clone))
+                        MonU.MonHit.Add(RedToGreen(Mon2.MonHit(i).Clone))
                     ElseIf GameVars.LevelNo = 13 Then
-                        MonU.MonHit.Add(BlackToGray(Mon2.MonHit(i / Diablo.FrameSkip).Clone, False))
+                        MonU.MonHit.Add(BlackToGray(Mon2.MonHit(i).Clone, False))
                     ElseIf GameVars.LevelNo = 14 Then
-                        MonU.MonHit.Add(BlackToGray(Mon2.MonHit(i / Diablo.FrameSkip).Clone, False))
+                        MonU.MonHit.Add(BlackToGray(Mon2.MonHit(i).Clone, False))
                     End If
                 Next
                 For i = 0 To Mon2.MonDeath.Count - 1
                     If GameVars.LevelNo = 1 Or GameVars.LevelNo = 2 Then
-                        MonU.MonDeath.Add(RedToBlue(Mon2.MonDeath(i / Diablo.FrameSkip).Clone))
+                        MonU.MonDeath.Add(RedToBlue(Mon2.MonDeath(i).Clone))
                     ElseIf GameVars.LevelNo = 3 Then
-                        MonU.MonDeath.Add(RedToYellow(Mon2.MonDeath(i / Diablo.FrameSkip).Clone))
+                        MonU.MonDeath.Add(RedToYellow(Mon2.MonDeath(i).Clone))
                     ElseIf GameVars.LevelNo = 4 Then
-                        MonU.MonDeath.Add(BlueToBlack(Mon2.MonDeath(i / Diablo.FrameSkip).Clone, False))
+                        MonU.MonDeath.Add(BlueToBlack(Mon2.MonDeath(i).Clone, False))
                     ElseIf GameVars.LevelNo = 5 Then
-                        MonU.MonDeath.Add(WhiteToGray(Mon2.MonDeath(i / Diablo.FrameSkip).Clone, True))
+                        MonU.MonDeath.Add(WhiteToGray(Mon2.MonDeath(i).Clone, True))
                     ElseIf GameVars.LevelNo = 6 Then
-                        MonU.MonDeath.Add(RedToBlue(Mon2.MonDeath(i / Diablo.FrameSkip).Clone))
+                        MonU.MonDeath.Add(RedToBlue(Mon2.MonDeath(i).Clone))
                     ElseIf GameVars.LevelNo = 7 Then
-                        MonU.MonDeath.Add(RedToGreen(Mon2.MonDeath(i / Diablo.FrameSkip).Clone))
+                        MonU.MonDeath.Add(RedToGreen(Mon2.MonDeath(i).Clone))
                     ElseIf GameVars.LevelNo = 8 Then
-                        MonU.MonDeath.Add(BlueToBlack(Mon2.MonDeath(i / Diablo.FrameSkip).Clone, True))
+                        MonU.MonDeath.Add(BlueToBlack(Mon2.MonDeath(i).Clone, True))
                     ElseIf GameVars.LevelNo = 9 Then
-                        MonU.MonDeath.Add(RedToGreen(Mon2.MonDeath(i / Diablo.FrameSkip).Clone))
+                        MonU.MonDeath.Add(RedToGreen(Mon2.MonDeath(i).Clone))
                     ElseIf GameVars.LevelNo = 10 Then
-                        MonU.MonDeath.Add(GreenToBlue(Mon2.MonDeath(i / Diablo.FrameSkip).Clone))
+                        MonU.MonDeath.Add(GreenToBlue(Mon2.MonDeath(i).Clone))
                     ElseIf GameVars.LevelNo = 11 Then
-                        MonU.MonDeath.Add(GreenToRed(Mon2.MonDeath(i / Diablo.FrameSkip).Clone))
+                        MonU.MonDeath.Add(GreenToRed(Mon2.MonDeath(i).Clone))
                     ElseIf GameVars.LevelNo = 12 Then
-                        MonU.MonDeath.Add(RedToGreen(Mon2.MonDeath(i / Diablo.FrameSkip).Clone))
+                        MonU.MonDeath.Add(RedToGreen(Mon2.MonDeath(i).Clone))
                     ElseIf GameVars.LevelNo = 13 Then
-                        MonU.MonDeath.Add(BlackToGray(Mon2.MonDeath(i / Diablo.FrameSkip).Clone, False))
+                        MonU.MonDeath.Add(BlackToGray(Mon2.MonDeath(i).Clone, False))
                     ElseIf GameVars.LevelNo = 14 Then
-                        MonU.MonDeath.Add(BlackToGray(Mon2.MonDeath(i / Diablo.FrameSkip).Clone, False))
+                        MonU.MonDeath.Add(BlackToGray(Mon2.MonDeath(i).Clone, False))
                     End If
                 Next
             Else

@@ -210,12 +210,12 @@ Partial Public Module Monster
                         MonList(CType(Mscr, Integer)).MonDead = True
                         Map.MapList(CType(MonList(CType(Mscr, Integer)).X, Integer), CType(MonList(CType(Mscr, Integer)).Y, Integer)).HasMonster = False
 
-                        ' An empty cell takes its corpse value from the type, with type 4 stored
-                        ' as 2. A death of a different kind on a cell that already has a corpse
-                        ' sets it to 3.
+                        ' An empty cell takes its corpse value from the type, with type 3 (drawn
+                        ' from Mon1) stored as 1 and type 4 as 2. A death of a different kind on a
+                        ' cell that already has a corpse sets it to 3.
                         If Map.MapList(CType(MonList(CType(Mscr, Integer)).X, Integer), CType(MonList(CType(Mscr, Integer)).Y, Integer)).HasCorpse = 0 Then
                             If MonList(CType(Mscr, Integer)).MonType = 3 Then
-                                Map.MapList(CType(MonList(CType(Mscr, Integer)).X, Integer), CType(MonList(CType(Mscr, Integer)).Y, Integer)).HasCorpse = 3
+                                Map.MapList(CType(MonList(CType(Mscr, Integer)).X, Integer), CType(MonList(CType(Mscr, Integer)).Y, Integer)).HasCorpse = 1
                             ElseIf MonList(CType(Mscr, Integer)).MonType = 4 Then
                                 Map.MapList(CType(MonList(CType(Mscr, Integer)).X, Integer), CType(MonList(CType(Mscr, Integer)).Y, Integer)).HasCorpse = 2
                             Else
@@ -287,6 +287,7 @@ Partial Public Module Monster
                         ElseIf GameVars.LevelNo = 33 Then
                             Dim ItemU As Short = CShort(ItemList.Length)
                             ReDim Preserve ItemList(ItemU)
+                            ItemList(ItemU).MagNo = DefaultMagicItem(ItemU)
                             GetItUnique(ItemU, 7, "")
                             AddTreasure(MonList(CType(Mscr, Integer)).X, MonList(CType(Mscr, Integer)).Y, ItemU)
                             GameVars.GharbadQuest = 10

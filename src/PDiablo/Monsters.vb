@@ -468,7 +468,7 @@ Partial Public Module Monster
         Return SquareOffset
     End Function
 
-    Public Function HitMon(ByVal X As Byte, ByVal Y As Byte, ByVal SpellOrWeap As SByte) As Boolean
+    Public Function HitMon(ByVal X As Short, ByVal Y As Short, ByVal SpellOrWeap As SByte) As Boolean
         Dim MonNo As SByte
 
         'SpellOrWeap = -1 for weapon. Else contains spell number.

@@ -19,7 +19,7 @@ Public Module Ranged
         Dim MoveSpeed As Short '0-Slowest -> 4-Fastest
         Dim MissPic As Byte      'Missile Picture
         Dim MissDead As Boolean
-        Dim MissTimer As Short
+        Dim MissTimer As Integer
         ''' <summary>
         ''' XR and YB hold width and height, not right and bottom edges. DrawRangedBG adds XL + XR
         ''' itself.
@@ -359,7 +359,7 @@ Public Module Ranged
         Return True
     End Function
 
-    Sub ResetRangedList()
+    Sub ResetRangedList(Optional ByVal ClearAll As Boolean = False)
 
         Dim i As Short
         Dim stillmissile As Boolean
@@ -368,9 +368,10 @@ Public Module Ranged
             If Not RList(i).MissDead Then stillmissile = True
         Next
 
-        ' The array is only cut back when every entry is dead. Until then, dead entries stay in
-        ' place and are skipped, so the array only grows while any missile is alive.
-        If Not stillmissile Then
+        ' The array is only cut back when every entry is dead, or when a new map clears it. Until
+        ' then, dead entries stay in place and are skipped, so the array only grows while any
+        ' missile is alive.
+        If Not stillmissile Or ClearAll Then
             ReDim RList(0)
             RList(0).ActX = -1
         End If
@@ -701,16 +702,16 @@ Public Module Ranged
             HitX = CCell.x : HitY = CCell.y 'Directly on destxy, go for it
         Else
             'Look "closer"
-            If GameVars.CharX < RList(c).DestX Then
+            If GameVars.CharX < CCell.x Then
                 XMod = -1
-            ElseIf GameVars.CharX > RList(c).DestX Then
+            ElseIf GameVars.CharX > CCell.x Then
                 XMod = 1
             Else
                 XMod = 0
             End If
-            If GameVars.CharY < RList(c).DestY Then
+            If GameVars.CharY < CCell.y Then
                 YMod = -1
-            ElseIf GameVars.CharY > RList(c).DestY Then
+            ElseIf GameVars.CharY > CCell.y Then
                 YMod = 1
             Else
                 YMod = 0
