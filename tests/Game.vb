@@ -3,19 +3,31 @@ Imports PDiablo.PDiablo
 
 ''' <summary>
 ''' Drives the game's one form as a player would: taps go through Diablo_Click at a cursor position
-''' on the form. The game runs behind the diabloui.dll check, which a test passes by setting Status.
+''' on the form, and time passes through the game timer's own tick handlers. The game runs behind
+''' the diabloui.dll check, which a test passes by setting Status, as the tests' own step.
 ''' </summary>
 Public Module Game
+    Private CellPixels As Dictionary(Of Integer, Point)
+
     Public ReadOnly Property Form As Global.PDiablo.Diablo
         Get
             Return Global.PDiablo.My.MyProject.Forms.Diablo
         End Get
     End Property
 
-    ''' <summary>Shows the form (Diablo_Load runs) and puts it on the title menu.</summary>
-    Public Sub ToTitle()
-        If Not Form.Visible Then Form.Show()
+    ''' <summary>Starts the program's form afresh, as a new run does: Diablo_Load runs.</summary>
+    Public Sub StartForm()
+        If Global.PDiablo.My.MyProject.Forms.m_Diablo IsNot Nothing Then
+            MainTimer.Enabled = False
+            Global.PDiablo.My.MyProject.Forms.Diablo = Nothing
+        End If
+        Form.Show()
         Application.DoEvents()
+    End Sub
+
+    ''' <summary>A fresh form on the title menu.</summary>
+    Public Sub ToTitle()
+        StartForm()
         Form.Status = 0
     End Sub
 
@@ -30,12 +42,63 @@ Public Module Game
         Tap(x * Form.ResType, y * Form.ResType)
     End Sub
 
+    ''' <summary>Presses a key on the form, as EoB_KeyDown receives it.</summary>
+    Public Sub Press(ByVal Key As Keys)
+        GetType(Control).GetMethod("OnKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Form, {New KeyEventArgs(Key)})
+    End Sub
+
     ''' <summary>A new game from the title menu: class chooser row (0 warrior, 1 rogue, 2 sorcerer), name, Done.</summary>
-    Public Sub NewGame(ByVal ClassRow As Integer, ByVal Name As String)
+    Public Sub NewGame(ByVal ClassRow As Integer, Optional ByVal Name As String = "Tester")
         ToTitle()
         TapAt(100, 90)
         TapAt(50, 40 + 38 * ClassRow)
         Form.Controls.OfType(Of TextBox).Last.Text = Name
         TapAt(110, 120)
+    End Sub
+
+    ''' <summary>Runs the game timer's handler for n ticks, while the timer is on.</summary>
+    Public Sub Tick(Optional ByVal n As Integer = 1)
+        For i As Integer = 1 To n
+            If Not MainTimer.Enabled Then Exit Sub
+            If GameVars.LevelNo = 0 Then OnTownTimer(Nothing, EventArgs.Empty) Else OnMainTimer(Nothing, EventArgs.Empty)
+        Next
+    End Sub
+
+    ''' <summary>The hero's map cell.</summary>
+    Public Function Hero() As Point
+        Return New Point(GameVars.ScrLhsX + GameVars.CharX, GameVars.ScrTopY + GameVars.CharY)
+    End Function
+
+    ''' <summary>Stands the hero on a map cell, in the screen place the game gives on arrival.</summary>
+    Public Sub PlaceHero(ByVal x As Integer, ByVal y As Integer)
+        GameVars.ScrLhsX = x : GameVars.ScrTopY = y - 5
+        GameVars.CharX = 0 : GameVars.CharY = 5
+        GameVars.DestX = 0 : GameVars.DestY = 5
+        CharAction = 1
+        DrawMain(1)
+    End Sub
+
+    ''' <summary>Taps the screen where ClickCell finds map cell (x, y).</summary>
+    Public Sub TapCell(ByVal x As Integer, ByVal y As Integer)
+        If CellPixels Is Nothing Then
+            CellPixels = New Dictionary(Of Integer, Point)
+            For py As Integer = 2 To 350 Step 4
+                For px As Integer = 2 To 638 Step 4
+                    Dim c As CellLoc = ClickCell(px, py)
+                    Dim key As Integer = (c.x + 100) * 1000 + c.y + 100
+                    If Not CellPixels.ContainsKey(key) Then CellPixels(key) = New Point(px, py)
+                Next
+            Next
+        End If
+        Dim p As Point = CellPixels((x - GameVars.ScrLhsX + 100) * 1000 + y - GameVars.ScrTopY + 100)
+        Tap(p.X, p.Y)
+    End Sub
+
+    ''' <summary>Ticks until the hero stops (at most n ticks).</summary>
+    Public Sub TickUntilStill(Optional ByVal n As Integer = 2000)
+        For i As Integer = 1 To n
+            Tick()
+            If CharAction = 1 Then Exit Sub
+        Next
     End Sub
 End Module

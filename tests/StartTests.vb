@@ -4,16 +4,30 @@ Imports PDiablo.PDiablo
 Public Class StartTests
     <Fact>
     Public Sub OwnershipCheckStopsTheGameWithoutTheDataFile()
-        If Not Form.Visible Then Form.Show()
-        Application.DoEvents()
+        StartForm()
+        Assert.False(IO.File.Exists(IO.Path.Combine(Form.MainLoc.TrimEnd("\"c), "diabloui.dll")))
         Assert.Equal(Of Byte)(12, Form.Status)
     End Sub
 
-    <Fact>
-    Public Sub NewWarriorReachesTheTown()
-        NewGame(0, "TestWarrior")
+    <Theory>
+    <InlineData(0, "w")>
+    <InlineData(1, "r")>
+    <InlineData(2, "s")>
+    Public Sub NewGameOfEachClassReachesTheTown(ByVal Row As Integer, ByVal Prefix As String)
+        NewGame(Row)
         Assert.Equal(Of Byte)(1, Form.Status)
         Assert.Equal(Of Byte)(0, GameVars.LevelNo)
-        Assert.Equal("w", DiabChar.CharVar.CharPrefix)
+        Assert.Equal(Prefix, DiabChar.CharVar.CharPrefix)
+        Assert.Equal(New Point(10, 30), Hero())
+        Assert.True(MainTimer.Enabled)
+    End Sub
+
+    <Fact>
+    Public Sub HeroWalksTheTown()
+        NewGame(0)
+        Form.ContWalk = 0
+        TapCell(12, 29)
+        TickUntilStill()
+        Assert.Equal(New Point(12, 29), Hero())
     End Sub
 End Class
