@@ -49,6 +49,12 @@ Public Module Game
 
     ''' <summary>A new game from the title menu: class chooser row (0 warrior, 1 rogue, 2 sorcerer), name, Done.</summary>
     Public Sub NewGame(ByVal ClassRow As Integer, Optional ByVal Name As String = "Tester")
+        ' A run of the program plays one new game; the modules' state from the last test's game is
+        ' cleared as a fresh run has it (nothing in the game resets the hero's grid, belt and
+        ' equipment, the talk box or the sell and repair modes).
+        DiabChar.CharVar = Nothing
+        PerTalk = -1 : TalkAction = 0 : TalkCounter = 0
+        GameMenus.SellItem = False : GameMenus.RepairItem = False
         ToTitle()
         TapAt(100, 90)
         TapAt(50, 40 + 38 * ClassRow)

@@ -346,7 +346,8 @@ Partial Public Module DiaMain
                         TalkAction = 6
                         TalkClick(85 * Diablo.ResType, 56 * Diablo.ResType)
                         Exit Sub
-                    ElseIf GameVars.MushroomQuest = 7 Then
+                    ElseIf GameVars.MushroomQuest = 7 And InInv("Demon's Brain") Then
+                        ' Only with the brain, which talk 18 takes; otherwise Pepin's menu opens.
                         PerTalk = 18
                         TalkAction = 6
                         TalkClick(85 * Diablo.ResType, 56 * Diablo.ResType)
@@ -373,7 +374,9 @@ Partial Public Module DiaMain
                     ' Cain likewise heals before choosing his conversation.
                     CharVar.CurrHP = CharVar.MaxHP
                     CharVar.CurrMana = CharVar.MaxMana
-                    If GameVars.MushroomQuest = 2 Or GameVars.MushroomQuest = 5 Or GameVars.MushroomQuest = 8 Then
+                    ' Each stage is talked through only with the item that talk 18 takes; without it
+                    ' the talk has nothing to say and the menu would be out of reach.
+                    If (GameVars.MushroomQuest = 2 And InInv("Fungal Tome")) Or (GameVars.MushroomQuest = 5 And InInv("Giant Mushroom")) Or (GameVars.MushroomQuest = 8 And InInv("Spectral Elixir")) Then
                         GameVars.DestX = GameVars.CharX
                         GameVars.DestY = GameVars.CharY
                         PerTalk = 18
