@@ -51,10 +51,11 @@ Public Module Game
     Public Sub NewGame(ByVal ClassRow As Integer, Optional ByVal Name As String = "Tester")
         ' A run of the program plays one new game; the modules' state from the last test's game is
         ' cleared as a fresh run has it (nothing in the game resets the hero's grid, belt and
-        ' equipment, the talk box or the sell and repair modes).
+        ' equipment, the talk box, the sell and repair modes or the chosen spell).
         DiabChar.CharVar = Nothing
         PerTalk = -1 : TalkAction = 0 : TalkCounter = 0
         GameMenus.SellItem = False : GameMenus.RepairItem = False
+        Magic.ActiveSpell = -1 : Magic.CharMagPrefix = Nothing : Magic.MagRangedPic = Nothing
         ToTitle()
         TapAt(100, 90)
         TapAt(50, 40 + 38 * ClassRow)
