@@ -81,7 +81,7 @@ Public Module Game
         GameVars.ScrLhsX = x : GameVars.ScrTopY = y - 5
         GameVars.CharX = 0 : GameVars.CharY = 5
         GameVars.DestX = 0 : GameVars.DestY = 5
-        CharAction = 1
+        CharAction = 1 : CharActCounter = 0
         DrawMain(1)
     End Sub
 
