@@ -76,7 +76,6 @@ Public Class DungeonTests
         Dim m As Monster.Mon_Individual() = Mons()
         m(m.Length - 1).CurrHP = HP
         DrawMain(1)
-        UpdateHasMonster()
         Return m.Length - 1
     End Function
 
@@ -216,6 +215,19 @@ Public Class DungeonTests
             Assert.Equal(Of Short)(990, Mons()(m).CurrHP)
             Assert.Equal(Of Byte)(6, Mons()(m).MonAction)
         End If
+    End Sub
+
+    ' A monster that has not stepped since the hero came is flagged on its cell by the arrival's
+    ' draw, so a tap attacks it rather than walking onto it.
+    <Fact>
+    Public Sub MonsterStandingSinceArrivalIsAttackedByATap()
+        Enter(1, 8, 8)
+        CreateMonster(1, 9, 8)
+        ResetMapHasMon()
+        DrawMain(1)
+        TapCell(9, 8)
+        Assert.Equal(Of Byte)(3, CharAction)
+        Assert.Equal(New Point(8, 8), Hero())
     End Sub
 
     ' Job 5, and the shots at the map's top edge: the rogue's arrows fly to the tapped monster and

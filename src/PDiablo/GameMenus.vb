@@ -1770,8 +1770,8 @@ Public Module GameMenus
             ItName = ItemList(CharVar.ItBody).ItType
             ' Unique items, which have "(U)" in their name, are classed by name. Others are
             ' classed by base type: the listed mail types give m, the plate types give h, and
-            ' anything else gives l.
-            If ItemList(CharVar.ItBody).ItName.IndexOf("(U)") > 0 Then
+            ' anything else gives l. An empty body slot (item 0, which has no name) gives l too.
+            If CharVar.ItBody <> 0 AndAlso ItemList(CharVar.ItBody).ItName.IndexOf("(U)") > 0 Then
                 If ItName = "Sparking Mail" Or ItName = "Arkaine's Valor" Or ItName = "Bone Chain Armor" Then
                     Prefix = "m"
                 ElseIf ItName = "Armor of Gloom" Or ItName = "Demon Plate Armor" Or ItName = "Naj's Light Plate" Then

@@ -166,6 +166,9 @@ Partial Public Module Monster
                 MonScrList.Add(ChkMon)
             End If
         Next
+        ' The listed monsters' cells are flagged again, so one that has not stepped since it came
+        ' on screen can still be attacked.
+        UpdateHasMonster()
 
     End Sub
 
