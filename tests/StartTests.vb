@@ -20,6 +20,12 @@ Public Class StartTests
         Assert.Equal(Prefix, DiabChar.CharVar.CharPrefix)
         Assert.Equal(New Point(10, 30), Hero())
         Assert.True(MainTimer.Enabled)
+        ' The hero's stand strip is a flat body on the colour key; that body shows on the drawn frame.
+        Dim Strip As New Bitmap((Form.ImgLoc & DiabChar.CharVar.FolderPrefix & "\" & Prefix & DiabChar.CharVar.CharArmPrefix & DiabChar.CharVar.CharWeapPrefix & "\as.png").Replace("\", "/"))
+        Dim Key As Color = Color.FromArgb(202, 206, 234)
+        Dim Body As Color = (From x In Enumerable.Range(0, 96) From y In Enumerable.Range(0, 96) Select Strip.GetPixel(x, y)).First(Function(c) c.ToArgb <> Key.ToArgb)
+        Dim Screen As Bitmap = CType(GetType(Global.PDiablo.Diablo).Assembly.GetType("PDiablo.PDiablo.Drawing").GetField("DrScr", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), Bitmap)
+        Assert.Contains(Body.ToArgb, From x In Enumerable.Range(0, 640) From y In Enumerable.Range(0, 352) Select Screen.GetPixel(x, y).ToArgb)
     End Sub
 
     <Fact>
