@@ -10,10 +10,6 @@ Imports PDiablo.PDiablo
 Public Class DungeonTests
     Private Const Flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Static
 
-    Private Shared Function Mons() As Monster.Mon_Individual()
-        Return CType(GetType(Monster).GetField("MonList", Flags).GetValue(Nothing), Monster.Mon_Individual())
-    End Function
-
     Private Shared Function Kind(ByVal Name As String) As Monster.Mon_Generic
         Return CType(GetType(Monster).GetField(Name, Flags).GetValue(Nothing), Monster.Mon_Generic)
     End Function
@@ -93,15 +89,6 @@ Public Class DungeonTests
                 Yield New Point(x, y)
             Next
         Next
-    End Function
-
-    ''' <summary>Ticks until the condition holds (at most n ticks); returns whether it did.</summary>
-    Private Shared Function TickUntil(ByVal Done As Func(Of Boolean), Optional ByVal n As Integer = 3000) As Boolean
-        For i As Integer = 1 To n
-            If Done() Then Return True
-            Tick()
-        Next
-        Return Done()
     End Function
 
     Private Shared Function Adjacent(ByVal i As Integer) As Boolean

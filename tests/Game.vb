@@ -101,6 +101,25 @@ Public Module Game
         Tap(p.X, p.Y)
     End Sub
 
+    ''' <summary>Ticks until the condition holds (at most n ticks); returns whether it did.</summary>
+    Public Function TickUntil(ByVal Done As Func(Of Boolean), Optional ByVal n As Integer = 3000) As Boolean
+        For i As Integer = 1 To n
+            If Done() Then Return True
+            Tick()
+        Next
+        Return Done()
+    End Function
+
+    ''' <summary>The level's monsters (Monster.MonList, private), read and written in place.</summary>
+    Public Function Mons() As Monster.Mon_Individual()
+        Return CType(GetType(Monster).GetField("MonList", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), Monster.Mon_Individual())
+    End Function
+
+    ''' <summary>The frame the game draws before it is copied to the form (Drawing.DrScr, private).</summary>
+    Public Function Frame() As Bitmap
+        Return CType(GetType(Global.PDiablo.Diablo).Assembly.GetType("PDiablo.PDiablo.Drawing").GetField("DrScr", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), Bitmap)
+    End Function
+
     ''' <summary>Ticks until the hero stops (at most n ticks).</summary>
     Public Sub TickUntilStill(Optional ByVal n As Integer = 2000)
         For i As Integer = 1 To n

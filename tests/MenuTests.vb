@@ -388,7 +388,6 @@ Public Class MenuTests
 
     ''' <summary>A pixel of the frame the game draws before it is copied to the form.</summary>
     Private Shared Function FramePixel(ByVal x As Integer, ByVal y As Integer) As Color
-        Dim Frame As FieldInfo = GetType(Global.PDiablo.Diablo).Assembly.GetType("PDiablo.PDiablo.Drawing").GetField("DrScr", BindingFlags.NonPublic Or BindingFlags.Static)
-        Return DirectCast(Frame.GetValue(Nothing), Bitmap).GetPixel(x, y)
+        Return Frame().GetPixel(x, y)
     End Function
 End Class

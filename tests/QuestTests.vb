@@ -1,5 +1,4 @@
 Imports System.Linq
-Imports System.Reflection
 Imports PDiablo.PDiablo
 
 ''' <summary>
@@ -9,7 +8,6 @@ Imports PDiablo.PDiablo
 ''' </summary>
 <Collection("Game")>
 Public Class QuestTests
-    Private Shared ReadOnly MonField As FieldInfo = GetType(Monster).GetField("MonList", BindingFlags.NonPublic Or BindingFlags.Static)
 
     <Fact>
     Public Sub ButcherIsToldOfInTownAndDropsHisCleaver()
@@ -109,7 +107,7 @@ Public Class QuestTests
         Assert.Equal(Of Byte)(8, GameVars.OgdenQuest)
         Leave()
         Assert.True(Near(New Point(17, 14), 3))
-        TickUntil(Function() Mons()(0).X <> 17 Or Mons()(0).Y <> 14)
+        Assert.True(TickUntil(Function() Mons()(0).X <> 17 Or Mons()(0).Y <> 14, 1000))
         Kill(0)
         Assert.Equal(Of Byte)(9, GameVars.OgdenQuest)
         Ascend()
@@ -329,10 +327,6 @@ Public Class QuestTests
         ItemList(DiabChar.CharVar.ItHand1).CurrDurability = 250
     End Sub
 
-    Private Shared Function Mons() As Monster.Mon_Individual()
-        Return CType(MonField.GetValue(Nothing), Monster.Mon_Individual())
-    End Function
-
     Private Shared Function Said() As String
         Return String.Join(" ", TalkStrArr)
     End Function
@@ -426,14 +420,6 @@ Public Class QuestTests
             Tick()
         Next
         Throw New Xunit.Sdk.XunitException("monster " & i & " still stands")
-    End Sub
-
-    Private Shared Sub TickUntil(ByVal Done As Func(Of Boolean))
-        For n As Integer = 1 To 1000
-            If Done() Then Exit Sub
-            Tick()
-        Next
-        Assert.True(Done())
     End Sub
 
     Private Shared Sub KillAll()

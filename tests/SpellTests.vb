@@ -1,4 +1,3 @@
-Imports System.Reflection
 Imports PDiablo.PDiablo
 
 <Collection("Game")>
@@ -41,24 +40,6 @@ Public Class SpellTests
         PlaceHero(12, 12)
     End Sub
 
-    ''' <summary>The level's monsters (Monster.MonList, private), read and written through reflection.</summary>
-    Private Shared Function Mons() As Array
-        Return CType(GetType(Monster).GetField("MonList", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), Array)
-    End Function
-
-    Private Shared Function Mon(ByVal i As Integer, ByVal Field As String) As Object
-        Dim m As Object = Mons().GetValue(i)
-        Return m.GetType().GetField(Field).GetValue(m)
-    End Function
-
-    Private Shared Sub SetMon(ByVal i As Integer, ByVal Field As String, ByVal Value As Object)
-        Dim a As Array = Mons()
-        Dim m As ValueType = CType(a.GetValue(i), ValueType)
-        Dim f As FieldInfo = m.GetType().GetField(Field)
-        f.SetValue(m, Convert.ChangeType(Value, f.FieldType))
-        a.SetValue(m, i)
-    End Sub
-
     ''' <summary>
     ''' Clears the floor around the hero and stands monsters 0, 1, ... on the given cells (x, y pairs)
     ''' with 200 HP, starting to walk; every other monster of the level is gone.
@@ -71,12 +52,13 @@ Public Class SpellTests
                 Map.MapList(cx, cy).HasObject = 0 : Map.MapList(cx, cy).Treasure = 0
             Next
         Next
-        For i = 0 To Mons().Length - 1
-            SetMon(i, "MonDead", 2 * i >= Cells.Length)
+        Dim m As Monster.Mon_Individual() = Mons()
+        For i = 0 To m.Length - 1
+            m(i).MonDead = 2 * i >= Cells.Length
             If 2 * i < Cells.Length Then
-                SetMon(i, "X", Cells(2 * i)) : SetMon(i, "Y", Cells(2 * i + 1)) : SetMon(i, "CurrHP", 200)
+                m(i).X = Cells(2 * i) : m(i).Y = Cells(2 * i + 1) : m(i).CurrHP = 200
                 ' A fresh walk: it reaches its first swing at the hero long after the cast.
-                SetMon(i, "MonAction", 2) : SetMon(i, "MonActCounter", 0)
+                m(i).MonAction = 2 : m(i).MonActCounter = 0
             End If
         Next
         DrawMain(1)
@@ -192,7 +174,7 @@ Public Class SpellTests
         TapCentre(11, 13)
         Tick(60)
         Assert.True(DiabChar.CharVar.CurrMana < mana)
-        Assert.True(CShort(Mon(0, "CurrHP")) < 200)
+        Assert.True(Mons()(0).CurrHP < 200)
     End Sub
 
     <Fact>
@@ -203,7 +185,7 @@ Public Class SpellTests
         TapCentre(11, 13)
         Tick(30)
         Assert.Equal(Of Byte)(30, DiabChar.CharVar.CurrMana)
-        Assert.Equal(5, CInt(Mon(0, "MonAction")))
+        Assert.Equal(5, CInt(Mons()(0).MonAction))
     End Sub
 
     <Fact>
@@ -262,7 +244,7 @@ Public Class SpellTests
         Ready(8, False)
         TapCentre(11, 13)
         Tick(60)
-        Assert.True(CShort(Mon(0, "CurrHP")) < 200)
+        Assert.True(Mons()(0).CurrHP < 200)
     End Sub
 
     <Fact>
@@ -273,8 +255,8 @@ Public Class SpellTests
         Ready(13)
         TapCentre(10, 12)
         Tick(30)
-        Assert.Equal(5, CInt(Mon(0, "MonAction")))
-        Assert.NotEqual(5, CInt(Mon(1, "MonAction")))
+        Assert.Equal(5, CInt(Mons()(0).MonAction))
+        Assert.NotEqual(5, CInt(Mons()(1).MonAction))
     End Sub
 
     <Fact>

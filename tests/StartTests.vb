@@ -24,7 +24,7 @@ Public Class StartTests
         Dim Strip As New Bitmap((Form.ImgLoc & DiabChar.CharVar.FolderPrefix & "\" & Prefix & DiabChar.CharVar.CharArmPrefix & DiabChar.CharVar.CharWeapPrefix & "\as.png").Replace("\", "/"))
         Dim Key As Color = Color.FromArgb(202, 206, 234)
         Dim Body As Color = (From x In Enumerable.Range(0, 96) From y In Enumerable.Range(0, 96) Select Strip.GetPixel(x, y)).First(Function(c) c.ToArgb <> Key.ToArgb)
-        Dim Screen As Bitmap = CType(GetType(Global.PDiablo.Diablo).Assembly.GetType("PDiablo.PDiablo.Drawing").GetField("DrScr", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), Bitmap)
+        Dim Screen As Bitmap = Frame()
         Assert.Contains(Body.ToArgb, From x In Enumerable.Range(0, 640) From y In Enumerable.Range(0, 352) Select Screen.GetPixel(x, y).ToArgb)
     End Sub
 

@@ -37,14 +37,6 @@ Public Class TownTests
         End With
     End Sub
 
-    Private Sub TickUntil(ByVal Done As Func(Of Boolean))
-        For i As Integer = 1 To 3000
-            If Done() Then Exit Sub
-            Tick()
-        Next
-        Assert.True(Done(), "not reached in 3000 ticks")
-    End Sub
-
     ''' <summary>Dialogue.dia's counted lines: line N of the game is Lines()(N - 1).</summary>
     Private Function Lines() As String()
         Return IO.File.ReadAllLines(IO.Path.Combine(Form.MainLoc.TrimEnd("\"c), "Data", "Dialogue.dia")).Where(Function(l) Not l.StartsWith("#")).ToArray()
@@ -147,7 +139,7 @@ Public Class TownTests
         Assert.Contains(Shown(), Lines())
         Tick(10)
         Assert.Equal(7, CInt(TalkAction))
-        TickUntil(Function() TalkAction = 0) ' scrolled up and away, back to the menu
+        Assert.True(TickUntil(Function() TalkAction = 0)) ' scrolled up and away, back to the menu
         Assert.Equal(Person, CInt(PerTalk))
 
         TapAt(150, 60)
@@ -271,7 +263,7 @@ Public Class TownTests
         GameVars.WaterQuest = 1
         TalkTo("Pepin")
         Assert.Equal(9, CInt(PerTalk))
-        TickUntil(Function() TalkCounter >= 55) ' the speech has scrolled a long way
+        Assert.True(TickUntil(Function() TalkCounter >= 55)) ' the speech has scrolled a long way
         Assert.Equal(7, CInt(TalkAction))
         TapAt(150, 125)
         Assert.Equal(-1, CInt(PerTalk))
@@ -291,9 +283,9 @@ Public Class TownTests
         Form.ContWalk = 0
         PlaceHero(28, 6)
         TapCell(29, 6) ' the church entrance
-        TickUntil(Function() GameVars.LevelNo = 1)
+        Assert.True(TickUntil(Function() GameVars.LevelNo = 1))
         TapCell(GameVars.MapEntryX, GameVars.MapEntryY) ' the stairs up
-        TickUntil(Function() GameVars.LevelNo = 0)
+        Assert.True(TickUntil(Function() GameVars.LevelNo = 0))
 
         Assert.InRange(Items.GriswIt.Count, 11, 20)
         Assert.Equal(6, Items.GriswPrIt.Count)
@@ -321,7 +313,7 @@ Public Class TownTests
         Assert.Equal(Lines()(76), Shown())
         Assert.EndsWith("below.", TalkStrArr.Last())
         Assert.Equal(2, CInt(GameVars.ButcherQuest))
-        TickUntil(Function() PerTalk = -1)
+        Assert.True(TickUntil(Function() PerTalk = -1))
     End Sub
 
     <Fact>
