@@ -18,7 +18,8 @@ Public Partial Class Diablo
     Public Status As Byte = 0
     Public MainMenu As Image
     ''' <summary>
-    ''' This Graphics is made from the form at construction. Drawing through it bypasses OnPaint.
+    ''' This Graphics is made from the form at construction, and made again once the form is shown
+    ''' at its size. Drawing through it bypasses OnPaint.
     ''' </summary>
     Public DGr As Graphics = Me.CreateGraphics
     Dim ScrOrient As Object
@@ -76,7 +77,7 @@ Public Partial Class Diablo
         End If
 
         'FOR DISPLAY RESOLUTION
-        If Me.Width <= 320 Then ResType = 1 Else ResType = 2
+        If Me.ClientSize.Width <= 320 Then ResType = 1 Else ResType = 2
 
         If IO.File.Exists((MainLoc & "diabloui.dll").Replace("\", "/")) = False Then
             Status = 12
@@ -102,6 +103,10 @@ Public Partial Class Diablo
         Load_Drawing()
 
         SwingOnly = False
+    End Sub
+
+    Private Sub Diablo_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Shown
+        DGr = Me.CreateGraphics
     End Sub
 
     Private Sub Diablo_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Click

@@ -173,7 +173,7 @@ Public Class DungeonTests
     Public Sub TownPortalLeadsToTownAndBack()
         Enter(1, 8, 8)
         CharVar.Quick1 = NewItem("Scroll of Town Portal")
-        Tap(210, 371)
+        TapBar(105, 10)
         Assert.Equal(Of Byte)(1, GameVars.TPortalLvl)
         Dim p As New Point(GameVars.TPortalX, GameVars.TPortalY)
         Assert.Equal(Of Short)(16, MapList(p.X, p.Y).HasObject)
@@ -293,9 +293,10 @@ Public Class DungeonTests
             Dim base As List(Of Image) = Kind("Mon1").MonHit, own As List(Of Image) = Kind("MonU").MonHit
             Assert.Equal(base.Count, own.Count)
             For k As Integer = 0 To base.Count - 1
-                Dim shown As Color = CType(own(k), Bitmap).GetPixel(48, 48)
-                Assert.NotEqual(CType(base(k), Bitmap).GetPixel(48, 48), shown)
-                Assert.Equal(CType(RedToBlack(CType(base(k).Clone, Bitmap)), Bitmap).GetPixel(48, 48), shown)
+                Dim m As Integer = own(k).Width \ 2
+                Dim shown As Color = CType(own(k), Bitmap).GetPixel(m, m)
+                Assert.NotEqual(CType(base(k), Bitmap).GetPixel(m, m), shown)
+                Assert.Equal(CType(RedToBlack(CType(base(k).Clone, Bitmap)), Bitmap).GetPixel(m, m), shown)
             Next
         Finally
             IO.File.WriteAllBytes(sheet, keep)
@@ -414,9 +415,9 @@ Public Class DungeonTests
         Dim c As Point = Cells(0, 0, 9, 3).First(Function(p) CharVar.InvCells(p.X, p.Y) = it)
         Dim dex As Short = CharVar.CurrDex, ac As Short = CharVar.AC
         ' The inventory button, the item's cell in the grid, then the item's slot.
-        Tap(590, 367)
-        Tap(2 * (160 + 15 + c.X * 14.5), 2 * (119 + c.Y * 14))
-        Tap(2 * (160 + sx), 2 * sy)
+        TapBar(295, 8)
+        TapAt(160 + 15 + c.X * 14.5, 119 + c.Y * 14)
+        TapAt(160 + sx, sy)
         Dim a As ItemAffects = FindItAffects(it)
         Assert.Equal(CharVar.BaseStr + a.IncStr, CInt(CharVar.CurrStr))
         Assert.Equal(CharVar.BaseMag + a.IncMag, CInt(CharVar.CurrMag))

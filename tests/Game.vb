@@ -42,6 +42,11 @@ Public Module Game
         Tap(x * Form.ResType, y * Form.ResType)
     End Sub
 
+    ''' <summary>Taps the bottom bar at base units (x, y) from its top edge, as LowerClick reads them.</summary>
+    Public Sub TapBar(ByVal x As Integer, ByVal y As Integer)
+        Tap(x * Form.ResType, Map.MainTop.Height - 1 + y * Form.ResType)
+    End Sub
+
     ''' <summary>Presses a key on the form, as EoB_KeyDown receives it.</summary>
     Public Sub Press(ByVal Key As Keys)
         GetType(Control).GetMethod("OnKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Form, {New KeyEventArgs(Key)})
@@ -89,8 +94,8 @@ Public Module Game
     Public Sub TapCell(ByVal x As Integer, ByVal y As Integer)
         If CellPixels Is Nothing Then
             CellPixels = New Dictionary(Of Integer, Point)
-            For py As Integer = 2 To 350 Step 4
-                For px As Integer = 2 To 638 Step 4
+            For py As Integer = 2 To Map.MainTop.Height - 2 Step 4
+                For px As Integer = 2 To Form.ClientSize.Width - 2 Step 4
                     Dim c As CellLoc = ClickCell(px, py)
                     Dim key As Integer = (c.x + 100) * 1000 + c.y + 100
                     If Not CellPixels.ContainsKey(key) Then CellPixels(key) = New Point(px, py)

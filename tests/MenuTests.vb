@@ -146,7 +146,7 @@ Public Class MenuTests
         NewGame(0, "MenuDead")
         ExitLevel(1)
         DiabChar.CharVar.CurrHP = 1
-        Dim Alive As Color = FramePixel(320, 40)
+        Dim Alive As Color = FramePixel(160, 20)
         For i As Integer = 1 To 2000
             If Form.Status = 4 Then Exit For
             MonHitChar(0)
@@ -155,7 +155,7 @@ Public Class MenuTests
         Assert.Equal(Of Byte)(4, Form.Status)
         Assert.False(MainTimer.Enabled)
         Assert.True(DiabChar.CharVar.CurrHP <= 0)
-        Assert.Equal(Color.FromArgb(Math.Min(255, Alive.R + 115), Alive.G, Alive.B), FramePixel(320, 40))
+        Assert.Equal(Color.FromArgb(Math.Min(255, Alive.R + 115), Alive.G, Alive.B), FramePixel(160, 20))
 
         TapAt(NewBand.X, NewBand.Y)
         TapAt(Beside.X, Beside.Y)
@@ -386,8 +386,8 @@ Public Class MenuTests
         Return n
     End Function
 
-    ''' <summary>A pixel of the frame the game draws before it is copied to the form.</summary>
+    ''' <summary>A pixel (base units) of the frame the game draws before it is copied to the form.</summary>
     Private Shared Function FramePixel(ByVal x As Integer, ByVal y As Integer) As Color
-        Return Frame().GetPixel(x, y)
+        Return Frame().GetPixel(x * Form.ResType, y * Form.ResType)
     End Function
 End Class

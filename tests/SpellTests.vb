@@ -4,17 +4,12 @@ Imports PDiablo.PDiablo
 Public Class SpellTests
     Private Shared Centres As Dictionary(Of Point, Point)
 
-    ''' <summary>Taps the bottom bar at base units (x, y) from its top edge, as LowerClick reads them.</summary>
-    Private Shared Sub TapBar(ByVal x As Integer, ByVal y As Integer)
-        Tap(x * Form.ResType, Map.MainTop.Height - 1 + y * Form.ResType)
-    End Sub
-
     ''' <summary>Taps the middle of map cell (x, y), where a missile's centre crosses it.</summary>
     Private Shared Sub TapCentre(ByVal x As Integer, ByVal y As Integer)
         If Centres Is Nothing Then
             Dim sums As New Dictionary(Of Point, Integer())
-            For py As Integer = 2 To 350 Step 4
-                For px As Integer = 2 To 638 Step 4
+            For py As Integer = 2 To Map.MainTop.Height - 2 Step 4
+                For px As Integer = 2 To Form.ClientSize.Width - 2 Step 4
                     Dim c As CellLoc = ClickCell(px, py)
                     Dim k As New Point(c.x, c.y)
                     If Not sums.ContainsKey(k) Then sums(k) = {0, 0, 0}

@@ -9,6 +9,14 @@ Public Class StartTests
         Assert.Equal(Of Byte)(12, Form.Status)
     End Sub
 
+    ' The frame is made for the window it is shown in, and the form's screen graphics reach all of it.
+    <Fact>
+    Public Sub FrameFillsTheWindow()
+        StartForm()
+        Assert.Equal(Form.ClientSize, Frame().Size)
+        Assert.True(Form.DGr.VisibleClipBounds.Contains(New RectangleF(PointF.Empty, Form.ClientSize)))
+    End Sub
+
     <Theory>
     <InlineData(0, "w")>
     <InlineData(1, "r")>
@@ -25,7 +33,7 @@ Public Class StartTests
         Dim Key As Color = Color.FromArgb(202, 206, 234)
         Dim Body As Color = (From x In Enumerable.Range(0, 96) From y In Enumerable.Range(0, 96) Select Strip.GetPixel(x, y)).First(Function(c) c.ToArgb <> Key.ToArgb)
         Dim Screen As Bitmap = Frame()
-        Assert.Contains(Body.ToArgb, From x In Enumerable.Range(0, 640) From y In Enumerable.Range(0, 352) Select Screen.GetPixel(x, y).ToArgb)
+        Assert.Contains(Body.ToArgb, From x In Enumerable.Range(0, Screen.Width) From y In Enumerable.Range(0, Map.MainTop.Height) Select Screen.GetPixel(x, y).ToArgb)
     End Sub
 
     <Fact>
