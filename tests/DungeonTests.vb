@@ -75,14 +75,6 @@ Public Class DungeonTests
         Return m.Length - 1
     End Function
 
-    Private Shared Function NewItem(ByVal Type As String) As Short
-        Dim n As Short = CShort(ItemList.Length)
-        ReDim Preserve ItemList(n)
-        ItemList(n).ItType = Type
-        LoadItemDefaults(n)
-        Return n
-    End Function
-
     Private Shared Iterator Function Cells(ByVal x0 As Integer, ByVal y0 As Integer, ByVal x1 As Integer, Optional ByVal y1 As Integer = -1) As IEnumerable(Of Point)
         For y As Integer = y0 To If(y1 < 0, x1, y1)
             For x As Integer = x0 To x1
@@ -412,11 +404,11 @@ Public Class DungeonTests
         ItemList(it).MagNo = DefaultMagicItem(it)
         GetItUnique(it, 1, Unique)
         AddToInv(it)
-        Dim c As Point = Cells(0, 0, 9, 3).First(Function(p) CharVar.InvCells(p.X, p.Y) = it)
+        Dim c As Point = CellOf(it)
         Dim dex As Short = CharVar.CurrDex, ac As Short = CharVar.AC
         ' The inventory button, the item's cell in the grid, then the item's slot.
         TapBar(295, 8)
-        TapAt(160 + 15 + c.X * 14.5, 119 + c.Y * 14)
+        TapGrid(c.X, c.Y)
         TapAt(160 + sx, sy)
         Dim a As ItemAffects = FindItAffects(it)
         Assert.Equal(CharVar.BaseStr + a.IncStr, CInt(CharVar.CurrStr))

@@ -106,6 +106,30 @@ Public Module Game
         Tap(p.X, p.Y)
     End Sub
 
+    ''' <summary>A new item of the type at the end of ItemList, with its type's defaults; returns its index.</summary>
+    Public Function NewItem(ByVal Type As String) As Short
+        Dim n As Short = CShort(Items.ItemList.Length)
+        ReDim Preserve Items.ItemList(n)
+        Items.ItemList(n).ItType = Type
+        Items.LoadItemDefaults(n)
+        Return n
+    End Function
+
+    ''' <summary>The inventory grid cell (column, row) that holds the item, or (-1, -1).</summary>
+    Public Function CellOf(ByVal ItemNo As Short) As Point
+        For r As Integer = 0 To 3
+            For c As Integer = 0 To 9
+                If DiabChar.CharVar.InvCells(c, r) = ItemNo Then Return New Point(c, r)
+            Next
+        Next
+        Return New Point(-1, -1)
+    End Function
+
+    ''' <summary>Taps the open inventory's grid cell (c, r) just inside the left edge where DrawInv draws it (the panel starts at 160).</summary>
+    Public Sub TapGrid(ByVal c As Integer, ByVal r As Integer)
+        TapAt(160 + 8 + CInt(Math.Floor(14.5 * c)) + 1, 112 + 14 * r + 7)
+    End Sub
+
     ''' <summary>Ticks until the condition holds (at most n ticks); returns whether it did.</summary>
     Public Function TickUntil(ByVal Done As Func(Of Boolean), Optional ByVal n As Integer = 3000) As Boolean
         For i As Integer = 1 To n

@@ -263,10 +263,7 @@ Public Class MenuTests
     Public Sub LoadedHeroKeepsTheFramesOfTheWeaponInHand()
         ClearSaves()
         NewGame(0, "MenuBow")
-        Dim Bow As Integer = Items.ItemList.Length
-        ReDim Preserve Items.ItemList(Bow)
-        Items.ItemList(Bow).ItType = "Short Bow"
-        Items.LoadItemDefaults(Bow)
+        Dim Bow As Integer = NewItem("Short Bow")
         DiabChar.CharVar.ItHand1 = Bow : DiabChar.CharVar.ItHand2 = 0
         DiabChar.CharVar.CharWeapPrefix = GetPrefix("W")
         Dim Stand As Byte = DiabChar.CharVar.CStandFrames
@@ -356,12 +353,12 @@ Public Class MenuTests
 
     ''' <summary>The MENU button of the bottom bar.</summary>
     Private Shared Sub OpenMenu()
-        Tap(20 * Form.ResType, Map.MainTop.Height - 1 + 55 * Form.ResType)
+        TapBar(20, 55)
     End Sub
 
     ''' <summary>The INV button of the bottom bar.</summary>
     Private Shared Sub TapInv()
-        Tap(295 * Form.ResType, Map.MainTop.Height - 1 + 9 * Form.ResType)
+        TapBar(295, 9)
     End Sub
 
     Private Shared Sub SaveInGame()

@@ -11,11 +11,6 @@ Public Class PanelTests
     Private Const CharBtnX As Integer = 20, InvBtnX As Integer = 297, TopBtnY As Integer = 180, LowBtnY As Integer = 196
     Private Const Panel As Integer = 160
 
-    ''' <summary>Taps the inventory's grid cell (c, r) just inside the left edge where DrawInv draws it.</summary>
-    Private Sub TapGrid(ByVal c As Integer, ByVal r As Integer)
-        TapAt(Panel + 8 + CInt(Math.Floor(14.5 * c)) + 1, 112 + 14 * r + 7)
-    End Sub
-
     ''' <summary>Taps an equipment slot or button of the inventory panel.</summary>
     Private Sub TapSlot(ByVal Slot As String)
         Dim p As Point = New Dictionary(Of String, Point) From {
@@ -39,21 +34,9 @@ Public Class PanelTests
 
     ''' <summary>A new item of the type in the inventory, placed by the game's own AddToInv.</summary>
     Private Function GiveItem(ByVal ItType As String) As Short
-        Dim n As Short = Items.ItemList.Length
-        ReDim Preserve Items.ItemList(n)
-        Items.ItemList(n).ItType = ItType
-        Items.LoadItemDefaults(n)
+        Dim n As Short = NewItem(ItType)
         Assert.True(AddToInv(n))
         Return n
-    End Function
-
-    Private Function CellOf(ByVal ItemNo As Short) As Point
-        For r As Integer = 0 To 3
-            For c As Integer = 0 To 9
-                If DiabChar.CharVar.InvCells(c, r) = ItemNo Then Return New Point(c, r)
-            Next
-        Next
-        Return New Point(-1, -1)
     End Function
 
     Private Function OnGround(ByVal ItemNo As Short) As Boolean

@@ -62,26 +62,17 @@ Public Class SpellTests
 
     ''' <summary>Puts a book item into the inventory, as a pick-up does, and returns its ItemList index.</summary>
     Private Shared Function GiveBook(ByVal Spell As String) As Short
-        Dim n As Short = CShort(Items.ItemList.Length)
-        ReDim Preserve Items.ItemList(n)
-        Items.ItemList(n).ItType = "Book of " & Spell
-        Items.LoadItemDefaults(n)
+        Dim n As Short = NewItem("Book of " & Spell)
         GameMenus.AddToInv(n)
         Return n
     End Function
 
     ''' <summary>With the inventory open: takes the item from its cell and taps the Use box.</summary>
     Private Shared Sub UseFromInventory(ByVal ItemNo As Short)
-        For y = 0 To 3
-            For x = 0 To 9
-                If DiabChar.CharVar.InvCells(x, y) = ItemNo Then
-                    TapAt(160 + 15 + CInt(14.5 * x), 119 + 14 * y)
-                    TapAt(160 + 138, 18)
-                    Exit Sub
-                End If
-            Next
-        Next
-        Throw New InvalidOperationException("item not in the inventory")
+        Dim p As Point = CellOf(ItemNo)
+        Assert.NotEqual(New Point(-1, -1), p)
+        TapGrid(p.X, p.Y)
+        TapAt(160 + 138, 18)
     End Sub
 
     ''' <summary>Chooses a spell in the book: the book button opens it, then a page tab, a row, and the button closes it.</summary>

@@ -49,10 +49,7 @@ Public Class TownTests
 
     ''' <summary>A new item of that type, put in the inventory as a pickup would.</summary>
     Private Function Give(ByVal ItType As String, Optional ByVal Count As Integer = 0) As Short
-        Dim n As Short = ItemList.Length
-        ReDim Preserve ItemList(n)
-        ItemList(n).ItType = ItType
-        Items.LoadItemDefaults(n)
+        Dim n As Short = NewItem(ItType)
         ItemList(n).Count = Count
         GameMenus.AddToInv(n)
         Return n
@@ -99,10 +96,7 @@ Public Class TownTests
     Public Sub HeroWalksToAnItemAndPicksItUp()
         NewTownGame()
         Form.ContWalk = 0
-        Dim dagger As Short = ItemList.Length
-        ReDim Preserve ItemList(dagger)
-        ItemList(dagger).ItType = "Dagger"
-        Items.LoadItemDefaults(dagger)
+        Dim dagger As Short = NewItem("Dagger")
         Map.MapList(12, 28).Treasure = dagger
 
         TapCell(11, 28)
