@@ -114,7 +114,7 @@ Public Class DiabChar
                     DestOffX = 0
                 ElseIf WalkCell(tmpx - 1, tmpy - 1) Then
                     DestOffY = -1
-                ElseIf WalkCell(tmpx + 1, tmpy - 1) Then
+                ElseIf WalkCell(tmpx + 1, tmpy + 1) Then
                     DestOffX = 1
                 Else
                     DestOffX = 0
@@ -523,10 +523,11 @@ Public Class DiabChar
         Dim tmpsqr As Byte
         tmpsqr = Diablo.Mp.GetMapSquare(CSByte(X), CSByte(Y)).CellBg
         ' VB's And binds tighter than Or, so a cell is blocked when its CellBg is outside {1, 3,
-        ' 6, 8, 9, 12, 13} or it holds a monster. The set includes 8 and 9, the values
-        ' ChangeCharCell treats as level exits, so the hero can step onto them.
+        ' 6, 8, 9, 12, 13, 22} or it holds a monster, and 22 also depends on Facing. The set
+        ' includes 8 and 9, the values ChangeCharCell treats as level exits, so the hero can step
+        ' onto them.
         If tmpsqr <> 1 And tmpsqr <> 3 And tmpsqr <> 6 And tmpsqr <> 8 _
-            And tmpsqr <> 9 And tmpsqr <> 12 And tmpsqr <> 13 _
+            And tmpsqr <> 9 And tmpsqr <> 12 And tmpsqr <> 13 And tmpsqr <> 22 _
             Or Diablo.Mp.GetMapSquare(CSByte(X), CSByte(Y)).HasMonster Then
             Return False
         ElseIf tmpsqr = 22 And Not (Diablo.Mn.GameVars.Facing = 6 Or Diablo.Mn.GameVars.Facing = 5 Or Diablo.Mn.GameVars.Facing = 4) Then
@@ -1013,6 +1014,7 @@ Public Class DiabChar
         Dim tmpx, tmpy As Short
         Dim x As Byte
         Dim LoadTextChar As New System.IO.StreamReader(Diablo.MainLoc & "Char.dia")
+        Try
         Dim tmprln As String
         tmprln = LoadTextChar.ReadLine()
         ' Each field is cut out between commas. InStr gives the 1-based comma position, which is
@@ -1144,7 +1146,9 @@ Public Class DiabChar
             CharVar.InvCells(8, x) = CShort(tmprln.Substring(tmpx, CShort(tmpy - tmpx) - 1))
             tmpx = tmpy : tmpy = Len(tmprln) : CharVar.InvCells(9, x) = CShort(tmprln.Substring(tmpx, CShort(tmpy - tmpx)))
         Next
-        LoadTextChar.Close()
+        Finally
+            LoadTextChar.Close()
+        End Try
     End Sub
     Public Sub SaveChar()
         Dim tmprln As String
