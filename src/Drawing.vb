@@ -32,6 +32,7 @@ Public Class Drawing
         Dim destRegion As New System.Drawing.Rectangle(x, y, Region.Width, Region.Height)
         myImgAttr.SetColorKey(Color.FromArgb(202, 206, 234), Color.FromArgb(202, 206, 234))
         g.DrawImage(myBitmap, destRegion, Region.X, Region.Y, Region.Width, Region.Height, GraphicsUnit.Pixel, myImgAttr)
+        myImgAttr.Dispose()
     End Sub
 
     Sub DiabDrawImage(ByVal DiabImg As Image, ByVal x As Short, ByVal y As Short)
@@ -86,7 +87,9 @@ Public Class Drawing
             Y = Y * 2
         End If
         ' The font size is not doubled with the position.
-        DrGr.DrawString(WriteText, New Font("Arial", FSize, FontStyle.Regular), New SolidBrush(FontColor), X, Y)
+        Using TextFont As New Font("Arial", FSize, FontStyle.Regular), TextBrush As New SolidBrush(FontColor)
+            DrGr.DrawString(WriteText, TextFont, TextBrush, X, Y)
+        End Using
     End Sub
 
     ''' <summary>
@@ -145,7 +148,10 @@ Public Class Drawing
         Dim size As Integer = bmp.Width * bmp.Height * 3 ' Represent a PixelMap in memory
         ReDim RGBValues(size)
 
-        Marshal.Copy(Scan0, RGBValues, 0, size)
+        Dim Row As Integer
+        For Row = 0 To bmp.Height - 1
+            Marshal.Copy(IntPtr.Add(Scan0, Row * bmd.Stride), RGBValues, Row * bmp.Width * 3, bmp.Width * 3)
+        Next Row
 
         Dim X As Integer
         Dim R1 As Integer, G1 As Integer, B1 As Integer
@@ -164,7 +170,7 @@ Public Class Drawing
 cont:
             Next X
         Else
-            For X = RGBValue To RGBValues.Length - 3 Step 3
+            For X = RGBValue To RGBValues.Length - 2 Step 3
                 B1 = RGBValues(X - RGBValue)
                 G1 = RGBValues(X - RGBValue + 1)
                 R1 = RGBValues(X - RGBValue + 2)
@@ -198,7 +204,9 @@ cont1:
             Next X
         End If
 
-        Marshal.Copy(RGBValues, 0, Scan0, size)
+        For Row = 0 To bmp.Height - 1
+            Marshal.Copy(RGBValues, Row * bmp.Width * 3, IntPtr.Add(Scan0, Row * bmd.Stride), bmp.Width * 3)
+        Next Row
 
         bmp.UnlockBits(bmd)
         UpdateMonsterColour = bmp
