@@ -237,7 +237,7 @@ Public Class GameMenus
                 Diablo.Cr.CalcStats() : Diablo.Cr.CalcAC() : Diablo.Cr.CalcDam()
                 DrawMenus() : Diablo.Mn.DrawMainBottom(True) : WriteItemInfo(SelectedItem) : Diablo.Dr.DrawToScreen()
             End If
-        Else
+        ElseIf Not CharScrOpen Then
             ' The four tabs along the bottom choose the spell book page.
             If X >= 4 And X < 41 And Y >= 161 And Y < 174 Then
                 SpellBookPage = 1 : ReDr = True
@@ -264,7 +264,7 @@ Public Class GameMenus
                     Diablo.Ma.ActiveSpell = 6 + 7 * (SpellBookPage - 1)
                 End If
                 ReDr = True
-                If Diablo.Ma.Spells(Diablo.Ma.ActiveSpell).SpellLvl = 0 Then
+                If Diablo.Ma.ActiveSpell < 0 OrElse Diablo.Ma.Spells(Diablo.Ma.ActiveSpell).SpellLvl = 0 Then
                     Diablo.Ma.ActiveSpell = -1
                 Else : Diablo.Ma.CharMagPrefix = Diablo.Ma.Spells(Diablo.Ma.ActiveSpell).PicName : Diablo.Ma.MagRangedPic = Diablo.Ma.Spells(Diablo.Ma.ActiveSpell).RangedPic
                 End If
@@ -427,10 +427,12 @@ Public Class GameMenus
 
         ' The Drop and Use frames are drawn on DrGr in screen pixels, hence the ResType factors.
         ' Their labels use the base layout.
-        Diablo.Dr.DrGr.DrawRectangle(New Pen(Color.LightYellow), CharScr.Width + 8 * Diablo.ResType, 10 * Diablo.ResType, 29 * Diablo.ResType, 16 * Diablo.ResType)
-        Diablo.Dr.WriteGametext("Drop", CharScr.Width / Diablo.ResType + 12, 13, GameFont.RoyalNew7, Color.White)
-        Diablo.Dr.DrGr.DrawRectangle(New Pen(Color.LightYellow), CharScr.Width + 124 * Diablo.ResType, 10 * Diablo.ResType, 29 * Diablo.ResType, 16 * Diablo.ResType)
-        Diablo.Dr.WriteGametext("Use", CharScr.Width / Diablo.ResType + 130, 13, GameFont.RoyalNew7, Color.White)
+        Using FramePen As New Pen(Color.LightYellow)
+            Diablo.Dr.DrGr.DrawRectangle(FramePen, CharScr.Width + 8 * Diablo.ResType, 10 * Diablo.ResType, 29 * Diablo.ResType, 16 * Diablo.ResType)
+            Diablo.Dr.WriteGametext("Drop", CharScr.Width / Diablo.ResType + 12, 13, GameFont.RoyalNew7, Color.White)
+            Diablo.Dr.DrGr.DrawRectangle(FramePen, CharScr.Width + 124 * Diablo.ResType, 10 * Diablo.ResType, 29 * Diablo.ResType, 16 * Diablo.ResType)
+            Diablo.Dr.WriteGametext("Use", CharScr.Width / Diablo.ResType + 130, 13, GameFont.RoyalNew7, Color.White)
+        End Using
     End Sub
 
     ''' <summary>
@@ -501,7 +503,8 @@ Public Class GameMenus
             For X = 0 To 9
                 XOK = True : YOK = True
                 ' XOK tests the cells going down from (X, Y) for the item's height, and YOK tests
-                ' the cells going right for its width. Any nonzero cell counts as taken, whether
+                ' each column going right for its width over the item's full height. Any nonzero
+                ' cell counts as taken, whether
                 ' positive or negative. Running past row 3 or column 9 rejects the spot.
                 For CheckXAdj = 0 To HeiAdd - 1
                     If Y + CheckXAdj > 3 Then
@@ -513,7 +516,7 @@ Public Class GameMenus
                 For CheckXAdj = 0 To WidAdd - 1
                     If X + CheckXAdj > 9 Then
                         YOK = False : Exit For
-                    ElseIf Diablo.Cr.CharVar.InvCells(X + CheckXAdj, Y) Then
+                    ElseIf XOK AndAlso ColumnTaken(X + CheckXAdj, Y, HeiAdd) Then
                         YOK = False : Exit For
                     End If
                 Next CheckXAdj
@@ -534,6 +537,14 @@ Public Class GameMenus
         Dim tempr As Random = New Random
         ' Random.Next excludes its upper bound, so this picks sound 1, 2 or 3.
         Diablo.Mn.SoundPlay(Diablo.Cr.CharVar.SoundPrefix & "\CantCarry" & tempr.Next(1, 4) & ".wav")
+        Return False
+    End Function
+
+    Private Function ColumnTaken(ByVal ColX As Short, ByVal TopY As Short, ByVal Hei As Short) As Boolean
+        Dim k As Integer
+        For k = 0 To Hei - 1
+            If Diablo.Cr.CharVar.InvCells(ColX, TopY + k) <> 0 Then Return True
+        Next
         Return False
     End Function
 
@@ -575,10 +586,10 @@ Public Class GameMenus
         Else
             For j = 0 To 3
                 For i = 0 To 9
-                    ' Each inventory cell is 14 pixels plus a 1 pixel gap, so columns are 15
-                    ' apart: column 2 covers X 38 to 52. Rows are 14 pixels apart, starting at Y
+                    ' Each inventory cell is 14 pixels plus a half pixel gap, so columns are 14.5
+                    ' apart: column 2 covers X 37 to 51. Rows are 14 pixels apart, starting at Y
                     ' 112.
-                    If X >= 8 + i * 14 + 1 * i And X < 8 + (i + 1) * 14 + 1 * (i + 1) And Y >= 111 + j * 14 + 1 And Y < 111 + (j + 1) * 14 + 1 Then
+                    If X >= 8 + i * 14 + i / 2 And X < 8 + (i + 1) * 14 + (i + 1) / 2 And Y >= 111 + j * 14 + 1 And Y < 111 + (j + 1) * 14 + 1 Then
                         InvItClick(Diablo.Cr.CharVar.InvCells(i, j), i, j)
                     End If
                 Next
@@ -709,7 +720,8 @@ Public Class GameMenus
                     RemoveFromInv(ItemNo) : MoveOK = AddToInvCell(MoveItem, InvX, InvY)
                 End If
                 If Not MoveOK Then
-                    MoveOK = AddToInvCell(ItemNo, InvX, InvY) : SelectedItem = MoveItem
+                    If Diablo.It.ItemList(ItemNo).ItType <> "Gold" Then MoveOK = AddToInvCell(ItemNo, InvX, InvY)
+                    SelectedItem = MoveItem
                 Else : ReDraw = True : PlayInvSound(MoveItem)
                 End If
             End If
@@ -841,7 +853,7 @@ Public Class GameMenus
                 tempby = CInt(Reqs.Substring(tempsh, Reqs.IndexOf("DEX") - tempsh - 1))
             Else : tempby = CInt(Reqs.Substring(tempsh - 1, Reqs.IndexOf("DEX") - tempsh))
             End If
-            If tempby <= Diablo.Cr.CharVar.CurrDex Then Allowed = True Else Allowed = False
+            If tempby <= Diablo.Cr.CharVar.CurrDex Then Allowed = Allowed Or Reqs.IndexOf("STR") <= 0 Else Allowed = False
         End If
         If Reqs.IndexOf("MAG") > 0 Then
             tempsh = Reqs.IndexOf("MAG") - 3  'Get start of starting space
@@ -851,7 +863,7 @@ Public Class GameMenus
                 tempby = CInt(Reqs.Substring(tempsh, Reqs.IndexOf("MAG") - tempsh - 1))
             Else : tempby = CInt(Reqs.Substring(tempsh - 1, Reqs.IndexOf("MAG") - tempsh))
             End If
-            If tempby <= Diablo.Cr.CharVar.CurrMag Then Allowed = True Else Allowed = False
+            If tempby <= Diablo.Cr.CharVar.CurrMag Then Allowed = Allowed Or (Reqs.IndexOf("STR") <= 0 And Reqs.IndexOf("DEX") <= 0) Else Allowed = False
         End If
         Return Allowed
     End Function
