@@ -13,7 +13,7 @@ Public Class Magic
         Dim SpellPic As Byte
         Dim SpellType As String
         Dim SpellLvl As Byte
-        Dim Duration As Short
+        Dim Duration As Integer
         Dim Range As Byte
         Dim Speed As Short
         Dim Blockable As Boolean
@@ -83,7 +83,7 @@ Public Class Magic
             Case "Firebolt"
                 Spells(1).SpellType = "Fire"
                 Spells(1).SpellLvl += 1
-                Spells(1).Duration = (Spells(2).SpellLvl / 2 + 6) / 20
+                Spells(1).Duration = (Spells(1).SpellLvl / 2 + 6) / 20
                 Spells(1).Range = 99
                 ' Speed is read from Fireball's level at the moment this book is read; later
                 ' Fireball levels do not update it.
@@ -103,7 +103,7 @@ Public Class Magic
             Case "Holy Bolt"
                 Spells(3).SpellType = "Fire"
                 Spells(3).SpellLvl += 1
-                Spells(3).Duration = (Spells(2).SpellLvl / 2 + 6) / 20
+                Spells(3).Duration = (Spells(3).SpellLvl / 2 + 6) / 20
                 Spells(3).Range = 99
                 Spells(3).Speed = 16 + 2 * Spells(17).SpellLvl
                 Spells(3).Blockable = True
@@ -132,8 +132,7 @@ Public Class Magic
             Case "Fire Wall"
                 Spells(8).SpellType = "Fire"
                 Spells(8).SpellLvl += 1
-                ' Duration is a Short. Level 1 gives 16000, and level 3 gives 32000, the last
-                ' level that fits below 32767.
+                ' Duration is an Integer. Level 1 gives 16000 and level 4 gives 40000.
                 Spells(8).Duration = (8 + (8 * Spells(8).SpellLvl)) * 1000
                 Spells(8).Range = 99
                 Spells(8).Speed = 16 + 2 * Spells(17).SpellLvl
@@ -237,7 +236,7 @@ Public Class Magic
         ' ManaSLvlDec is a Double, so the result is rounded back into the Byte and must stay
         ' within 0 to 255. Firebolt at level 3 costs 6 - 0.5 * 2 = 5. At level 0 the factor is -1,
         ' which adds the decrement instead.
-        CurrMana -= Diablo.Ma.Spells(Diablo.Ma.ActiveSpell).ManaSLvlDec * (Diablo.Ma.Spells(Diablo.Ma.ActiveSpell).SpellLvl - 1)
+        CurrMana = Math.Max(0.0, CurrMana - Diablo.Ma.Spells(Diablo.Ma.ActiveSpell).ManaSLvlDec * (Diablo.Ma.Spells(Diablo.Ma.ActiveSpell).SpellLvl - 1))
         If Diablo.Cr.CharVar.CharPrefix = "r" Then
             ' The class discount comes before the minimum, and assigning to a Byte rounds half to
             ' even. A rogue's 5 becomes 3.75 and is stored as 4. A sorcerer's 5 becomes 2.5, is
@@ -291,7 +290,7 @@ Public Class Magic
                 Diablo.Mn.SoundPlay("obj\doorclos.wav")
                 Diablo.Mp.CloseDoor((x), (y))
                 Diablo.Mn.DrawMain(1)
-            ElseIf Diablo.Mp.GetMapSquare(x, y).CellBg = 11 Then   'Sarc
+            ElseIf Diablo.Mp.GetMapSquare(x, y).CellBg = 11 And Diablo.Mp.GetMapSquare(x, y).HasObject <> 13 Then   'Sarc
                 Diablo.Mn.SoundPlay("obj\sarc.wav")
                 Diablo.Mp.MapList(x, y).HasObject = 13
                 ' Loot from a Sarc is generated at 2 * LevelNo; the other containers here use
@@ -334,7 +333,7 @@ Public Class Magic
         ' This repeats the cost formula of CastSpell; both must change together or the shown mana
         ' will differ from what a cast charges.
         Dim t As Byte = Diablo.Ma.Spells(Diablo.Ma.ActiveSpell).ManaCost
-        t -= Diablo.Ma.Spells(Diablo.Ma.ActiveSpell).ManaSLvlDec * (Diablo.Ma.Spells(Diablo.Ma.ActiveSpell).SpellLvl - 1)
+        t = Math.Max(0.0, t - Diablo.Ma.Spells(Diablo.Ma.ActiveSpell).ManaSLvlDec * (Diablo.Ma.Spells(Diablo.Ma.ActiveSpell).SpellLvl - 1))
         If Diablo.Cr.CharVar.CharPrefix = "r" Then
             t *= 0.75
         ElseIf Diablo.Cr.CharVar.CharPrefix = "s" Then

@@ -11,7 +11,7 @@ Public Class Ranged
         Dim MoveSpeed As Short        'Speed Ranged Weapon Travels
         Dim MissPic As Byte           'The Picture Number
         Dim MissDead As Boolean       'If the Missile is Not in Use
-        Dim MissTimer As Short        'When Hit, How Long is Missile Present
+        Dim MissTimer As Integer        'When Hit, How Long is Missile Present
         Dim RBounds As Map.RedrawBounds 'Bounds of Missile Drawing
     End Structure
 
