@@ -347,6 +347,7 @@ Public Class Main
             Diablo.Mp.CloseDoor(GameVars.ScrLhsX + Cell.x, GameVars.ScrTopY + Cell.y)
             DrawMain(1)
         ElseIf Diablo.Mp.GetMapSquare(GameVars.ScrLhsX + Cell.x, GameVars.ScrTopY + Cell.y).CellBg = 11 And _
+            Diablo.Mp.GetMapSquare(GameVars.ScrLhsX + Cell.x, GameVars.ScrTopY + Cell.y).HasObject <> 13 And _
             IsAdjacent(GameVars.ScrLhsX + GameVars.CharX, GameVars.ScrTopY + GameVars.CharY, GameVars.ScrLhsX + Cell.x, GameVars.ScrTopY + Cell.y) = True Then 'Sarcgophogas
             SoundPlay("obj\sarc.wav")
             Diablo.Mp.MapList(GameVars.ScrLhsX + Cell.x, GameVars.ScrTopY + Cell.y).HasObject = 13
@@ -650,7 +651,9 @@ Public Class Main
 
             ' The gold frame marks SpellOnly mode.
             If Diablo.SpellOnly = True Then
-                Diablo.Dr.DrGr.DrawRectangle(New Pen(Color.Gold), 283, CInt(32 + (Diablo.Mp.MainTop.Height / Diablo.ResType)), Diablo.ResType * 29, Diablo.ResType * 29)
+                Using GoldPen As New Pen(Color.Gold)
+                    Diablo.Dr.DrGr.DrawRectangle(GoldPen, 283, CInt(32 + (Diablo.Mp.MainTop.Height / Diablo.ResType)), Diablo.ResType * 29, Diablo.ResType * 29)
+                End Using
             End If
         End If
 
