@@ -290,8 +290,8 @@ Public Class Map
         Dim TmpStrPos As Short = 0
         Dim LastStrPos As Short = 0
         Dim OutImg As Image
-        ' A never-set PicNo falls back to picture 3 in the town and 33 elsewhere.
-        If TmpPicSquareCount Is Nothing Then
+        ' A never-set or empty PicNo falls back to picture 3 in the town and 33 elsewhere.
+        If String.IsNullOrEmpty(TmpPicSquareCount) Then
             If Diablo.Mn.GameVars.LevelNo = 0 Then
                 OutImg = PicSquares(3).Clone
             Else
@@ -386,7 +386,7 @@ Public Class Map
                         5 Or TmpBack = 6 Or TmpBack = 10) Then
                         TmpPic = "2,4"
                     ElseIf (TmpDown = 2 Or TmpDown = 5 Or TmpDown = 6 Or TmpDown = 10) And (TmpForward = 2 Or _
-                        TmpForward = 5 Or TmpForward = 6 Or TmpForward = 1) Then
+                        TmpForward = 5 Or TmpForward = 6 Or TmpForward = 10) Then
                         TmpPic = "4"
                     ElseIf (TmpUp = 2 Or TmpUp = 5 Or TmpUp = 6 Or TmpUp = 10) And (TmpBack = 2 Or _
                         TmpBack = 5 Or TmpBack = 6 Or TmpBack = 10) Then
@@ -846,7 +846,7 @@ Public Class Map
 
         For X = Diablo.Mn.GameVars.ScrLhsX - 5 To Diablo.Mn.GameVars.ScrLhsX + 5
             For Y = Diablo.Mn.GameVars.ScrTopY To Diablo.Mn.GameVars.ScrTopY + 10
-                If X > 0 And X < MapLen - 1 And Y > 0 And Y < MapLen - 1 Then
+                If X >= 0 And X <= MapLen And Y >= 0 And Y <= MapLen Then
                     MapList(X, Y).HasMonster = False
                 End If
             Next Y
@@ -900,44 +900,44 @@ Public Class Map
         End If
         Do
             'Check corners
-            If MapList(X - RadX, Y + RadX).Treasure = 0 And MapList(X - RadX, Y + RadX).HasObject = 0 And _
-                Diablo.Cr.WalkCell(X - RadX, Y + RadX) = True Then
+            If InMap(CInt(X) - RadX, CInt(Y) + RadX) AndAlso (MapList(X - RadX, Y + RadX).Treasure = 0 And MapList(X - RadX, Y + RadX).HasObject = 0 And _
+                Diablo.Cr.WalkCell(X - RadX, Y + RadX) = True) Then
                 MapList(X - RadX, Y + RadX).Treasure = Treasure
                 Exit Do
             End If
 
             'Check Sides
-            If MapList(X - RadX, Y).Treasure = 0 And Diablo.Cr.WalkCell(X - RadX, Y) = True Then
+            If InMap(CInt(X) - RadX, CInt(Y)) AndAlso (MapList(X - RadX, Y).Treasure = 0 And Diablo.Cr.WalkCell(X - RadX, Y) = True) Then
                 MapList(X - RadX, Y).Treasure = Treasure
                 Exit Do
             End If
-            If MapList(X - RadX, Y - RadX).Treasure = 0 And MapList(X - RadX, Y - RadX).HasObject = 0 And _
-                Diablo.Cr.WalkCell(X - RadX, Y - RadX) = True Then
+            If InMap(CInt(X) - RadX, CInt(Y) - RadX) AndAlso (MapList(X - RadX, Y - RadX).Treasure = 0 And MapList(X - RadX, Y - RadX).HasObject = 0 And _
+                Diablo.Cr.WalkCell(X - RadX, Y - RadX) = True) Then
                 MapList(X - RadX, Y - RadX).Treasure = Treasure
                 Exit Do
             End If
-            If MapList(X, Y - RadX).Treasure = 0 And MapList(X, Y - RadX).HasObject = 0 And _
-                Diablo.Cr.WalkCell(X, Y - RadX) = True Then
+            If InMap(CInt(X), CInt(Y) - RadX) AndAlso (MapList(X, Y - RadX).Treasure = 0 And MapList(X, Y - RadX).HasObject = 0 And _
+                Diablo.Cr.WalkCell(X, Y - RadX) = True) Then
                 MapList(X, Y - RadX).Treasure = Treasure
                 Exit Do
             End If
-            If MapList(X + RadX, Y - RadX).Treasure = 0 And MapList(X + RadX, Y - RadX).HasObject = 0 And _
-                Diablo.Cr.WalkCell(X + RadX, Y - RadX) = True Then
+            If InMap(CInt(X) + RadX, CInt(Y) - RadX) AndAlso (MapList(X + RadX, Y - RadX).Treasure = 0 And MapList(X + RadX, Y - RadX).HasObject = 0 And _
+                Diablo.Cr.WalkCell(X + RadX, Y - RadX) = True) Then
                 MapList(X + RadX, Y - RadX).Treasure = Treasure
                 Exit Do
             End If
-            If MapList(X + RadX, Y).Treasure = 0 And MapList(X + RadX, Y).HasObject = 0 And _
-                Diablo.Cr.WalkCell(X + RadX, Y) = True Then
+            If InMap(CInt(X) + RadX, CInt(Y)) AndAlso (MapList(X + RadX, Y).Treasure = 0 And MapList(X + RadX, Y).HasObject = 0 And _
+                Diablo.Cr.WalkCell(X + RadX, Y) = True) Then
                 MapList(X + RadX, Y).Treasure = Treasure
                 Exit Do
             End If
-            If MapList(X + RadX, Y + RadX).Treasure = 0 And MapList(X + RadX, Y + RadX).HasObject = 0 And _
-                Diablo.Cr.WalkCell(X + RadX, Y + RadX) = True Then
+            If InMap(CInt(X) + RadX, CInt(Y) + RadX) AndAlso (MapList(X + RadX, Y + RadX).Treasure = 0 And MapList(X + RadX, Y + RadX).HasObject = 0 And _
+                Diablo.Cr.WalkCell(X + RadX, Y + RadX) = True) Then
                 MapList(X + RadX, Y + RadX).Treasure = Treasure
                 Exit Do
             End If
-            If MapList(X, Y + RadX).Treasure = 0 And MapList(X, Y + RadX).HasObject = 0 And _
-                Diablo.Cr.WalkCell(X, Y + RadX) = True Then
+            If InMap(CInt(X), CInt(Y) + RadX) AndAlso (MapList(X, Y + RadX).Treasure = 0 And MapList(X, Y + RadX).HasObject = 0 And _
+                Diablo.Cr.WalkCell(X, Y + RadX) = True) Then
                 MapList(X, Y + RadX).Treasure = Treasure
                 Exit Do
             End If
@@ -947,6 +947,10 @@ Public Class Map
         'Play a sound for this item
         Diablo.It.PlayItGrSound(Treasure)
     End Sub
+
+    Private Function InMap(ByVal x As Integer, ByVal y As Integer) As Boolean
+        Return x >= 0 And x <= MapLen And y >= 0 And y <= MapLen
+    End Function
 
     ''' <summary>
     ''' Levels 1 to 12 each keep their own map number. Any other level, including the town (0),
@@ -1082,10 +1086,13 @@ Public Class Map
             If X = -1 Then Exit Sub
             If MapList(X, Y).HasObject = 13 Or MapList(X, Y).HasObject = 14 Then
                 MapList(X, Y).HasObject += 1
-                Dim TopGr As Graphics = Graphics.FromImage(MainTop)
-                DrawCellObjects(TopGr, CType(X - Diablo.Mn.GameVars.ScrLhsX, SByte), CType(Y - _
-                    Diablo.Mn.GameVars.ScrTopY, SByte))
-                TopGr.Dispose()
+                Dim SumXY As Integer = (X - Diablo.Mn.GameVars.ScrLhsX) + (Y - Diablo.Mn.GameVars.ScrTopY)
+                Dim DiffYX As Integer = (Y - Diablo.Mn.GameVars.ScrTopY) - (X - Diablo.Mn.GameVars.ScrLhsX)
+                If SumXY >= 0 And DiffYX >= 0 Then
+                    Dim TopGr As Graphics = Graphics.FromImage(MainTop)
+                    DrawCellObjects(TopGr, CType((SumXY + 1) \ 2, SByte), CType((DiffYX + 1) \ 2, SByte))
+                    TopGr.Dispose()
+                End If
             ElseIf MapList(X, Y).HasObject = 15 Then
                 MapList(X, Y).HasObject = 0
                 MapList(X, Y).CellBg = 13
