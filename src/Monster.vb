@@ -69,6 +69,7 @@ Public Class Monster
     ''' </summary>
     Private RunMon As Short = 0
     Private MonTimer As Short
+    Private Shared ReadOnly MonRand As New Random
     '****************************************************************
     Public Sub New()
 
@@ -425,7 +426,7 @@ Public Class Monster
                 HoldX = 0
             ElseIf Diablo.Cr.WalkCell(Monster.X - 1, Monster.Y - 1) Then
                 HoldY = -1
-            ElseIf Diablo.Cr.WalkCell(Monster.X + 1, Monster.Y - 1) Then
+            ElseIf Diablo.Cr.WalkCell(Monster.X + 1, Monster.Y + 1) Then
                 HoldX = 1
             Else
                 HoldX = 0 : HoldY = 0
@@ -541,7 +542,6 @@ Public Class Monster
 
         UpdateHasMonster() 'Needed to confirm if cell is walkable
         If Monster.MonAction = 2 Then 'Decides whether to move from its current cell NOW
-            Diablo.Mp.MapList(Monster.X, Monster.Y).HasMonster = False
             If Monster.Facing = 0 Then
                 ' A blocked target returns Holder, the copy taken on entry, so the position is
                 ' unchanged.
@@ -573,6 +573,7 @@ Public Class Monster
                 If Not Diablo.Mp.MonCheckValid(CShort(Monster.X), CShort(Monster.Y + 1)) Then Return Holder
                 Monster.Y = CShort(Monster.Y + 1)
             End If
+            Diablo.Mp.MapList(Holder.X, Holder.Y).HasMonster = False
             ' Marks the new cell as occupied.
             Diablo.Mp.MapList(Monster.X, Monster.Y).HasMonster = True
         End If
@@ -741,7 +742,7 @@ Here:
     ''' </summary>
     Public Sub MonHitChar(ByVal c As Byte)
 
-        Dim Rand As New Random
+        Dim Rand As Random = MonRand
         Dim HitChance As Short
 
         If MonList(c).MonType = 1 Then
