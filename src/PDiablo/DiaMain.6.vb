@@ -10,6 +10,7 @@ Partial Public Module DiaMain
     ''' </summary>
     Public Sub LoadGameVars()
         Dim InReader As New System.IO.StreamReader(Diablo.MainLoc + "GV.dia")
+        Try
         Dim GVStr As String
         ' Int16 positions limit a line to 32767 characters.
         Dim startpos, commapos As Int16
@@ -166,7 +167,13 @@ Partial Public Module DiaMain
             ' to 0.
             If InStr(startpos + 1, GVStr, ",") = 0 Then
                 commapos = Len(GVStr)
-                GameVars.ButcherQuest = GVStr.Substring(startpos, commapos - startpos)
+                If GVStr.Substring(startpos, commapos - startpos) = "True" Then
+                    GameVars.ButcherQuest = 1
+                ElseIf GVStr.Substring(startpos, commapos - startpos) = "False" Then
+                    GameVars.ButcherQuest = 0
+                Else
+                    GameVars.ButcherQuest = GVStr.Substring(startpos, commapos - startpos)
+                End If
                 GameVars.TPortalX = 0
                 GameVars.TPortalY = 0
                 GameVars.TPortalLvl = 0
@@ -193,7 +200,7 @@ Partial Public Module DiaMain
             ' Maps 31 to 34 are created as for Map7No, and QuestGen supplies the quests.
             If InStr(startpos + 1, GVStr, ",") = 0 Then
                 commapos = Len(GVStr)
-                GameVars.TPortalLvl = GVStr.Substring(startpos, commapos - startpos)
+                If startpos < commapos Then GameVars.TPortalLvl = GVStr.Substring(startpos, commapos - startpos)
                 Dim tlvl As Byte
                 tlvl = GameVars.LevelNo
                 GameVars.Map13No = 31
@@ -290,7 +297,9 @@ Partial Public Module DiaMain
             GameVars.DiabloQuest = GVStr.Substring(startpos, commapos - startpos)
 EndQuests:
         Loop
-        InReader.Close()
+        Finally
+            InReader.Close()
+        End Try
     End Sub
 
 End Module
