@@ -128,7 +128,9 @@ Public Module Drawing
       Y *= 2
     End If
     ' Only the position doubles at ResType 2; FSize is not scaled.
-    DrGr.DrawString(WriteText, New Font("Arial", FSize, FontStyle.Regular), New SolidBrush(FontColor), X, Y)
+    Using TextFont As New Font("Arial", FSize, FontStyle.Regular), TextBrush As New SolidBrush(FontColor)
+      DrGr.DrawString(WriteText, TextFont, TextBrush, X, Y)
+    End Using
   End Sub
   Private Function LockUnlockBits(ByVal bmp As Bitmap, ByVal RGBValue As Integer, ByVal Intensity As Integer) As Image
     Dim pf As System.Drawing.Imaging.PixelFormat = System.Drawing.Imaging.PixelFormat.Format24bppRgb
@@ -180,12 +182,17 @@ Public Module Drawing
     Dim size As Integer = bmp.Width * bmp.Height * 3 'The size of pixel data((size) base 1 )
     Dim pixels(size) As Byte 'Gets size'byte 'C3
 
-    System.Runtime.InteropServices.Marshal.Copy(Scan0, pixels, 0, size) 'Copies [size] bytes to the array 'C2
+    For row As Integer = 0 To bmp.Height - 1
+      System.Runtime.InteropServices.Marshal.Copy(New IntPtr(Scan0.ToInt64() + row * bmd.Stride), pixels, row * bmp.Width * 3, bmp.Width * 3) 'Copies one row of pixel bytes to the array
+    Next
 
     Dim red, green, blue As Integer 'orig rgb values
 
     If RGBValue = 4 Then
       For Z As Integer = 0 To pixels.Length - 3 Step 3
+        blue = pixels(Z)
+        green = pixels(Z + 1)
+        red = pixels(Z + 2)
         If red < 120 And green < 120 And blue < 120 Then Continue For 'wounded and dead
         If red > 240 And green > 240 And blue > 240 Then Continue For 'hilite
         pixels(Z) = 209 'Health bar edge top screen
@@ -242,7 +249,9 @@ Public Module Drawing
       Next
     End If
 
-    System.Runtime.InteropServices.Marshal.Copy(pixels, 0, Scan0, size) 'Copies [size] bytes to the array 'C2
+    For row As Integer = 0 To bmp.Height - 1
+      System.Runtime.InteropServices.Marshal.Copy(pixels, row * bmp.Width * 3, New IntPtr(Scan0.ToInt64() + row * bmd.Stride), bmp.Width * 3) 'Copies one row of pixel bytes back to the image
+    Next
 
     bmp.UnlockBits(bmd) 'Unlocks pixel data so it can be used again 
     Return bmp
@@ -991,7 +1000,11 @@ Public Module Drawing
   ''' </summary>
   Public Sub DrawTransparent(ByVal g As Graphics, ByVal Region As Rectangle, ByVal myBitmap As Bitmap, ByVal x As Short, ByVal y As Short)
     Dim gxorig As Graphics = Graphics.FromImage(myBitmap)
-    BitBlt(g.GetHdc, x, y, Region.Width, Region.Height, gxorig.GetHdc, Region.X, Region.Y, PATINVERT)
+    Dim hdcDest As IntPtr = g.GetHdc
+    Dim hdcSrc As IntPtr = gxorig.GetHdc
+    BitBlt(hdcDest, x, y, Region.Width, Region.Height, hdcSrc, Region.X, Region.Y, SRCCOPY)
+    gxorig.ReleaseHdc(hdcSrc)
+    g.ReleaseHdc(hdcDest)
     gxorig.Dispose()
   End Sub
 
