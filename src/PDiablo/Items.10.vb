@@ -18,6 +18,7 @@ Partial Public Module Items
         Dim NxtSpc As Short
 
         Dim r As New System.IO.StreamReader(Diablo.MainLoc & "\Data\Prefix.dia")
+        Try
         While r.EndOfStream = False
             Dim ln As String = r.ReadLine
             'If the line is a comment, skip it
@@ -96,7 +97,9 @@ Partial Public Module Items
             SpcCnt += 1
 Skip:
         End While
+        Finally
         r.Close()
+        End Try
     End Sub
     ''' <summary>
     ''' Same once-per-run caching and empty-file behaviour as LoadPrefix, and the same column order,
@@ -109,6 +112,7 @@ Skip:
         Dim SPointer As Short
         Dim NxtSpc As Short
         Dim r As New System.IO.StreamReader(Diablo.MainLoc & "\Data\Suffix.dia")
+        Try
         While r.EndOfStream = False
             Dim ln As String = r.ReadLine
             'If the line is a comment, skip it
@@ -177,7 +181,9 @@ Skip:
             SpcCnt += 1
 Skip:
         End While
+        Finally
         r.Close()
+        End Try
     End Sub
 
     ''' <summary>
@@ -242,6 +248,7 @@ Skip:
         Dim SPointer As Short
         Dim NxtSpc As Short
         Dim r As New System.IO.StreamReader(Diablo.MainLoc & "Item.dia")
+        Try
         While r.EndOfStream = False
             Dim ln As String = r.ReadLine
             'If the line is a comment, skip it
@@ -303,13 +310,16 @@ Skip:
             SpcCnt += 1
 Skip:
         End While
+        Finally
         r.Close()
+        End Try
 
         ' MgAff.dia is read with the same rules as Item.dia into its own array, reusing the
         ' counter and the reader variable.
         ReDim ItemAff(0)
         SpcCnt = 0
         r = New System.IO.StreamReader(Diablo.MainLoc & "MgAff.dia")
+        Try
         While r.EndOfStream = False
             Dim ln As String = r.ReadLine
             'If the line is a comment, skip it
@@ -403,7 +413,9 @@ Skip:
             SpcCnt += 1
 SkipAff:
         End While
+        Finally
         r.Close()
+        End Try
     End Sub
 
     Public Structure GroundItems
