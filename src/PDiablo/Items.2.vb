@@ -5,9 +5,9 @@ Partial Public Module Items
     Public Sub GetItMagic(ByVal ItemNo As Short, ByVal iLvl As Byte, ByVal AllowCursed As Boolean, Optional ByVal UniqueMon As Boolean = False)
         Dim i As Short, Ut As Short, mMult As SByte
         Dim tArry() As String
-        ' A new Random is seeded from the tick count, so two calls within the same tick roll the
-        ' same numbers.
-        Dim rand2 As New Random()
+        ' One Random is kept across calls, so drops made in quick succession roll different
+        ' numbers.
+        Static rand2 As New Random()
         ' Potions and item classes "O" and "C" are left unchanged.
         If ItemList(ItemNo).ItType = "Healing Potion" Or ItemList(ItemNo).ItType = "Mana Potion" Or ItemList(ItemNo).ItType = "Potion of Healing" Or ItemList(ItemNo).ItType = "Potion of Mana" Or ItemList(ItemNo).ItType = "Potion of Full Healing" Or ItemList(ItemNo).ItType = "Potion of Full Mana" Or FindItType(ItemNo).ItemClass = "O" Or FindItType(ItemNo).ItemClass = "C" Then Exit Sub
         ' Next(1, 1001) returns 1 to 1000. Normal drops are unique on 1-50 (5%), and unique
@@ -61,13 +61,14 @@ Partial Public Module Items
                 AddPrefixInfo(ItemNo, tArry(i))
                 ' The multiplier is found by title, so with duplicate titles the first entry wins.
                 mMult = Prefix(FindItPrefix(tArry(i))).Multiplier
-                ' A positive multiplier scales the value, for example 200 * 3 = 600. Otherwise the
-                ' value is divided by the multiplier.
+                ' A positive multiplier scales the value, for example 200 * 3 = 600. A negative
+                ' one divides the value by the multiplier.
                 If mMult > 0 Then
                     ItemList(ItemNo).Value = ItemList(ItemNo).Value * mMult
-                Else
+                ElseIf mMult < 0 Then
                     ItemList(ItemNo).Value = ItemList(ItemNo).Value / mMult
                 End If
+                If ItemList(ItemNo).Value < 1 Then ItemList(ItemNo).Value = 1
             ElseIf Ut <= 833 Then
                 'Suffix
                 ReDim tArry(0)
@@ -99,9 +100,10 @@ Partial Public Module Items
                 mMult = Suffix(FindItSuffix(tArry(i))).Multiplier
                 If mMult > 0 Then
                     ItemList(ItemNo).Value = ItemList(ItemNo).Value * mMult
-                Else
+                ElseIf mMult < 0 Then
                     ItemList(ItemNo).Value = ItemList(ItemNo).Value / mMult
                 End If
+                If ItemList(ItemNo).Value < 1 Then ItemList(ItemNo).Value = 1
             Else
                 'Both
                 ReDim tArry(0)
@@ -166,10 +168,10 @@ Partial Public Module Items
                 mMult = mMult + Suffix(FindItSuffix(tArry(i))).Multiplier
                 If mMult > 0 Then
                     ItemList(ItemNo).Value = ItemList(ItemNo).Value * mMult
-                Else
+                ElseIf mMult < 0 Then
                     ItemList(ItemNo).Value = ItemList(ItemNo).Value / mMult
                 End If
-                ' Only this branch keeps the value at 1 or more.
+                ' The value is kept at 1 or more.
                 If ItemList(ItemNo).Value < 1 Then ItemList(ItemNo).Value = 1
             End If
         End If
