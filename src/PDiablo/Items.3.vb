@@ -3,6 +3,8 @@ Partial Public Module Items
 
 #Region "Prefix / Suffics"
 
+    Private ReadOnly PrefixAffectRnd As New Random
+
     ''' <summary>
     ''' Rolls one prefix onto the item at ItemNo. It writes the Affects text, sets the stat on
     ''' ItemAff(MagNo) and raises Value. Titles that match no group leave PrefixNum at 0, so only
@@ -11,10 +13,11 @@ Partial Public Module Items
     Public Sub AddPrefixInfo(ByVal ItemNo As Short, ByVal PrefixName As String)
 
         Dim Ret As Short
-        Dim RndNumAffect As New Random
+        Dim RndNumAffect As Random = PrefixAffectRnd
         Dim PrefixNum As Short
 
         Ret = FindItPrefix(PrefixName)
+        Dim j As Integer = Ret
 
         If Prefix(Ret).Title = "hyena" Or Prefix(Ret).Title = "frog" Or Prefix(Ret).Title = "spider" Or Prefix(Ret).Title = "raven" Or Prefix(Ret).Title = "snake" Or Prefix(Ret).Title = "serpent" Or Prefix(Ret).Title = "drake" Or Prefix(Ret).Title = "dragon" Or Prefix(Ret).Title = "wyrm" Or Prefix(Ret).Title = "hydra" Then
 
@@ -75,7 +78,7 @@ Partial Public Module Items
             ' The damage range is stored as a second prefix entry whose title has "d" appended.
             ' This roll replaces the to-hit text in Affects, so only the damage line is shown,
             ' while both stats stay set.
-            Dim j As Integer = FindItPrefix(PrefixName & "d")
+            j = FindItPrefix(PrefixName & "d")
 
             PrefixNum = RndNumAffect.Next(Prefix(j).MinValue, Prefix(j).MaxValue + 1)
 
@@ -194,10 +197,10 @@ Partial Public Module Items
         ItemList(ItemNo).Value += Prefix(Ret).Min
         ' Scales the rest of the price span by how high the roll landed. Example: Min 100, Max
         ' 500, MaxValue 20, roll 10 gives 100 + 0.5 * 400, so 300 is added in total. For the
-        ' two-stat weapon group the roll is the damage one, yet it is divided by the to-hit
-        ' prefix's MaxValue. A MaxValue of 0 makes the division infinite or NaN, and CInt then
+        ' two-stat weapon group the roll is the damage one, and it is divided by the damage
+        ' entry's MaxValue. A MaxValue of 0 makes the division infinite or NaN, and CInt then
         ' throws OverflowException.
-        ItemList(ItemNo).Value = CInt(ItemList(ItemNo).Value + ((PrefixNum / Prefix(Ret).MaxValue) * (Prefix(Ret).Max - Prefix(Ret).Min)))
+        ItemList(ItemNo).Value = CInt(ItemList(ItemNo).Value + ((PrefixNum / Prefix(j).MaxValue) * (Prefix(Ret).Max - Prefix(Ret).Min)))
 
     End Sub
 
