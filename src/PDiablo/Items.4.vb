@@ -12,8 +12,8 @@ Partial Public Module Items
     Sub AddSuffixInfo(ByVal ItemNo As Short, ByVal SuffixName As String)
         Dim SuffixNo As Short
         Dim X As Short
-        ' A fresh generator is made on every call, so rolls are not reproducible between calls.
-        Dim rng As New Random
+        ' One generator is kept across calls, so rolls are not reproducible between runs.
+        Static rng As New Random
 
         SuffixNo = FindItSuffix(SuffixName)
 
