@@ -6,6 +6,8 @@ Namespace PDiablo
 Partial Public Module Items
 #Region " Private Arrays "
 #End Region
+    ' One generator shared by all suffix rolls, seeded once from the system tick count.
+    Private SuffixRan As New System.Random
 #Region "Magic Additions to Regular Items"
     ''' <summary>
     ''' Rolls the bonus for the named suffix, appends its text to Affects and stores it in TnItemAff
@@ -13,8 +15,8 @@ Partial Public Module Items
     ''' Callers should keep the returned item.
     ''' </summary>
     Function TnAddSuffixInfo(ByVal IVar As ItemVar, ByVal SuffixName As String) As ItemVar
-        ' A fresh generator is seeded from the system tick count on each call.
-        Dim Ran As New System.Random
+        ' The module's shared generator is used, so calls within one tick do not repeat rolls.
+        Dim Ran As System.Random = SuffixRan
         ' m stays 0 when no branch rolls, as for "corruption". Then only the suffix's Min is added
         ' to the value.
         Dim m, s As Short
