@@ -246,12 +246,12 @@ Partial Public Module Items
                 ItemAff(ItemList(ItemNo).MagNo).PercentDamage = 200
                 ItemList(ItemNo).Affects = "+5 Str +200% Dam Knock Back Enemies"
             Case "Blitzen"
-                ' 10 to 14, since 15 is excluded.
-                ItemAff(ItemList(ItemNo).MagNo).LightningDam = Ran.Next(10, 15)
+                ' 10 to 15, since 16 is excluded.
+                ItemAff(ItemList(ItemNo).MagNo).LightningDam = Ran.Next(10, 16)
                 ItemList(ItemNo).Affects = "+10-15 Lightning Dam"
             Case "Flambeau"
-                ' 15 to 19, since 20 is excluded.
-                ItemAff(ItemList(ItemNo).MagNo).FireDam = Ran.Next(15, 20)
+                ' 15 to 20, since 21 is excluded.
+                ItemAff(ItemList(ItemNo).MagNo).FireDam = Ran.Next(15, 21)
                 ItemList(ItemNo).Affects = "+15-20 Fire Dam"
             ' Text only; no ItemAff field is set.
             Case "Gnat Sting"
@@ -515,7 +515,7 @@ Partial Public Module Items
                 ItemAff(ItemList(ItemNo).MagNo).IncStr = 2
                 ItemList(ItemNo).Affects = "+10 Life +2 Str -10% Light Radius"
             Case "Stormshield"
-                ItemAff(ItemList(ItemNo).MagNo).LessDmgTaken = -4
+                ItemAff(ItemList(ItemNo).MagNo).LessDmgTaken = 4
                 ItemAff(ItemList(ItemNo).MagNo).IncStr = 10
                 ItemList(ItemNo).Affects = "-4 Dmg Taken +10 Str Fast Block"
             Case "Gleamsong"
