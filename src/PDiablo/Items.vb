@@ -32,6 +32,7 @@ Partial Public Module Items
     Private Suffix() As MagicItems
     Public InvPics() As Image
     Public DurIcons As New List(Of Image)
+    Private ItemRand As New Random
     Sub LoadItemPics()
         Dim f() As String = IO.Directory.GetFiles((Diablo.ImgLoc & "GrItems").Replace("\", "/"))
 
@@ -197,7 +198,7 @@ Partial Public Module Items
     End Sub
     Sub LoadItemDefaults(ByVal ItemNo As Short)
         Dim A As Short
-        Dim r As New Random
+        Dim r As Random = ItemRand
 
         With ItemList(ItemNo)
             For A = 0 To ItType.Length - 1
