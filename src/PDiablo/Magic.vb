@@ -335,7 +335,7 @@ Public Sub AddSpell(ByVal SpellName As String)
         Case "Firebolt"
             Spells(1).SpellType = "Fire"
             Spells(1).SpellLvl += 1
-            Spells(1).Duration = (Spells(2).SpellLvl / 2 + 6) / 20
+            Spells(1).Duration = (Spells(1).SpellLvl / 2 + 6) / 20
             Spells(1).Range = 99
             Spells(1).Speed = 16 + 2 * Spells(17).SpellLvl
             Spells(1).Blockable = True
@@ -351,7 +351,7 @@ Public Sub AddSpell(ByVal SpellName As String)
         Case "Holy Bolt"
             Spells(3).SpellType = "Fire"
             Spells(3).SpellLvl += 1
-            Spells(3).Duration = (Spells(2).SpellLvl / 2 + 6) / 20
+            Spells(3).Duration = (Spells(3).SpellLvl / 2 + 6) / 20
             Spells(3).Range = 99
             Spells(3).Speed = 16 + 2 * Spells(17).SpellLvl
             Spells(3).Blockable = True
@@ -486,7 +486,7 @@ Public Sub CastSpell()
     ' assignment throws OverflowException. Firebolt at level 3 costs 6 - 0.5 * 2 = 5. An "s"
     ' character pays CInt(2.5) = 2, because halves round to even, and the minimum then raises that
     ' to 3.
-    ManaCost = ManaCost - Spells(ActiveSpell).ManaSLvlDec * (Spells(ActiveSpell).SpellLvl - 1)
+    ManaCost = Math.Max(0, ManaCost - Spells(ActiveSpell).ManaSLvlDec * (Spells(ActiveSpell).SpellLvl - 1))
     If CharVar.CharPrefix = "r" Then
         ManaCost = CInt(ManaCost * 0.75)
     ElseIf CharVar.CharPrefix = "s" Then
@@ -538,7 +538,7 @@ Public Sub CastSpell()
             DiaMain.SoundPlay("obj\doorclos.wav")
             CloseDoor(TargetX, TargetY)
             DiaMain.DrawMain(1)
-        ElseIf GetMapSquare(TargetX, TargetY).CellBg = 11 Then 'Sarcophagus
+        ElseIf GetMapSquare(TargetX, TargetY).CellBg = 11 And GetMapSquare(TargetX, TargetY).HasObject <> 13 Then 'Sarcophagus
             DiaMain.SoundPlay("obj\sarc.wav")
             MapList(TargetX, TargetY).HasObject = 13 'Open sarcophagus
             ' This passes twice LevelNo, where chests pass LevelNo.
@@ -664,7 +664,7 @@ Public Sub WriteActiveSpellData()
     Dim ManaCost As Byte = Spells(ActiveSpell).ManaCost
     ' This is the same calculation as in CastSpell; keep both in step so the shown cost matches
     ' what is charged.
-    ManaCost = ManaCost - Spells(ActiveSpell).ManaSLvlDec * (Spells(ActiveSpell).SpellLvl - 1)
+    ManaCost = Math.Max(0, ManaCost - Spells(ActiveSpell).ManaSLvlDec * (Spells(ActiveSpell).SpellLvl - 1))
     If CharVar.CharPrefix = "r" Then
         ManaCost = CInt(ManaCost * 0.75)
     ElseIf CharVar.CharPrefix = "s" Then
@@ -753,8 +753,7 @@ Function GetSpellMax(ByVal SpellType As Byte) As Short
             GetSpellMax = CInt(1 + CharVar.CurrMag / 4)
         Case 3  'Holy Bolt
             GetSpellMax = 18 + CharVar.Level
-        Case 5  'Heal Other
-        Case 4  'Healing
+        Case 4, 5  'Healing &  'Heal Other
             If CharVar.CharPrefix = "w" Then
                 ScaleLvl = 2
             ElseIf CharVar.CharPrefix = "r" Then
