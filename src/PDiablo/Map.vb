@@ -940,7 +940,9 @@ Public Module Map
             ' Each area's array must cover the largest picture number its code hands out: 0..93
             ' for the town layout, 0..35 for crypt, 0..21 for catacomb, 0..39 for cave and 0..28
             ' for hell. ReDim without Preserve empties the array.
-            ReDim PicSquares(93)
+            If LoadPicSquares = True Then
+                ReDim PicSquares(93)
+            End If
         ElseIf GameVars.LevelNo <= 4 Or GameVars.LevelNo = 30 Or GameVars.LevelNo = 31 _
                 Or GameVars.LevelNo = 33 Or GameVars.LevelNo = 34 Then 'Is this a crypt level?
             FolderPref = "Crypt"
@@ -2324,7 +2326,7 @@ Public Module Map
                 If MapList(CByte(X - CellDist), CByte(Y + CellDist)).Treasure = 0 And MapList(CByte(X - CellDist), CByte(Y + CellDist)).HasObject = 0 And WalkCell(CByte(X - CellDist), CByte(Y + CellDist)) Then
                     MapList(CByte(X - CellDist), CByte(Y + CellDist)).Treasure = Treasure
                     Exit Do
-                ElseIf MapList(CByte(X - CellDist), Y).Treasure = 0 And WalkCell(CByte(X - CellDist), Y) Then
+                ElseIf MapList(CByte(X - CellDist), Y).Treasure = 0 And MapList(CByte(X - CellDist), Y).HasObject = 0 And WalkCell(CByte(X - CellDist), Y) Then
                     MapList(CByte(X - CellDist), Y).Treasure = Treasure
                     Exit Do
                 ElseIf MapList(CByte(X - CellDist), CByte(Y - CellDist)).Treasure = 0 And MapList(CByte(X - CellDist), CByte(Y - CellDist)).HasObject = 0 And WalkCell(CByte(X - CellDist), CByte(Y - CellDist)) Then
