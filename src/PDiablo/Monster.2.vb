@@ -356,7 +356,7 @@ Partial Public Module Monster
                         If MonList(MonsterNo).MonType = Mon_Type.Unique Then
                             MonSpr = UpdateMonsterColour(Mon2.MonWalk(TheirPicNo).Clone, 0, -90)
                         Else
-                            MonSpr = UpdateMonsterColour(Mon2.MonWalk(TheirPicNo).Clone, 0, -90)
+                            MonSpr = UpdateMonsterColour(MonU.MonWalk(TheirPicNo).Clone, 0, -90)
                         End If
                         theirY -= Mon2.MonWalk(TheirPicNo).Height - Diablo.hei
                         If theirY + Mon2.MonWalk(TheirPicNo).Height > Map.MainTop.Height Then 'If below main top map, clip
