@@ -60,6 +60,7 @@ Partial Public Module Monster
 
         For count = 0 To MonScrList.Count - 1
             tmpSByte = MonScrList(count).MonNo
+            If tmpSByte = -1 Then Exit For
             If MonList(tmpSByte).X = X And MonList(tmpSByte).Y = Y And Not MonList(tmpSByte).MonDead Then
                 tmpByte = tmpSByte
                 Exit For
@@ -184,7 +185,7 @@ Partial Public Module Monster
                     Movex = 0
                 ElseIf WalkCell(Monster.X - 1, Monster.Y - 1) Then  'Towards char's next square bottom-left
                     Movey = -1
-                ElseIf WalkCell(Monster.X + 1, Monster.Y - 1) Then    'Towards char's next square bottom-right
+                ElseIf WalkCell(Monster.X + 1, Monster.Y + 1) Then    'Towards char's next square top-right
                     Movex = 1
                 Else
                     Movex = 0
