@@ -183,8 +183,8 @@ Public Module Ranged
 
         ' This returns one of 16 direction indices: 0 is down, 4 is left, 8 is up and 12 is right.
         ' Bands at 27, 50, 66 and 78 degrees split each quadrant. For example, dx -10 and dy 10
-        ' give 45 degrees, which is index 1. A target straight right (dy 0) matches no branch and
-        ' gives 0. A zero vector gives NaN here and falls through to 4.
+        ' give 45 degrees, which is index 1. A target straight up gives 8 and straight right
+        ' gives 12. A zero vector gives NaN here and falls through to 4.
         If xMod <= 0 And yMod >= 0 Then
             AngMod = Math.Atan((xMod * -1) / yMod) * 180 / Math.PI
             If AngMod <= 27 Then
@@ -198,7 +198,7 @@ Public Module Ranged
             Else
                 PicNum = 4
             End If
-        ElseIf xMod < 0 And yMod < 0 Then
+        ElseIf xMod <= 0 And yMod < 0 Then
             AngMod = Math.Atan((xMod * -1) / (yMod * -1)) * 180 / Math.PI
             If AngMod <= 27 Then
                 PicNum = 8
@@ -224,7 +224,7 @@ Public Module Ranged
             Else
                 PicNum = 12
             End If
-        ElseIf xMod > 0 And yMod > 0 Then
+        ElseIf xMod > 0 And yMod >= 0 Then
             AngMod = Math.Atan(xMod / yMod) * 180 / Math.PI
             If AngMod <= 27 Then
                 PicNum = 0
@@ -519,9 +519,10 @@ Public Module Ranged
     Sub RemSpells()
         Dim i As Short
         For i = 0 To RList.Length - 1
-            ' Spells that don't match ActiveSpell are marked dead without erasing their last drawn
-            ' image.
+            ' Spells that don't match ActiveSpell are marked dead and their last drawn image is
+            ' erased.
             If RList(i).MissType = 2 And Not RList(i).SpellNum = ActiveSpell Then
+                If Not RList(i).MissDead Then DrawRangedBG(i)
                 RList(i).MissDead = True
             End If
         Next
@@ -552,8 +553,8 @@ Public Module Ranged
         RList(c).ActY = DestY - ActSpellPics(0).Height / 2
 
         ' This side stops at the screen edge. It also stops after placing a segment on a
-        ' non-walkable cell, so that segment is still added. The other side checks only
-        ' walkability.
+        ' non-walkable cell, so that segment is still added. The other side checks the same
+        ' screen edge and walkability.
         For i = 1 To 5
             If RList(c).ActX + xMod * i * ActSpellPics(0).Width < 0 Or RList(c).ActX + xMod * i * ActSpellPics(0).Width > MainTop.Width Or RList(c).ActY + yMod * i * ActSpellPics(0).Height < 0 Or RList(c).ActY + yMod * i * ActSpellPics(0).Height > MainTop.Height Then Exit For
             WLoc = ClickCell(RList(c).ActX + xMod * i * ActSpellPics(0).Width, RList(c).ActY + yMod * i * ActSpellPics(0).Height)
@@ -574,6 +575,7 @@ Public Module Ranged
         ' Segments mirror the first side, one sprite step apart, up to 5 per side. Every piece
         ' counts as fired by "c".
         For i = 1 To 5 'the other side of the fire
+            If RList(c).ActX - xMod * i * ActSpellPics(0).Width < 0 Or RList(c).ActX - xMod * i * ActSpellPics(0).Width > MainTop.Width Or RList(c).ActY - yMod * i * ActSpellPics(0).Height < 0 Or RList(c).ActY - yMod * i * ActSpellPics(0).Height > MainTop.Height Then Exit For
             WLoc = ClickCell(RList(c).ActX - xMod * i * ActSpellPics(0).Width + ActSpellPics(0).Width / 2, RList(c).ActY - yMod * i * ActSpellPics(0).Height)
 
             ReDim Preserve RList(RList.Length)
@@ -692,6 +694,7 @@ Public Module Ranged
         Dim HitX As Short
         Dim HitY As Short
         Dim MonIndex As Short
+        Dim Found As Boolean = True
 
         ' Stone Curse never moves. It only picks a monster once, on the tick it is fired.
         RList(c).MissDead = True
@@ -736,12 +739,12 @@ Public Module Ranged
             ElseIf GetMapSquare(GameVars.ScrLhsX + CCell.x, GameVars.ScrTopY + CCell.y - 1).HasMonster Then
                 HitX = CCell.x : HitY = CCell.y - 1
             Else
-                ' 0,0 doubles as "no target", so a monster at screen cell 0,0 is never chosen.
-                HitX = 0 : HitY = 0
+                ' No monster was found nearby.
+                HitX = 0 : HitY = 0 : Found = False
             End If
         End If
 
-        If Not (HitX = 0 And HitY = 0) Then
+        If Found Then
             MonIndex = FindMonsterScr(GameVars.ScrLhsX + HitX, GameVars.ScrTopY + HitY)
             StoneMon(MonIndex)
         End If
