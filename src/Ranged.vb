@@ -53,7 +53,7 @@ Public Class Ranged
             ' Cost falls by ManaSLvlDec for each level above 1, then the prefix scales it. For
             ' example, cost 10 with decrease 1 at level 3 gives 8; prefix "r" makes it 6 and "s"
             ' makes it 4. The minimum below still applies after scaling.
-            ManaAmnt = ManaAmnt - (Diablo.Ma.Spells(Diablo.Ma.ActiveSpell).ManaSLvlDec * (Diablo.Ma.Spells(Diablo.Ma.ActiveSpell).SpellLvl - 1))
+            ManaAmnt = Math.Max(0, CInt(ManaAmnt) - (Diablo.Ma.Spells(Diablo.Ma.ActiveSpell).ManaSLvlDec * (Diablo.Ma.Spells(Diablo.Ma.ActiveSpell).SpellLvl - 1)))
             If Diablo.Cr.CharVar.CharPrefix = "r" Then ManaAmnt = ManaAmnt * 0.75 Else If Diablo.Cr.CharVar.CharPrefix = "s" Then ManaAmnt = ManaAmnt * 0.5
 
             If ManaAmnt < Diablo.Ma.Spells(Diablo.Ma.ActiveSpell).MinManaCost Then ManaAmnt = Diablo.Ma.Spells(Diablo.Ma.ActiveSpell).MinManaCost
@@ -119,7 +119,7 @@ Public Class Ranged
                 ' / 2, so level 2 gives 4 extra. They get no DestX/DestY.
                 For NumZ = 2 To (4 + (Diablo.Ma.Spells(2).SpellLvl / 2))
                     ReDim Preserve RList(RList.Length)
-                    RList(RList.Length - 1).ActX = NewStart.x
+                    RList(RList.Length - 1).ActX = NewStart.x - (Diablo.wid / 2)
                     RList(RList.Length - 1).ActY = NewStart.y - (Diablo.hei / 2)
                     RList(RList.Length - 1).MissType = RangedType
                     RList(RList.Length - 1).FiredBy = FiredBy
@@ -192,7 +192,7 @@ Public Class Ranged
                 PicNo = 4 : Diablo.Mn.GameVars.Facing = 2
             End If
         Else 'Third 4
-            If XDiff > 0 And YDiff < 0 Then
+            If XDiff >= 0 And YDiff < 0 Then
                 Angle = Math.Atan(XDiff / (YDiff * -1)) * 180 / Math.PI
                 If Angle <= 27 Then
                     PicNo = 8 : Diablo.Mn.GameVars.Facing = 4
@@ -206,7 +206,7 @@ Public Class Ranged
                     PicNo = 12 : Diablo.Mn.GameVars.Facing = 6
                 End If
             Else 'Last 4
-                If XDiff > 0 And YDiff > 0 Then
+                If XDiff > 0 And YDiff >= 0 Then
                     Angle = Math.Atan(XDiff / YDiff) * 180 / Math.PI
                     If Angle <= 27 Then
                         PicNo = 0 : Diablo.Mn.GameVars.Facing = 0
@@ -486,6 +486,7 @@ Public Class Ranged
         Next
 
         For z = 1 To 5
+            If RList(c).ActX - (Xdiff * z * Diablo.Ma.ActSpellPics(0).Width) < 0 Or RList(c).ActX - (Xdiff * z * Diablo.Ma.ActSpellPics(0).Width) > Diablo.Mp.MainTop.Width Or RList(c).ActY - (Ydiff * z * Diablo.Ma.ActSpellPics(0).Height) < 0 Or RList(c).ActY - (Ydiff * z * Diablo.Ma.ActSpellPics(0).Height) > Diablo.Mp.MainTop.Height Then Exit For
             wm = Diablo.Mn.ClickCell(RList(c).ActX - (Xdiff * z * Diablo.Ma.ActSpellPics(0).Width) + (Diablo.Ma.ActSpellPics(0).Width / 2), RList(c).ActY - (Ydiff * z * Diablo.Ma.ActSpellPics(0).Height))
             ReDim Preserve RList(RList.Length)
             RList(RList.Length - 1).ActX = RList(c).ActX - (Xdiff * z * Diablo.Ma.ActSpellPics(0).Width)
