@@ -5,9 +5,9 @@ Partial Public Module Items
     Public Sub GetItMagic(ByVal ItemNo As Short, ByVal iLvl As Byte, ByVal AllowCursed As Boolean, Optional ByVal UniqueMon As Boolean = False)
         Dim i As Short, Ut As Short, mMult As SByte
         Dim tArry() As String
-        ' One Random is kept across calls, so drops made in quick succession roll different
-        ' numbers.
-        Static rand2 As New Random()
+        ' The module's one Random is kept across calls, so drops made in quick succession roll
+        ' different numbers.
+        Dim rand2 As Random = ItemRand
         ' Potions and item classes "O" and "C" are left unchanged.
         If ItemList(ItemNo).ItType = "Healing Potion" Or ItemList(ItemNo).ItType = "Mana Potion" Or ItemList(ItemNo).ItType = "Potion of Healing" Or ItemList(ItemNo).ItType = "Potion of Mana" Or ItemList(ItemNo).ItType = "Potion of Full Healing" Or ItemList(ItemNo).ItType = "Potion of Full Mana" Or FindItType(ItemNo).ItemClass = "O" Or FindItType(ItemNo).ItemClass = "C" Then Exit Sub
         ' Next(1, 1001) returns 1 to 1000. Normal drops are unique on 1-50 (5%), and unique

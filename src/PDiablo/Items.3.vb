@@ -3,8 +3,6 @@ Partial Public Module Items
 
 #Region "Prefix / Suffics"
 
-    Private ReadOnly PrefixAffectRnd As New Random
-
     ''' <summary>
     ''' Rolls one prefix onto the item at ItemNo. It writes the Affects text, sets the stat on
     ''' ItemAff(MagNo) and raises Value. Titles that match no group leave PrefixNum at 0, so only
@@ -13,7 +11,7 @@ Partial Public Module Items
     Public Sub AddPrefixInfo(ByVal ItemNo As Short, ByVal PrefixName As String)
 
         Dim Ret As Short
-        Dim RndNumAffect As Random = PrefixAffectRnd
+        Dim RndNumAffect As Random = ItemRand
         Dim PrefixNum As Short
 
         Ret = FindItPrefix(PrefixName)

@@ -13,7 +13,7 @@ Partial Public Module Items
         Dim SuffixNo As Short
         Dim X As Short
         ' One generator is kept across calls, so rolls are not reproducible between runs.
-        Static rng As New Random
+        Dim rng As Random = ItemRand
 
         SuffixNo = FindItSuffix(SuffixName)
 

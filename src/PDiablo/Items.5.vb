@@ -9,7 +9,7 @@ Partial Public Module Items
     ''' index an existing TnItemAff entry.
     ''' </summary>
     Public Function TnAddPrefixInfo(ByVal IVar As ItemVar, ByVal PrefixName As String) As ItemVar
-        Dim myrand As System.Random = New System.Random
+        Dim myrand As System.Random = ItemRand
         Dim plmod As Short
         Dim PreNum As Short
 

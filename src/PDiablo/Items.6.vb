@@ -6,8 +6,6 @@ Namespace PDiablo
 Partial Public Module Items
 #Region " Private Arrays "
 #End Region
-    ' One generator shared by all suffix rolls, seeded once from the system tick count.
-    Private SuffixRan As New System.Random
 #Region "Magic Additions to Regular Items"
     ''' <summary>
     ''' Rolls the bonus for the named suffix, appends its text to Affects and stores it in TnItemAff
@@ -16,7 +14,7 @@ Partial Public Module Items
     ''' </summary>
     Function TnAddSuffixInfo(ByVal IVar As ItemVar, ByVal SuffixName As String) As ItemVar
         ' The module's shared generator is used, so calls within one tick do not repeat rolls.
-        Dim Ran As System.Random = SuffixRan
+        Dim Ran As System.Random = ItemRand
         ' m stays 0 when no branch rolls, as for "corruption". Then only the suffix's Min is added
         ' to the value.
         Dim m, s As Short

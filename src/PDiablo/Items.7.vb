@@ -9,7 +9,7 @@ Partial Public Module Items
         Dim i As Short
         ' One Random serves both the type draw and the per-item rolls below. Every Next(a, b) call
         ' here returns a value from a up to b - 1.
-        Dim Ran As New Random()
+        Dim Ran As Random = ItemRand
         ' Candidate type names, one slot per qualifying Unique entry, so a name listed twice in
         ' Unique is twice as likely to be drawn.
         Dim t() As String

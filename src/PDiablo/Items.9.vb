@@ -14,14 +14,12 @@ Partial Public Module Items
 
 #Region "  Town Procedures "
 
-    Private ReadOnly TnMagicRand As New Random
-
     Public Function TnGetItMagic(ByVal IVar As ItemVar, ByVal iLvl As Byte, ByVal IClass As String) As ItemVar
         Dim PreCount As Short
         Dim i As Short
         Dim PossIt() As String
         Dim Mult As SByte
-        Dim TRand As Random = TnMagicRand
+        Dim TRand As Random = ItemRand
 
         'Don't modify certain items names with magic attributes.
         If IVar.ItType = "Healing Potion" Or IVar.ItType = "Mana Potion" Or _

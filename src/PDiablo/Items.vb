@@ -273,7 +273,7 @@ Partial Public Module Items
     'Non-unique (i.e. randomly generated) monster.  It returns the itemIndex
     Function GenerateMonItem(ByVal iLvl As Byte, Optional ByVal UniqueMon As Boolean = False) As Short
         Dim i, j, GenNo, UpperFill As Short
-        Dim r As New Random
+        Dim r As Random = ItemRand
         Dim TryItems() As String
 
         'Deterimine whether or not we need to create the item
@@ -357,7 +357,7 @@ Partial Public Module Items
     Function GenerateContainerItem(ByVal dLvl As Byte, ByVal ContainerType As String, ByVal X As Byte, ByVal Y As Byte) As Short
         Dim i, j, GenNo, UpperFill As Short
         Dim NewLvl As Byte
-        Dim r As New Random
+        Dim r As Random = ItemRand
         Dim TryItems() As String
 
         'Deterimine whether or not we need to create the item
@@ -485,7 +485,7 @@ Partial Public Module Items
         Dim j, GenNo, UpperFill As Short
         Dim i As Integer
         Dim NewLvl As Byte
-        Dim r As New Random
+        Dim r As Random = ItemRand
         Dim TryItems() As String
 
         'Deterimine whether or not we need to create the item
