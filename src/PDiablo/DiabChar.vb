@@ -227,7 +227,7 @@ Public Module DiabChar
                     RelX2 = 0
                 ElseIf WalkCell(TestX - 1, TestY - 1) = True Then
                     RelY2 = -1
-                ElseIf WalkCell(TestX + 1, TestY - 1) = True Then
+                ElseIf WalkCell(TestX + 1, TestY + 1) = True Then
                     RelX2 = 1
                 Else : RelX2 = 0 : RelY2 = 0
                 End If
@@ -574,9 +574,10 @@ Public Module DiabChar
 
     Function WalkCell(ByVal X As SByte, ByVal Y As SByte) As Boolean
         Dim CellType As Byte = GetMapSquare(X, Y).CellBg
-        ' A cell is walkable only if its background is one of 1, 3, 6, 8, 9, 12, 13, 14 or 15 and
-        ' no monster is on it. And binds before Or, so a monster blocks any background.
-        If CellType <> 1 And CellType <> 3 And CellType <> 6 And CellType <> 8 And CellType <> 9 And CellType <> 12 And CellType <> 13 And CellType <> 14 And CellType <> 15 Or GetMapSquare(X, Y).HasMonster Then
+        ' A cell is walkable only if its background is one of 1, 3, 6, 8, 9, 12, 13, 14, 15 or 22
+        ' and no monster is on it; 22 also depends on Facing. And binds before Or, so a monster
+        ' blocks any background.
+        If CellType <> 1 And CellType <> 3 And CellType <> 6 And CellType <> 8 And CellType <> 9 And CellType <> 12 And CellType <> 13 And CellType <> 14 And CellType <> 15 And CellType <> 22 Or GetMapSquare(X, Y).HasMonster Then
             Return False
         ElseIf CellType = 22 And Not (GameVars.Facing = 6 Or GameVars.Facing = 5 Or GameVars.Facing = 4) Then 'Check Facing
             Return False
@@ -988,6 +989,7 @@ Public Module DiabChar
         ' The first line holds the hero fields in SaveChar's order; four more lines hold the
         ' inventory rows.
         sr = New IO.StreamReader(Diablo.MainLoc & "Char.dia")
+        Try
         LineStr = sr.ReadLine
         StartLoc = 0
         ' InStr is 1-based and Substring is 0-based. So the 1-based position of the previous comma
@@ -1128,7 +1130,9 @@ Public Module DiabChar
             StartLoc = EndLoc : EndLoc = Len(LineStr)
             CharVar.InvCells(9, YCounter) = LineStr.Substring(StartLoc, EndLoc - StartLoc)
         Next
-        sr.Close()
+        Finally
+            sr.Close()
+        End Try
     End Sub
 
     Sub SaveChar()
