@@ -33,7 +33,7 @@ Partial Public Module DiaMain
             SpellImage.Dispose()
 
             If Diablo.SpellOnly Then
-                DrGr.DrawRectangle(New Pen(Color.Gold), 283, CInt(32 + (Map.MainTop.Height / Diablo.ResType)), 29 * Diablo.ResType, 29 * Diablo.ResType)
+                DrGr.DrawRectangle(Pens.Gold, 283, CInt(32 + (Map.MainTop.Height / Diablo.ResType)), 29 * Diablo.ResType, 29 * Diablo.ResType)
             End If
         End If
 

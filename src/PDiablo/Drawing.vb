@@ -55,6 +55,7 @@ Public Module Drawing
     ' off is drawn.
     imageAttributes.SetColorKey(Color.FromArgb(202, 206, 234), Color.FromArgb(202, 206, 234))
     g.DrawImage(myBitmap, Destination, Region.X, Region.Y, Region.Width, Region.Height, GraphicsUnit.Pixel, imageAttributes)
+    imageAttributes.Dispose()
   End Sub
 
   Public Sub DiabDrawImage(ByVal DiabImg As Image, ByVal x As Short, ByVal y As Short)
@@ -201,7 +202,7 @@ Public Module Drawing
       Next
     Else
       'looping  pixels(R, G, B)
-      For Z As Integer = RGBValue To pixels.Length - 3 Step 3
+      For Z As Integer = RGBValue To pixels.Length - 2 Step 3
         blue = pixels(Z - RGBValue)
         green = pixels(Z - RGBValue + 1)
         red = pixels(Z - RGBValue + 2)

@@ -672,7 +672,7 @@ Public Module GameMenus
             Next counter
         Next counterY
 
-        DrGr.DrawRectangle(New Pen(Color.LightYellow), CharScr.Width + (8 * Diablo.ResType), 10 * Diablo.ResType, 29 * Diablo.ResType, 16 * Diablo.ResType)
+        DrGr.DrawRectangle(Pens.LightYellow, CharScr.Width + (8 * Diablo.ResType), 10 * Diablo.ResType, 29 * Diablo.ResType, 16 * Diablo.ResType)
 
         ' The left button's label follows the mode: Sell, Repair or Drop.
         If SellItem Then
@@ -682,7 +682,7 @@ Public Module GameMenus
         Else
             WriteGametext("Drop", (CharScr.Width / Diablo.ResType) + (12), 13, 7, Color.White)
         End If
-        DrGr.DrawRectangle(New Pen(Color.LightYellow), CharScr.Width + (124 * Diablo.ResType), 10 * Diablo.ResType, 29 * Diablo.ResType, 16 * Diablo.ResType)
+        DrGr.DrawRectangle(Pens.LightYellow, CharScr.Width + (124 * Diablo.ResType), 10 * Diablo.ResType, 29 * Diablo.ResType, 16 * Diablo.ResType)
         WriteGametext("Use", (CharScr.Width / Diablo.ResType) + (130), 13, 7, Color.White)
 
 
