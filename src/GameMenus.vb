@@ -783,7 +783,7 @@ Public Class GameMenus
         For X = 0 To WidAdd - 1
             If InvX + X > 9 Then  'Will it fit on the screen
                 YOK = False : Exit For
-            ElseIf Diablo.Cr.CharVar.InvCells(InvX + X, InvY) Then
+            ElseIf XOK AndAlso ColumnTaken(InvX + X, InvY, HeiAdd) Then
                 YOK = False : Exit For
             End If
         Next X

@@ -941,7 +941,7 @@ Public Module GameMenus
         Dim ItemWidth As Byte = FindItType(ItemNo).InvWid
 
         ' The scan goes top to bottom, then left to right. The first anchor whose column downward
-        ' and row rightward are in bounds and empty takes the item.
+        ' and columns rightward, over the item's height, are in bounds and empty takes the item.
         For counterY = 0 To 3
             For counterX = 0 To 9
                 WidFree = True
@@ -959,7 +959,7 @@ Public Module GameMenus
                     If counterX + counterZ > 9 Then
                         HeiFree = False
                         Exit For
-                    ElseIf CharVar.InvCells(counterX + counterZ, counterY) <> 0 Then
+                    ElseIf WidFree AndAlso ColumnTaken(counterX + counterZ, counterY, ItemHeight) Then
                         HeiFree = False
                         Exit For
                     End If
@@ -1069,7 +1069,7 @@ Public Module GameMenus
                     If counterX + counterZ > 9 Then
                         HeiFree = False
                         Exit For
-                    ElseIf CharVar.InvCells(counterX + counterZ, counterY) <> 0 Then
+                    ElseIf WidFree AndAlso ColumnTaken(counterX + counterZ, counterY, ItemHeight) Then
                         HeiFree = False
                         Exit For
                     End If
@@ -1526,7 +1526,7 @@ Public Module GameMenus
                     Result = AddToInvCell(TempItemNo, InvX, InvY)
                 End If
                 If Not Result Then
-                    Result = AddToInvCell(ItemNo, InvX, InvY)
+                    If ItemList(ItemNo).ItType <> "Gold" Then Result = AddToInvCell(ItemNo, InvX, InvY)
                     SelectedItem = TempItemNo
                 Else
                     RedrawInv = True
@@ -1634,7 +1634,7 @@ Public Module GameMenus
             If CInt(InvX + counterX) > 9 Then
                 HeiFree = False
                 Exit For
-            ElseIf CharVar.InvCells(InvX + counterX, InvY) <> 0 Then
+            ElseIf WidFree AndAlso ColumnTaken(InvX + counterX, InvY, ItemHeight) Then
                 HeiFree = False
                 Exit For
             End If
@@ -1649,6 +1649,13 @@ Public Module GameMenus
             CharVar.InvCells(InvX, InvY) = ItemNo
             AddToInvCell = True
         End If
+    End Function
+
+    Private Function ColumnTaken(ByVal ColX As Integer, ByVal TopY As Integer, ByVal Hei As Integer) As Boolean
+        For k As Integer = 0 To Hei - 1
+            If CharVar.InvCells(ColX, TopY + k) <> 0 Then Return True
+        Next
+        Return False
     End Function
 
     ''' <summary>
@@ -1731,7 +1738,7 @@ Public Module GameMenus
                 Value = CInt(Affects.Substring(Temp - 1, Affects.IndexOf("DEX") - Temp))
             End If
             If Value <= CharVar.CurrDex Then
-                ReqsMet = True
+                ReqsMet = ReqsMet Or Affects.IndexOf("STR") <= 0
             Else
                 ReqsMet = False
             End If
@@ -1748,7 +1755,7 @@ Public Module GameMenus
                 Value = CInt(Affects.Substring(Temp - 1, Affects.IndexOf("MAG") - Temp))
             End If
             If Value <= CharVar.CurrMag Then
-                ReqsMet = True
+                ReqsMet = ReqsMet Or (Affects.IndexOf("STR") <= 0 And Affects.IndexOf("DEX") <= 0)
             Else
                 ReqsMet = False
             End If
