@@ -67,7 +67,7 @@ Public Module Ranged
             ' it, then it is clamped up to MinManaCost. For example, cost 30, decrement 2 and
             ' level 4 give 24, which becomes 18 for "r" or 12 for "s". This check runs before any
             ' slot is taken, so a failed cast leaves RList unchanged.
-            manacost = manacost - (Spells(ActiveSpell).ManaSLvlDec * (Spells(ActiveSpell).SpellLvl - 1))
+            manacost = Math.Max(0, manacost - (Spells(ActiveSpell).ManaSLvlDec * (Spells(ActiveSpell).SpellLvl - 1)))
             If CharVar.CharPrefix = "r" Then
                 manacost = manacost * 3 / 4
             ElseIf CharVar.CharPrefix = "s" Then
@@ -120,7 +120,7 @@ Public Module Ranged
                 ' DestY. At spell level 2 the loop runs from 2 to 5, which gives 4 extra balls.
                 For i = 2 To 4 + (Spells(2).SpellLvl / 2)
                     ReDim Preserve RList(RList.Length)
-                    RList(RList.Length - 1).ActX = RangedLoc.x
+                    RList(RList.Length - 1).ActX = RangedLoc.x - (Diablo.wid / 2)
                     RList(RList.Length - 1).ActY = RangedLoc.y - (Diablo.hei / 2)
                     RList(RList.Length - 1).MissType = RangedType
                     RList(RList.Length - 1).FiredBy = FiredBy
