@@ -429,9 +429,12 @@ Public Class Ranged
     Sub RemSpells()
         Dim m As Short
         For m = 0 To RList.Length - 1
-            ' Arrows and spells of the active spell number are kept. Marked slots are not erased
-            ' here.
-            If RList(m).MissType = 2 And Not RList(m).SpellNum = Diablo.Ma.ActiveSpell Then RList(m).MissDead = True
+            ' Arrows and spells of the active spell number are kept. The others are erased and
+            ' marked dead.
+            If RList(m).MissType = 2 And Not RList(m).SpellNum = Diablo.Ma.ActiveSpell Then
+                If Not RList(m).MissDead Then DrawRangedBG(m)
+                RList(m).MissDead = True
+            End If
         Next
     End Sub
 
@@ -574,7 +577,7 @@ Public Class Ranged
     End Sub
 
     Sub StoneCurse(ByVal c As Short)
-        Dim XDiff As Short, YDiff As Short, wm As Main.CellLoc, StoneX As Short, StoneY As Short, ManNum As Short
+        Dim XDiff As Short, YDiff As Short, wm As Main.CellLoc, StoneX As Short, StoneY As Short, ManNum As Short, Found As Boolean = True
         ' Stone curse acts at once, so its slot is dead from the start and is never drawn.
         RList(c).MissDead = True
         wm = Diablo.Mn.ClickCell(RList(c).DestX, RList(c).DestY)
@@ -618,12 +621,11 @@ Public Class Ranged
             Else If Diablo.Mp.GetMapSquare(Diablo.Mn.GameVars.ScrLhsX + wm.x, Diablo.Mn.GameVars.ScrTopY + wm.y - 1).HasMonster Then
                 StoneX = wm.x : StoneY = wm.y - 1
             Else
-                StoneX = 0 : StoneY = 0
+                StoneX = 0 : StoneY = 0 : Found = False
             End If
         End If
-        ' 0,0 marks that no monster was found, so nothing is petrified.
-        If StoneX = 0 And StoneY = 0 Then
-        Else
+        ' When no monster was found, nothing is petrified.
+        If Found Then
             ManNum = Diablo.Mon.FindMonsterScr(Diablo.Mn.GameVars.ScrLhsX + StoneX, Diablo.Mn.GameVars.ScrTopY + StoneY)
             Diablo.Mon.StoneMon(ManNum)
         End If
