@@ -907,7 +907,7 @@ Public Class Map
             End If
 
             'Check Sides
-            If InMap(CInt(X) - RadX, CInt(Y)) AndAlso (MapList(X - RadX, Y).Treasure = 0 And Diablo.Cr.WalkCell(X - RadX, Y) = True) Then
+            If InMap(CInt(X) - RadX, CInt(Y)) AndAlso (MapList(X - RadX, Y).Treasure = 0 And MapList(X - RadX, Y).HasObject = 0 And Diablo.Cr.WalkCell(X - RadX, Y) = True) Then
                 MapList(X - RadX, Y).Treasure = Treasure
                 Exit Do
             End If

@@ -1110,7 +1110,7 @@ Public Module Map
 
         ' A cell with no picture string gets a clone, not the cached picture itself, because the
         ' caller disposes what it receives.
-        If CellStr Is Nothing Then
+        If String.IsNullOrEmpty(CellStr) Then
             If GameVars.LevelNo = 0 Then
                 Cell1 = CType(PicSquares(3).Clone, Image)
             Else
@@ -1217,7 +1217,7 @@ Public Module Map
                         MainPic = "1,3"
                     ElseIf (L3 = 2 Or L3 = 5 Or L3 = 6 Or L3 = 10 Or L3 = 3) And (L2 = 2 Or L2 = 5 Or L2 = 6 Or L2 = 10 Or L2 = 3) Then
                         MainPic = "2,4"
-                    ElseIf (L3 = 2 Or L3 = 5 Or L3 = 6 Or L3 = 10) And (L1 = 2 Or L1 = 5 Or L1 = 6 Or L1 = 1) Then
+                    ElseIf (L3 = 2 Or L3 = 5 Or L3 = 6 Or L3 = 10) And (L1 = 2 Or L1 = 5 Or L1 = 6 Or L1 = 10) Then
                         MainPic = "4"
                     ElseIf (L4 = 2 Or L4 = 5 Or L4 = 6 Or L4 = 10) And (L2 = 2 Or L2 = 5 Or L2 = 6 Or L2 = 10) Then
                         MainPic = "2"
@@ -1353,7 +1353,7 @@ Public Module Map
                         MainPic = "5"
                     ElseIf (L3 = 2 Or L3 = 5 Or L3 = 6 Or L3 = 10 Or L3 = 3) And (L2 = 2 Or L2 = 5 Or L2 = 6 Or L2 = 10 Or L2 = 3) Then
                         MainPic = "21"
-                    ElseIf (L3 = 2 Or L3 = 5 Or L3 = 6 Or L3 = 10) And (L1 = 2 Or L1 = 5 Or L1 = 6 Or L1 = 1) Then
+                    ElseIf (L3 = 2 Or L3 = 5 Or L3 = 6 Or L3 = 10) And (L1 = 2 Or L1 = 5 Or L1 = 6 Or L1 = 10) Then
                         MainPic = "2"
                     ElseIf (L4 = 2 Or L4 = 5 Or L4 = 6 Or L4 = 10) And (L2 = 2 Or L2 = 5 Or L2 = 6 Or L2 = 10) Then
                         MainPic = "1"
@@ -1446,7 +1446,7 @@ Public Module Map
                         MainPic = "5"
                     ElseIf (L3 = 2 Or L3 = 5 Or L3 = 6 Or L3 = 10 Or L3 = 3) And (L2 = 2 Or L2 = 5 Or L2 = 6 Or L2 = 10 Or L2 = 3) Then
                         MainPic = "21"
-                    ElseIf (L3 = 2 Or L3 = 5 Or L3 = 6 Or L3 = 10) And (L1 = 2 Or L1 = 5 Or L1 = 6 Or L1 = 1) Then
+                    ElseIf (L3 = 2 Or L3 = 5 Or L3 = 6 Or L3 = 10) And (L1 = 2 Or L1 = 5 Or L1 = 6 Or L1 = 10) Then
                         MainPic = "2"
                     ElseIf (L4 = 2 Or L4 = 5 Or L4 = 6 Or L4 = 10) And (L2 = 2 Or L2 = 5 Or L2 = 6 Or L2 = 10) Then
                         MainPic = "1"
@@ -1515,7 +1515,7 @@ Public Module Map
                         Else
                             MainPic = "12"
                         End If
-                    ElseIf (L3 = 2 Or L3 = 5 Or L3 = 6 Or L3 = 10) And (L1 = 2 Or L1 = 5 Or L1 = 6 Or L1 = 1) Then
+                    ElseIf (L3 = 2 Or L3 = 5 Or L3 = 6 Or L3 = 10) And (L1 = 2 Or L1 = 5 Or L1 = 6 Or L1 = 10) Then
                         If L5 = 4 Then
                             MainPic = "14"
                         Else
@@ -1686,7 +1686,7 @@ Public Module Map
                         Else
                             MainPic = "8"
                         End If
-                    ElseIf (L3 = 2 Or L3 = 5 Or L3 = 6 Or L3 = 10) And (L1 = 2 Or L1 = 5 Or L1 = 6 Or L1 = 1) Then
+                    ElseIf (L3 = 2 Or L3 = 5 Or L3 = 6 Or L3 = 10) And (L1 = 2 Or L1 = 5 Or L1 = 6 Or L1 = 10) Then
                         MainPic = "2"
                     ElseIf (L4 = 2 Or L4 = 5 Or L4 = 6 Or L4 = 10) And (L2 = 2 Or L2 = 5 Or L2 = 6 Or L2 = 10) Then
                         MainPic = "1"
@@ -2310,41 +2310,43 @@ Public Module Map
     Public Sub CloseDoor(ByVal X As Byte, ByVal Y As Byte)
         MapList(X, Y).CellBg = 5 : MapList(X, Y).PicNo = GetMapBackGroundString(X, Y) 'close door
     End Sub
+    Private Function FreeForTreasure(ByVal X As Integer, ByVal Y As Integer) As Boolean
+        If X < 0 Or X > MapLen Or Y < 0 Or Y > MapLen Then Return False
+        Return MapList(X, Y).Treasure = 0 And MapList(X, Y).HasObject = 0 And WalkCell(X, Y)
+    End Function
     Public Sub AddTreasure(ByVal X As Byte, ByVal Y As Byte, ByVal Treasure As Short)
         'Puts the treasure as close to the x,y cell as possible
         Dim CellDist As Byte = 1
 
         ' The cell itself is used if it is free and walkable. Otherwise rings of growing distance
         ' are searched in the order south-west, west, north-west, north, north-east, east,
-        ' south-east, south. Offsets pass through CByte, so a step below 0 raises
-        ' OverflowException and one past 31 indexes outside MapList. A free cell must turn up
-        ' before the ring reaches an edge.
+        ' south-east, south. A ring cell off the map is skipped.
         If (MapList(X, Y).Treasure = 0) And (WalkCell(X, Y) = True) Then
             MapList(X, Y).Treasure = Treasure
         Else
             Do
-                If MapList(CByte(X - CellDist), CByte(Y + CellDist)).Treasure = 0 And MapList(CByte(X - CellDist), CByte(Y + CellDist)).HasObject = 0 And WalkCell(CByte(X - CellDist), CByte(Y + CellDist)) Then
+                If FreeForTreasure(CInt(X) - CellDist, CInt(Y) + CellDist) Then
                     MapList(CByte(X - CellDist), CByte(Y + CellDist)).Treasure = Treasure
                     Exit Do
-                ElseIf MapList(CByte(X - CellDist), Y).Treasure = 0 And MapList(CByte(X - CellDist), Y).HasObject = 0 And WalkCell(CByte(X - CellDist), Y) Then
+                ElseIf FreeForTreasure(CInt(X) - CellDist, Y) Then
                     MapList(CByte(X - CellDist), Y).Treasure = Treasure
                     Exit Do
-                ElseIf MapList(CByte(X - CellDist), CByte(Y - CellDist)).Treasure = 0 And MapList(CByte(X - CellDist), CByte(Y - CellDist)).HasObject = 0 And WalkCell(CByte(X - CellDist), CByte(Y - CellDist)) Then
+                ElseIf FreeForTreasure(CInt(X) - CellDist, CInt(Y) - CellDist) Then
                     MapList(CByte(X - CellDist), CByte(Y - CellDist)).Treasure = Treasure
                     Exit Do
-                ElseIf MapList(X, CByte(Y - CellDist)).Treasure = 0 And MapList(X, CByte(Y - CellDist)).HasObject = 0 And WalkCell(X, CByte(Y - CellDist)) Then
+                ElseIf FreeForTreasure(X, CInt(Y) - CellDist) Then
                     MapList(X, CByte(Y - CellDist)).Treasure = Treasure
                     Exit Do
-                ElseIf MapList(CByte(X + CellDist), CByte(Y - CellDist)).Treasure = 0 And MapList(CByte(X + CellDist), CByte(Y - CellDist)).HasObject = 0 And WalkCell(CByte(X + CellDist), CByte(Y - CellDist)) Then
+                ElseIf FreeForTreasure(CInt(X) + CellDist, CInt(Y) - CellDist) Then
                     MapList(CByte(X + CellDist), CByte(Y - CellDist)).Treasure = Treasure
                     Exit Do
-                ElseIf MapList(CByte(X + CellDist), Y).Treasure = 0 And MapList(CByte(X + CellDist), Y).HasObject = 0 And WalkCell(CByte(X + CellDist), Y) Then
+                ElseIf FreeForTreasure(CInt(X) + CellDist, Y) Then
                     MapList(CByte(X + CellDist), Y).Treasure = Treasure
                     Exit Do
-                ElseIf MapList(CByte(X + CellDist), CByte(Y + CellDist)).Treasure = 0 And MapList(CByte(X + CellDist), CByte(Y + CellDist)).HasObject = 0 And WalkCell(CByte(X + CellDist), CByte(Y + CellDist)) Then
+                ElseIf FreeForTreasure(CInt(X) + CellDist, CInt(Y) + CellDist) Then
                     MapList(CByte(X + CellDist), CByte(Y + CellDist)).Treasure = Treasure
                     Exit Do
-                ElseIf MapList(X, CByte(Y + CellDist)).Treasure = 0 And MapList(X, CByte(Y + CellDist)).HasObject = 0 And WalkCell(X, CByte(Y + CellDist)) Then
+                ElseIf FreeForTreasure(X, CInt(Y) + CellDist) Then
                     MapList(X, CByte(Y + CellDist)).Treasure = Treasure
                     Exit Do
                 Else
