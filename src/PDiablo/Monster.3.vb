@@ -1,9 +1,12 @@
 Namespace PDiablo
 Partial Public Module Monster
 
+    ' One generator for all monster swings, so monsters that strike in the same tick roll apart.
+    Private ReadOnly MonRand As New System.Random
+
 #Region "Public Methods"
     Public Sub MonHitChar(ByVal c As Byte)
-        Dim RandNo As New System.Random()
+        Dim RandNo As System.Random = MonRand
         Dim ToHit As Short
         Dim MonLevel As SByte
         Dim MonDamage As Short
@@ -109,7 +112,7 @@ Partial Public Module Monster
     End Sub
 
     Public Function MonHitCharRanged(ByVal X As Byte, ByVal Y As Byte, ByVal SpellOrWeap As SByte, ByVal FiredBy As String) As Boolean
-        Dim RandNo As New System.Random()
+        Dim RandNo As System.Random = MonRand
         Dim ToHit As Short
         Dim MonLevel As SByte
         Dim MonDamage As Short

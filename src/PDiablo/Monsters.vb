@@ -307,7 +307,6 @@ Partial Public Module Monster
         UpdateHasMonster()
 
         If Monster.MonAction = 2 Then
-            Map.MapList(Monster.X, Monster.Y).HasMonster = False
             If Monster.Facing = 0 Then  'Top left
                 If Map.MonCheckValid(Monster.X - 1, Monster.Y + 1) Then
                     Monster.X = Monster.X - 1
@@ -361,7 +360,8 @@ Partial Public Module Monster
                     Return tmpMon
                 End If
             End If
-            ' The new cell is marked only after the move succeeds.
+            ' The old cell is cleared and the new one marked only after the move succeeds.
+            Map.MapList(tmpMon.X, tmpMon.Y).HasMonster = False
             Map.MapList(Monster.X, Monster.Y).HasMonster = True
         End If
 
