@@ -1200,9 +1200,9 @@ Public Class Items
                 ItemAff(ItemList(ItemNo).MagNo).IncStr = 5
                 ItemAff(ItemList(ItemNo).MagNo).PercentDamage = 200
             Case "Blitzen"
-                ItemAff(ItemList(ItemNo).MagNo).LightningDam = MyItem.Next(10, 15)
+                ItemAff(ItemList(ItemNo).MagNo).LightningDam = MyItem.Next(10, 16)
             Case "Flambeau"
-                ItemAff(ItemList(ItemNo).MagNo).FireDam = MyItem.Next(15, 20)
+                ItemAff(ItemList(ItemNo).MagNo).FireDam = MyItem.Next(15, 21)
             Case "Gnat Sting"
                 'no magic
             Case "Baranar's Star"
@@ -1273,8 +1273,7 @@ Public Class Items
                 ItemAff(ItemList(ItemNo).MagNo).IncDex = -4
                 ItemAff(ItemList(ItemNo).MagNo).IncVit = -4
                 ItemAff(ItemList(ItemNo).MagNo).IncLife = 100
-                ' The upper bound 0 is excluded, so this is -6 to -1.
-                ItemAff(ItemList(ItemNo).MagNo).LessDmgTaken = MyItem.Next(-6, 0)
+                ItemAff(ItemList(ItemNo).MagNo).LessDmgTaken = MyItem.Next(1, 7)
                 ItemAff(ItemList(ItemNo).MagNo).IncDamage = MyItem.Next(1, 4)
             Case "Gotterdamerung"
                 ItemAff(ItemList(ItemNo).MagNo).IncStr = 20
@@ -1313,7 +1312,7 @@ Public Class Items
                 ItemAff(ItemList(ItemNo).MagNo).MagicRes = 20
                 ItemAff(ItemList(ItemNo).MagNo).IncSpellLvl = 2
             Case "The Undead Crown"
-                ItemAff(ItemList(ItemNo).MagNo).PercentStealLife = MyItem.Next(4, 14)
+                ItemAff(ItemList(ItemNo).MagNo).PercentStealLife = MyItem.Next(4, 15)
             Case "Veil of Steel"
                 ItemAff(ItemList(ItemNo).MagNo).IncStr = 15
                 ItemAff(ItemList(ItemNo).MagNo).IncVit = 15
@@ -1414,7 +1413,7 @@ Public Class Items
                 ItemAff(ItemList(ItemNo).MagNo).IncLife = 10
                 ItemAff(ItemList(ItemNo).MagNo).IncStr = 2
             Case "Stormshield"
-                ItemAff(ItemList(ItemNo).MagNo).LessDmgTaken = -4
+                ItemAff(ItemList(ItemNo).MagNo).LessDmgTaken = 4
                 ItemAff(ItemList(ItemNo).MagNo).IncStr = 10
             Case "Gleamsong"
                 ItemAff(ItemList(ItemNo).MagNo).IncMana = 25

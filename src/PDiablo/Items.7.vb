@@ -339,8 +339,8 @@ Partial Public Module Items
                 ItemAff(ItemList(ItemNo).MagNo).IncDex = -4
                 ItemAff(ItemList(ItemNo).MagNo).IncVit = -4
                 ItemAff(ItemList(ItemNo).MagNo).IncLife = 100
-                ' -6 to -1; the exclusive upper bound of 0 keeps every roll below zero.
-                ItemAff(ItemList(ItemNo).MagNo).LessDmgTaken = Ran.Next(-6, 0)
+                ' 1 to 6.
+                ItemAff(ItemList(ItemNo).MagNo).LessDmgTaken = Ran.Next(1, 7)
                 ' 1 to 3.
                 ItemAff(ItemList(ItemNo).MagNo).IncDamage = Ran.Next(1, 4)
                 ItemList(ItemNo).Affects = "-4 All Attributes +100 Life -1-6 Dam Taken +1-3 Dam"
@@ -387,8 +387,8 @@ Partial Public Module Items
                 ItemAff(ItemList(ItemNo).MagNo).IncSpellLvl = 2
                 ItemList(ItemNo).Affects = "+30 Mana +20 All Res +2 Spell Lvl"
             Case "The Undead Crown"
-                ' 4 to 13.
-                ItemAff(ItemList(ItemNo).MagNo).PercentStealLife = Ran.Next(4, 14)
+                ' 4 to 14.
+                ItemAff(ItemList(ItemNo).MagNo).PercentStealLife = Ran.Next(4, 15)
                 ItemList(ItemNo).Affects = "+4-14% Steal Life"
             Case "Veil of Steel"
                 ItemAff(ItemList(ItemNo).MagNo).IncStr = 15
