@@ -60,6 +60,7 @@ Public Partial Class Diablo
                 End If
                 LineCount = LineCount + 1
             End While
+            ConfigFile.Close()
             ' Paths are built by plain concatenation, so MainLoc must end in a backslash.
             MainLoc = System.IO.Path.GetDirectoryName([System].Reflection.Assembly.GetExecutingAssembly.Location) + "\"
         Else

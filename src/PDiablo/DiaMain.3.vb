@@ -422,6 +422,7 @@ Partial Public Module DiaMain
         Dim lineIdx As Short = 0
         Dim line As String = ""
         Dim sr As New StreamReader(Diablo.MainLoc & "\Data\Dialogue.dia")
+        Try
         Do While Not sr.EndOfStream
             line = sr.ReadLine
             If line.Substring(0, 1) <> "#" Then
@@ -431,7 +432,9 @@ Partial Public Module DiaMain
                 End If
             End If
         Loop
-        sr.Close()
+        Finally
+            sr.Close()
+        End Try
         ' TalkStrArr must already exist, since Clear is called on it here.
         TalkStrArr.Clear()
 

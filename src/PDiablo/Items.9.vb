@@ -484,6 +484,7 @@ Partial Public Module Items
 
             'Open file and parse lines.
             sr = New StreamReader(Diablo.MainLoc & "\Data\BaseIt.dia")
+            Try
             While Not sr.EndOfStream
                 TLine = sr.ReadLine()
                 ' Only lines starting with an apostrophe are skipped, so a blank line is parsed
@@ -536,12 +537,15 @@ Partial Public Module Items
             End While
             ' The base table file is closed before the unique file is opened, and the same reader
             ' variable is reused.
-            sr.Close()
+            Finally
+                sr.Close()
+            End Try
 
             'Open unique item file and parse lines
             ReDim Unique(0)
             i = 0
             sr = New StreamReader(Diablo.MainLoc & "\Data\Unique.dia")
+            Try
             While Not sr.EndOfStream
                 TLine = sr.ReadLine
                 If Left(TLine, 1) <> "'" Then
@@ -589,7 +593,9 @@ Partial Public Module Items
                     i += 1
                 End If
             End While
-            sr.Close()
+            Finally
+                sr.Close()
+            End Try
 
         End If
 

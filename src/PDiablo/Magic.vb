@@ -867,6 +867,7 @@ End Sub
 
 Sub LoadSpells()
     Dim strReader As New System.IO.StreamReader(My.Forms.Diablo.MainLoc & "Spell.dia")
+    Try
     Dim ReadString As String = strReader.ReadLine()
     Dim PrevComma As Short = 0
     ' InStr is 1-based and Substring is 0-based, so PrevComma, the 1-based position of the last
@@ -939,7 +940,9 @@ Sub LoadSpells()
         
     Next LoopChar
     
-    strReader.Close()
+    Finally
+        strReader.Close()
+    End Try
     
 End Sub
 

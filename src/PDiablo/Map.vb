@@ -710,6 +710,7 @@ Public Module Map
         Else
             mrdr = New IO.StreamReader(Diablo.MainLoc & "Map" & CStr(GetMapNo()) & ".dia")
         End If
+        Try
 
         ' The file holds 1024 lines, one per cell, with y in the outer loop and x in the inner,
         ' the same order SaveMap writes. ReadLine past the end returns Nothing and the parse below
@@ -782,7 +783,9 @@ Public Module Map
             Next x
         Next y
 
-        mrdr.Close()
+        Finally
+            mrdr.Close()
+        End Try
 
         ' Picture strings are built only after the whole grid is read, because
         ' GetMapBackGroundString looks at all eight neighbours of each cell.

@@ -289,6 +289,7 @@ Partial Public Module Monster
         Else
             FR = New System.IO.StreamReader(Diablo.MainLoc & "Mon" & GetMapNo() & ".dia")
         End If
+        Try
         ' The first line holds the monster count. Each following line holds 8 comma fields: type,
         ' X, Y, facing, HP, action, action counter, timer tick.
         Dim StrChk As String = FR.ReadLine()
@@ -335,7 +336,9 @@ Partial Public Module Monster
                 MonList(Counter).MonDead = False
             Next
         End If
-        FR.Close()
+        Finally
+            FR.Close()
+        End Try
         LoadMonStats()
         LoadMonPics()
 
