@@ -1619,6 +1619,7 @@ Public Class Items
         ReDim ItType(0)
         ItemCnt = 0
         ReadFile = New StreamReader(Diablo.MainLoc + "\Data\BaseIt.dia")
+        Try
         Do Until ReadFile.EndOfStream
             TextLine = ReadFile.ReadLine
             ' Lines starting with an apostrophe are skipped. A blank line is not skipped: InStr
@@ -1683,11 +1684,14 @@ Public Class Items
                 ItemCnt += 1
             End If
         Loop
-        ReadFile.Close()
+        Finally
+            ReadFile.Close()
+        End Try
         ' Unique.dia uses exactly the same fifteen-field layout as BaseIt.dia.
         ReDim Unique(0)
         ItemCnt = 0
         ReadFile = New StreamReader(Diablo.MainLoc + "\Data\Unique.dia")
+        Try
         Do Until ReadFile.EndOfStream
             TextLine = ReadFile.ReadLine
             If Left(TextLine, 1) <> "'" Then
@@ -1740,7 +1744,9 @@ Public Class Items
                 ItemCnt += 1
             End If
         Loop
-        ReadFile.Close()
+        Finally
+            ReadFile.Close()
+        End Try
     End Sub
 
     Public Sub LoadPrefix()
@@ -1755,6 +1761,7 @@ Public Class Items
         PrefixCnt = 0
 
         ReadFile = New StreamReader(Diablo.MainLoc + "\Data\Prefix.dia")
+        Try
 
         Do Until ReadFile.EndOfStream
             TextLine = ReadFile.ReadLine
@@ -1812,7 +1819,9 @@ Public Class Items
                 PrefixCnt += 1
             End If
         Loop
-        ReadFile.Close()
+        Finally
+            ReadFile.Close()
+        End Try
     End Sub
 
     Public Sub LoadSuffix()
@@ -1827,6 +1836,7 @@ Public Class Items
         SuffixCnt = 0
 
         ReadFile = New StreamReader(Diablo.MainLoc + "\Data\Suffix.dia")
+        Try
 
         Do Until ReadFile.EndOfStream
             TextLine = ReadFile.ReadLine
@@ -1882,7 +1892,9 @@ Public Class Items
                 SuffixCnt += 1
             End If
         Loop
-        ReadFile.Close()
+        Finally
+            ReadFile.Close()
+        End Try
     End Sub
 
     Public Sub SaveItems()
@@ -1956,6 +1968,7 @@ Public Class Items
         ReDim ItemList(0)
         ItemsCnt = 0
         ReadFile = New StreamReader(Diablo.MainLoc + "Item.dia")
+        Try
         Do Until ReadFile.EndOfStream
             TextLine = ReadFile.ReadLine
             If Left(TextLine, 1) <> "'" Then
@@ -2006,11 +2019,14 @@ Public Class Items
                 ItemsCnt += 1
             End If
         Loop
-        ReadFile.Close()
+        Finally
+            ReadFile.Close()
+        End Try
         'Affects.dia
         ReDim ItemAff(0)
         ItemsCnt = 0
         ReadFile = New StreamReader(Diablo.MainLoc + "MgAff.dia")
+        Try
         Do Until ReadFile.EndOfStream
             TextLine = ReadFile.ReadLine
             If Left(TextLine, 1) <> "'" Then
@@ -2085,6 +2101,8 @@ Public Class Items
                 ItemsCnt += 1
             End If
         Loop
-        ReadFile.Close()
+        Finally
+            ReadFile.Close()
+        End Try
     End Sub
 End Class

@@ -515,6 +515,7 @@ Public Class Magic
         ' index order. Only fields followed by a comma are read, so no field may itself contain a
         ' comma.
         Dim SR As New IO.StreamReader(Diablo.MainLoc & "Spell.dia")
+        Try
         Dim CurrStrLoc As Short = 0
         Dim CurrMaxStrLoc As Short
         Dim LineReader As String
@@ -578,7 +579,9 @@ Public Class Magic
             CurrStrLoc = CurrMaxStrLoc
             CurrMaxStrLoc = Len(LineReader)
         Next i
-        SR.Close()
+        Finally
+            SR.Close()
+        End Try
 
     End Sub
     Public Sub SaveSpells()

@@ -886,6 +886,7 @@ Public Class Main
     End Sub
     Sub LoadGameVars()
         Dim Dest As New IO.StreamReader(Diablo.MainLoc & "GV.dia")
+        Try
         Dim Text As String
         Dim StartPos, EndPos As Short
         ' Every line is parsed in full and overwrites GameVars, so the last line in the file wins.
@@ -962,7 +963,9 @@ Public Class Main
                 EndPos = Len(Text) : GameVars.ButcherQuest = CBool(Text.Substring(StartPos, EndPos - StartPos))
             End If
         Loop
-        Dest.Close()
+        Finally
+            Dest.Close()
+        End Try
     End Sub
     Sub LoadAllFiles()
         IO.File.Copy(Diablo.MainLoc & "Save\Item.dia", Diablo.MainLoc & "Item.dia", True)

@@ -1198,6 +1198,7 @@ Public Class Map
         Else
             MaNo = New StreamReader(Diablo.MainLoc & "Map" & GetMapNo() & ".dia")
         End If
+        Try
 
         Dim starti, lenst As Short
 
@@ -1270,7 +1271,9 @@ Public Class Map
             Next
         Next
 
-        MaNo.Close()
+        Finally
+            MaNo.Close()
+        End Try
 
         'Change the map
         If Diablo.Mn.GameVars.LevelNo = 0 Then

@@ -902,6 +902,7 @@ Here:
         ' MonType,X,Y,Facing,CurrHP,MonAction,MonActCounter,MonTimerTick. This is the same order
         ' SaveMon writes.
         Fil = New System.IO.StreamReader(Diablo.MainLoc & "Mon" & Diablo.Mp.GetMapNo & ".dia")
+        Try
         St = Fil.ReadLine
         MapMonNo = CByte(St)
         ReDim MonList(MapMonNo - 1)
@@ -937,7 +938,9 @@ Here:
             MonList(I).MonTimerTick = CShort(St.Substring(I2, Tc - I2))
             MonList(I).MonDead = False
         Next I
-        Fil.Close()
+        Finally
+            Fil.Close()
+        End Try
 
         LoadMonPics()
         ' The on-screen list starts empty and holds only -1 until LoadMonScrList is called.
