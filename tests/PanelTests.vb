@@ -146,6 +146,52 @@ Public Class PanelTests
         Assert.Equal(0, CInt(DiabChar.CharVar.InvCells(9, 1)))
     End Sub
 
+    <Fact>
+    Public Sub HeldItemGoesOnlyWhereEveryCellItCoversIsFree()
+        NewGame(0)
+        TapAt(InvBtnX, TopBtnY)
+        Dim amulet As Short = NewItem("Amulet"), axe As Short = NewItem("Axe")
+        Assert.True(AddToInvCell(axe, 7, 0))
+        Assert.True(AddToInvCell(amulet, 6, 1))
+        TapGrid(7, 0)
+        ' At (5, 0) the 2x3 axe would cover (6, 1), where the amulet lies.
+        TapGrid(5, 0)
+        Assert.Equal(New Point(6, 1), CellOf(amulet))
+        Assert.Equal(New Point(-1, -1), CellOf(axe))
+    End Sub
+
+    <Fact>
+    Public Sub HeldItemThatDoesNotFitOnAGoldPileLeavesThePile()
+        NewGame(0)
+        TapAt(InvBtnX, TopBtnY)
+        Dim gold As Short = NewItem("Gold"), axe As Short = NewItem("Axe")
+        Items.ItemList(gold).Count = 1000
+        Assert.True(AddToInvCell(gold, 9, 3))
+        Assert.True(AddToInvCell(axe, 7, 0))
+        TapGrid(7, 0)
+        TapGrid(9, 3)
+        Assert.Equal(New Point(9, 3), CellOf(gold))
+        Assert.Equal(1000, CInt(Items.ItemList(gold).Count))
+    End Sub
+
+    <Fact>
+    Public Sub DropAtTheMapsEdgeFindsTheNearestFreeCellOnTheMap()
+        NewGame(0)
+        PlaceHero(1, 10)
+        For x = 0 To 3
+            For y = 8 To 12
+                Map.MapList(x, y).CellBg = 2 : Map.MapList(x, y).Treasure = 0 : Map.MapList(x, y).HasObject = 0
+            Next
+        Next
+        ' An item lies under the hero and the nearest free floor is two cells east, past the edge's ring.
+        Map.MapList(1, 10).CellBg = 1 : Map.MapList(1, 10).Treasure = NewItem("Amulet")
+        Map.MapList(3, 10).CellBg = 1
+        TapAt(InvBtnX, TopBtnY)
+        TapGrid(2, 0)
+        TapSlot("Drop")
+        Assert.Equal(5, CInt(Map.MapList(3, 10).Treasure))
+    End Sub
+
     <Theory>
     <InlineData(0, "Cap", "Head", True)>
     <InlineData(0, "Amulet", "Neck", True)>

@@ -144,6 +144,7 @@ Public Class SpellTests
     <InlineData(1)>
     <InlineData(2)>
     <InlineData(3)>
+    <InlineData(3, 12)>
     <InlineData(6)>
     <InlineData(8)>
     <InlineData(10)>
@@ -152,10 +153,12 @@ Public Class SpellTests
     <InlineData(18)>
     <InlineData(25)>
     <InlineData(26)>
-    Public Sub MissileSpellCastOnTheMapHurtsTheMonster(ByVal Spell As Integer)
+    Public Sub MissileSpellCastOnTheMapHurtsTheMonster(ByVal Spell As Integer, Optional ByVal Level As Byte = 1)
         ToLevel1()
         Foes(11, 13)
         Ready(Spell)
+        ' Holy Bolt costs 7, less 1 a level above the first: at level 12 the discount passes the cost.
+        Magic.Spells(Spell).SpellLvl = Level
         Dim mana As Short = DiabChar.CharVar.CurrMana
         TapCentre(11, 13)
         Tick(60)
