@@ -133,19 +133,32 @@ Public Module Drawing
       DrGr.DrawString(WriteText, TextFont, TextBrush, X, Y)
     End Using
   End Sub
+  ''' <summary>
+  ''' Copies a locked 24-bit bitmap's pixels to or from an array of Width * 3 bytes a row. Each row
+  ''' of the bitmap takes Stride bytes, rounded up to a multiple of 4, so a 14-pixel row holds 42
+  ''' bytes of pixels and 2 of padding.
+  ''' </summary>
+  Private Sub CopyRows(ByVal bmd As System.Drawing.Imaging.BitmapData, ByVal pixels() As Byte, ByVal ToImage As Boolean)
+    For row As Integer = 0 To bmd.Height - 1
+      If ToImage Then
+        System.Runtime.InteropServices.Marshal.Copy(pixels, row * bmd.Width * 3, New IntPtr(bmd.Scan0.ToInt64() + row * bmd.Stride), bmd.Width * 3)
+      Else
+        System.Runtime.InteropServices.Marshal.Copy(New IntPtr(bmd.Scan0.ToInt64() + row * bmd.Stride), pixels, row * bmd.Width * 3, bmd.Width * 3)
+      End If
+    Next
+  End Sub
   Private Function LockUnlockBits(ByVal bmp As Bitmap, ByVal RGBValue As Integer, ByVal Intensity As Integer) As Image
     Dim pf As System.Drawing.Imaging.PixelFormat = System.Drawing.Imaging.PixelFormat.Format24bppRgb
 
     ' Bytes come 3 per pixel in blue, green, red order, which is why red is offset 2 below.
     Dim bmd As System.Drawing.Imaging.BitmapData = bmp.LockBits(New Rectangle(0, 0, bmp.Width, bmp.Height), System.Drawing.Imaging.ImageLockMode.ReadWrite, pf)
 
-    Dim Scan0 As IntPtr = bmd.Scan0 'mem adress of the first line of pixels
     Dim size As Integer = bmp.Width * bmp.Height * 3 'The size of pixel data 'MaxC C3 'byte
     ' VB array bounds are upper indexes, so this holds size + 1 bytes. Copy moves only size of
     ' them, so the extra byte is never written back.
     Dim pixels(size) As Byte
 
-    System.Runtime.InteropServices.Marshal.Copy(Scan0, pixels, 0, size) 'Copies [size] bytes to the array
+    CopyRows(bmd, pixels, False) 'Copies the pixel rows to the array
     'First byte is BLUE
     For Z As Integer = RGBValue To pixels.Length - 1 Step 3
       ' pixels(Z) widens to Integer before the add, so this test cannot overflow a Byte. Red 200
@@ -159,7 +172,7 @@ Public Module Drawing
 
     ' The copy back must happen before UnlockBits, because afterwards Scan0 no longer points at
     ' the bitmap's pixels.
-    System.Runtime.InteropServices.Marshal.Copy(pixels, 0, Scan0, size) 'Copies [size] bytes to the image from the array 'C2
+    CopyRows(bmd, pixels, True) 'Copies the pixel rows back to the image
 
     bmp.UnlockBits(bmd) 'Unlocks pixel data so it can be used again
     Return bmp
@@ -179,13 +192,10 @@ Public Module Drawing
 
     'set addresses to pixel data with pf formating
     Dim bmd As System.Drawing.Imaging.BitmapData = bmp.LockBits(New Rectangle(0, 0, bmp.Width, bmp.Height), System.Drawing.Imaging.ImageLockMode.ReadWrite, pf)
-    Dim Scan0 As IntPtr = bmd.Scan0 ' gets memory address of the 1st line of pixels
     Dim size As Integer = bmp.Width * bmp.Height * 3 'The size of pixel data((size) base 1 )
     Dim pixels(size) As Byte 'Gets size'byte 'C3
 
-    For row As Integer = 0 To bmp.Height - 1
-      System.Runtime.InteropServices.Marshal.Copy(New IntPtr(Scan0.ToInt64() + row * bmd.Stride), pixels, row * bmp.Width * 3, bmp.Width * 3) 'Copies one row of pixel bytes to the array
-    Next
+    CopyRows(bmd, pixels, False) 'Copies the pixel rows to the array
 
     Dim red, green, blue As Integer 'orig rgb values
 
@@ -250,9 +260,7 @@ Public Module Drawing
       Next
     End If
 
-    For row As Integer = 0 To bmp.Height - 1
-      System.Runtime.InteropServices.Marshal.Copy(pixels, row * bmp.Width * 3, New IntPtr(Scan0.ToInt64() + row * bmd.Stride), bmp.Width * 3) 'Copies one row of pixel bytes back to the image
-    Next
+    CopyRows(bmd, pixels, True) 'Copies the pixel rows back to the image
 
     bmp.UnlockBits(bmd) 'Unlocks pixel data so it can be used again 
     Return bmp
@@ -268,11 +276,10 @@ Public Module Drawing
 
     'set addresses to pixel data with pf formating
     Dim bmd As System.Drawing.Imaging.BitmapData = bmp.LockBits(New Rectangle(0, 0, bmp.Width, bmp.Height), System.Drawing.Imaging.ImageLockMode.ReadWrite, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
-    Dim Scan0 As IntPtr = bmd.Scan0 ' gets memory address of the 1st line of pixels
     Dim size As Integer = bmp.Width * bmp.Height * 3 'The size of pixel data((size) base 1 )
     Dim pixels(size) As Byte 'Gets size'byte
 
-    System.Runtime.InteropServices.Marshal.Copy(Scan0, pixels, 0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, False) 'Copies the pixel rows to the array
 
     'looping  pixels(R, G, B)
     For Z As Integer = 0 To pixels.Length - 3 Step 3
@@ -297,7 +304,7 @@ Public Module Drawing
       pixels(Z + 2) = CByte(red)
     Next
 
-    System.Runtime.InteropServices.Marshal.Copy(pixels, 0, Scan0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, True) 'Copies the pixel rows back to the image
 
     bmp.UnlockBits(bmd) 'Unlocks pixel data so it can be used again 
     Return bmp
@@ -312,11 +319,10 @@ Public Module Drawing
 
     'set addresses to pixel data with pf formating
     Dim bmd As System.Drawing.Imaging.BitmapData = bmp.LockBits(New Rectangle(0, 0, bmp.Width, bmp.Height), System.Drawing.Imaging.ImageLockMode.ReadWrite, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
-    Dim Scan0 As IntPtr = bmd.Scan0 ' gets memory address of the 1st line of pixels
     Dim size As Integer = bmp.Width * bmp.Height * 3 'The size of pixel data((size) base 1 )
     Dim pixels(size) As Byte 'Gets size'byte
 
-    System.Runtime.InteropServices.Marshal.Copy(Scan0, pixels, 0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, False) 'Copies the pixel rows to the array
 
     'looping  pixels(R, G, B)
     For Z As Integer = 0 To pixels.Length - 3 Step 3
@@ -347,7 +353,7 @@ Public Module Drawing
       pixels(Z + 2) = CByte(red)
     Next
 
-    System.Runtime.InteropServices.Marshal.Copy(pixels, 0, Scan0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, True) 'Copies the pixel rows back to the image
 
     bmp.UnlockBits(bmd) 'Unlocks pixel data so it can be used again 
     Return bmp
@@ -362,11 +368,10 @@ Public Module Drawing
 
     'set addresses to pixel data with pf formating
     Dim bmd As System.Drawing.Imaging.BitmapData = bmp.LockBits(New Rectangle(0, 0, bmp.Width, bmp.Height), System.Drawing.Imaging.ImageLockMode.ReadWrite, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
-    Dim Scan0 As IntPtr = bmd.Scan0 ' gets memory address of the 1st line of pixels
     Dim size As Integer = bmp.Width * bmp.Height * 3 'The size of pixel data((size) base 1 )
     Dim pixels(size) As Byte 'Gets size'byte
 
-    System.Runtime.InteropServices.Marshal.Copy(Scan0, pixels, 0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, False) 'Copies the pixel rows to the array
 
     'looping  pixels(R, G, B)
     For Z As Integer = 0 To pixels.Length - 3 Step 3
@@ -398,7 +403,7 @@ Public Module Drawing
       pixels(Z + 2) = CByte(red)
     Next
 
-    System.Runtime.InteropServices.Marshal.Copy(pixels, 0, Scan0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, True) 'Copies the pixel rows back to the image
 
     bmp.UnlockBits(bmd) 'Unlocks pixel data so it can be used again 
     Return bmp
@@ -412,11 +417,10 @@ Public Module Drawing
 
     'set addresses to pixel data with pf formating
     Dim bmd As System.Drawing.Imaging.BitmapData = bmp.LockBits(New Rectangle(0, 0, bmp.Width, bmp.Height), System.Drawing.Imaging.ImageLockMode.ReadWrite, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
-    Dim Scan0 As IntPtr = bmd.Scan0 ' gets memory address of the 1st line of pixels
     Dim size As Integer = bmp.Width * bmp.Height * 3 'The size of pixel data((size) base 1 )
     Dim pixels(size) As Byte 'Gets size'byte
 
-    System.Runtime.InteropServices.Marshal.Copy(Scan0, pixels, 0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, False) 'Copies the pixel rows to the array
 
     'looping  pixels(R, G, B)
     For Z As Integer = 0 To pixels.Length - 3 Step 3
@@ -440,7 +444,7 @@ Public Module Drawing
       pixels(Z + 2) = CByte(red)
     Next
 
-    System.Runtime.InteropServices.Marshal.Copy(pixels, 0, Scan0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, True) 'Copies the pixel rows back to the image
 
     bmp.UnlockBits(bmd) 'Unlocks pixel data so it can be used again 
     Return bmp
@@ -455,11 +459,10 @@ Public Module Drawing
 
     'set addresses to pixel data with pf formating
     Dim bmd As System.Drawing.Imaging.BitmapData = bmp.LockBits(New Rectangle(0, 0, bmp.Width, bmp.Height), System.Drawing.Imaging.ImageLockMode.ReadWrite, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
-    Dim Scan0 As IntPtr = bmd.Scan0 ' gets memory address of the 1st line of pixels
     Dim size As Integer = bmp.Width * bmp.Height * 3 'The size of pixel data((size) base 1 )
     Dim pixels(size) As Byte 'Gets size'byte
 
-    System.Runtime.InteropServices.Marshal.Copy(Scan0, pixels, 0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, False) 'Copies the pixel rows to the array
 
     'looping  pixels(R, G, B)
     For Z As Integer = 0 To pixels.Length - 3 Step 3
@@ -486,7 +489,7 @@ Public Module Drawing
       pixels(Z + 2) = CByte(red)
     Next
 
-    System.Runtime.InteropServices.Marshal.Copy(pixels, 0, Scan0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, True) 'Copies the pixel rows back to the image
 
     bmp.UnlockBits(bmd) 'Unlocks pixel data so it can be used again 
     Return bmp
@@ -497,11 +500,10 @@ Public Module Drawing
 
     'set addresses to pixel data with pf formating
     Dim bmd As System.Drawing.Imaging.BitmapData = bmp.LockBits(New Rectangle(0, 0, bmp.Width, bmp.Height), System.Drawing.Imaging.ImageLockMode.ReadWrite, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
-    Dim Scan0 As IntPtr = bmd.Scan0 ' gets memory address of the 1st line of pixels
     Dim size As Integer = bmp.Width * bmp.Height * 3 'The size of pixel data((size) base 1 )
     Dim pixels(size) As Byte 'Gets size'byte
 
-    System.Runtime.InteropServices.Marshal.Copy(Scan0, pixels, 0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, False) 'Copies the pixel rows to the array
     Dim Temp As Byte
     'looping  pixels(R, G, B)
     For Z As Integer = 0 To pixels.Length - 3 Step 3
@@ -528,7 +530,7 @@ Public Module Drawing
       pixels(Z + 2) = CByte(red)
     Next
 
-    System.Runtime.InteropServices.Marshal.Copy(pixels, 0, Scan0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, True) 'Copies the pixel rows back to the image
 
     bmp.UnlockBits(bmd) 'Unlocks pixel data so it can be used again 
     Return bmp
@@ -539,11 +541,10 @@ Public Module Drawing
 
     'set addresses to pixel data with pf formating
     Dim bmd As System.Drawing.Imaging.BitmapData = bmp.LockBits(New Rectangle(0, 0, bmp.Width, bmp.Height), System.Drawing.Imaging.ImageLockMode.ReadWrite, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
-    Dim Scan0 As IntPtr = bmd.Scan0 ' gets memory address of the 1st line of pixels
     Dim size As Integer = bmp.Width * bmp.Height * 3 'The size of pixel data((size) base 1 )
     Dim pixels(size) As Byte 'Gets size'byte
 
-    System.Runtime.InteropServices.Marshal.Copy(Scan0, pixels, 0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, False) 'Copies the pixel rows to the array
     Dim Temp As Byte
     'looping  pixels(R, G, B)
     For Z As Integer = 0 To pixels.Length - 3 Step 3
@@ -567,7 +568,7 @@ Public Module Drawing
       pixels(Z + 2) = CByte(red)
     Next
 
-    System.Runtime.InteropServices.Marshal.Copy(pixels, 0, Scan0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, True) 'Copies the pixel rows back to the image
 
     bmp.UnlockBits(bmd) 'Unlocks pixel data so it can be used again 
     Return bmp
@@ -578,11 +579,10 @@ Public Module Drawing
 
     'set addresses to pixel data with pf formating
     Dim bmd As System.Drawing.Imaging.BitmapData = bmp.LockBits(New Rectangle(0, 0, bmp.Width, bmp.Height), System.Drawing.Imaging.ImageLockMode.ReadWrite, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
-    Dim Scan0 As IntPtr = bmd.Scan0 ' gets memory address of the 1st line of pixels
     Dim size As Integer = bmp.Width * bmp.Height * 3 'The size of pixel data((size) base 1 )
     Dim pixels(size) As Byte 'Gets size'byte
 
-    System.Runtime.InteropServices.Marshal.Copy(Scan0, pixels, 0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, False) 'Copies the pixel rows to the array
 
     Dim Temp As Byte
     'looping  pixels(R, G, B)
@@ -607,7 +607,7 @@ Public Module Drawing
       pixels(Z + 2) = CByte(red)
     Next
 
-    System.Runtime.InteropServices.Marshal.Copy(pixels, 0, Scan0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, True) 'Copies the pixel rows back to the image
 
     bmp.UnlockBits(bmd) 'Unlocks pixel data so it can be used again 
     Return bmp
@@ -618,11 +618,10 @@ Public Module Drawing
 
     'set addresses to pixel data with pf formating
     Dim bmd As System.Drawing.Imaging.BitmapData = bmp.LockBits(New Rectangle(0, 0, bmp.Width, bmp.Height), System.Drawing.Imaging.ImageLockMode.ReadWrite, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
-    Dim Scan0 As IntPtr = bmd.Scan0 ' gets memory address of the 1st line of pixels
     Dim size As Integer = bmp.Width * bmp.Height * 3 'The size of pixel data((size) base 1 )
     Dim pixels(size) As Byte 'Gets size'byte
 
-    System.Runtime.InteropServices.Marshal.Copy(Scan0, pixels, 0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, False) 'Copies the pixel rows to the array
 
     'looping  pixels(R, G, B)
     For Z As Integer = 0 To pixels.Length - 3 Step 3
@@ -656,7 +655,7 @@ Public Module Drawing
       pixels(Z + 2) = CByte(red)
     Next
 
-    System.Runtime.InteropServices.Marshal.Copy(pixels, 0, Scan0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, True) 'Copies the pixel rows back to the image
 
     bmp.UnlockBits(bmd) 'Unlocks pixel data so it can be used again 
     Return bmp
@@ -671,11 +670,10 @@ Public Module Drawing
 
     'set addresses to pixel data with pf formating
     Dim bmd As System.Drawing.Imaging.BitmapData = bmp.LockBits(New Rectangle(0, 0, bmp.Width, bmp.Height), System.Drawing.Imaging.ImageLockMode.ReadWrite, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
-    Dim Scan0 As IntPtr = bmd.Scan0 ' gets memory address of the 1st line of pixels
     Dim size As Integer = bmp.Width * bmp.Height * 3 'The size of pixel data((size) base 1 )
     Dim pixels(size) As Byte 'Gets size'byte
 
-    System.Runtime.InteropServices.Marshal.Copy(Scan0, pixels, 0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, False) 'Copies the pixel rows to the array
 
     'looping  pixels(R, G, B)
     For Z As Integer = 0 To pixels.Length - 3 Step 3
@@ -705,7 +703,7 @@ Public Module Drawing
       pixels(Z + 2) = CByte(red)
     Next
 
-    System.Runtime.InteropServices.Marshal.Copy(pixels, 0, Scan0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, True) 'Copies the pixel rows back to the image
 
     bmp.UnlockBits(bmd) 'Unlocks pixel data so it can be used again 
     Return bmp
@@ -720,11 +718,10 @@ Public Module Drawing
 
     'set addresses to pixel data with pf formating
     Dim bmd As System.Drawing.Imaging.BitmapData = bmp.LockBits(New Rectangle(0, 0, bmp.Width, bmp.Height), System.Drawing.Imaging.ImageLockMode.ReadWrite, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
-    Dim Scan0 As IntPtr = bmd.Scan0 ' gets memory address of the 1st line of pixels
     Dim size As Integer = bmp.Width * bmp.Height * 3 'The size of pixel data((size) base 1 )
     Dim pixels(size) As Byte 'Gets size'byte
 
-    System.Runtime.InteropServices.Marshal.Copy(Scan0, pixels, 0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, False) 'Copies the pixel rows to the array
 
     'looping  pixels(R, G, B)
     For Z As Integer = 0 To pixels.Length - 3 Step 3
@@ -747,7 +744,7 @@ Public Module Drawing
       pixels(Z + 2) = CByte(red)
     Next
 
-    System.Runtime.InteropServices.Marshal.Copy(pixels, 0, Scan0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, True) 'Copies the pixel rows back to the image
 
     bmp.UnlockBits(bmd) 'Unlocks pixel data so it can be used again 
     Return bmp
@@ -758,11 +755,10 @@ Public Module Drawing
 
     'set addresses to pixel data with pf formating
     Dim bmd As System.Drawing.Imaging.BitmapData = bmp.LockBits(New Rectangle(0, 0, bmp.Width, bmp.Height), System.Drawing.Imaging.ImageLockMode.ReadWrite, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
-    Dim Scan0 As IntPtr = bmd.Scan0 ' gets memory address of the 1st line of pixels
     Dim size As Integer = bmp.Width * bmp.Height * 3 'The size of pixel data((size) base 1 )
     Dim pixels(size) As Byte 'Gets size'byte
 
-    System.Runtime.InteropServices.Marshal.Copy(Scan0, pixels, 0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, False) 'Copies the pixel rows to the array
 
     'looping  pixels(R, G, B)
     For Z As Integer = 0 To pixels.Length - 3 Step 3
@@ -792,7 +788,7 @@ Public Module Drawing
       pixels(Z + 2) = CByte(red)
     Next
 
-    System.Runtime.InteropServices.Marshal.Copy(pixels, 0, Scan0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, True) 'Copies the pixel rows back to the image
 
     bmp.UnlockBits(bmd) 'Unlocks pixel data so it can be used again 
     Return bmp
@@ -803,11 +799,10 @@ Public Module Drawing
 
     'set addresses to pixel data with pf formating
     Dim bmd As System.Drawing.Imaging.BitmapData = bmp.LockBits(New Rectangle(0, 0, bmp.Width, bmp.Height), System.Drawing.Imaging.ImageLockMode.ReadWrite, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
-    Dim Scan0 As IntPtr = bmd.Scan0 ' gets memory address of the 1st line of pixels
     Dim size As Integer = bmp.Width * bmp.Height * 3 'The size of pixel data((size) base 1 )
     Dim pixels(size) As Byte 'Gets size'byte
 
-    System.Runtime.InteropServices.Marshal.Copy(Scan0, pixels, 0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, False) 'Copies the pixel rows to the array
 
     'looping  pixels(R, G, B)
     For Z As Integer = 0 To pixels.Length - 3 Step 3
@@ -835,7 +830,7 @@ Public Module Drawing
       pixels(Z + 2) = CByte(red)
     Next
 
-    System.Runtime.InteropServices.Marshal.Copy(pixels, 0, Scan0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, True) 'Copies the pixel rows back to the image
 
     bmp.UnlockBits(bmd) 'Unlocks pixel data so it can be used again 
     Return bmp
@@ -849,11 +844,10 @@ Public Module Drawing
 
     'set addresses to pixel data with pf formating
     Dim bmd As System.Drawing.Imaging.BitmapData = bmp.LockBits(New Rectangle(0, 0, bmp.Width, bmp.Height), System.Drawing.Imaging.ImageLockMode.ReadWrite, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
-    Dim Scan0 As IntPtr = bmd.Scan0 ' gets memory address of the 1st line of pixels
     Dim size As Integer = bmp.Width * bmp.Height * 3 'The size of pixel data((size) base 1 )
     Dim pixels(size) As Byte 'Gets size'byte
 
-    System.Runtime.InteropServices.Marshal.Copy(Scan0, pixels, 0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, False) 'Copies the pixel rows to the array
 
     'looping  pixels(R, G, B)
     For Z As Integer = 0 To pixels.Length - 3 Step 3
@@ -876,7 +870,7 @@ Public Module Drawing
       pixels(Z + 2) = CByte(red)
     Next
 
-    System.Runtime.InteropServices.Marshal.Copy(pixels, 0, Scan0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, True) 'Copies the pixel rows back to the image
 
     bmp.UnlockBits(bmd) 'Unlocks pixel data so it can be used again 
     Return bmp
@@ -890,11 +884,10 @@ Public Module Drawing
 
     'set addresses to pixel data with pf formating
     Dim bmd As System.Drawing.Imaging.BitmapData = bmp.LockBits(New Rectangle(0, 0, bmp.Width, bmp.Height), System.Drawing.Imaging.ImageLockMode.ReadWrite, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
-    Dim Scan0 As IntPtr = bmd.Scan0 ' gets memory address of the 1st line of pixels
     Dim size As Integer = bmp.Width * bmp.Height * 3 'The size of pixel data((size) base 1 )
     Dim pixels(size) As Byte 'Gets size'byte
 
-    System.Runtime.InteropServices.Marshal.Copy(Scan0, pixels, 0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, False) 'Copies the pixel rows to the array
 
     'looping  pixels(R, G, B)
     For Z As Integer = 0 To pixels.Length - 3 Step 3
@@ -917,7 +910,7 @@ Public Module Drawing
       pixels(Z + 2) = CByte(red)
     Next
 
-    System.Runtime.InteropServices.Marshal.Copy(pixels, 0, Scan0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, True) 'Copies the pixel rows back to the image
 
     bmp.UnlockBits(bmd) 'Unlocks pixel data so it can be used again 
     Return bmp
@@ -928,11 +921,10 @@ Public Module Drawing
 
     'set addresses to pixel data with pf formating
     Dim bmd As System.Drawing.Imaging.BitmapData = bmp.LockBits(New Rectangle(0, 0, bmp.Width, bmp.Height), System.Drawing.Imaging.ImageLockMode.ReadWrite, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
-    Dim Scan0 As IntPtr = bmd.Scan0 ' gets memory address of the 1st line of pixels
     Dim size As Integer = bmp.Width * bmp.Height * 3 'The size of pixel data((size) base 1 )
     Dim pixels(size) As Byte 'Gets size'byte
 
-    System.Runtime.InteropServices.Marshal.Copy(Scan0, pixels, 0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, False) 'Copies the pixel rows to the array
 
     'looping  pixels(R, G, B)
     For Z As Integer = 0 To pixels.Length - 3 Step 3
@@ -949,7 +941,7 @@ Public Module Drawing
       pixels(Z + 2) = red
     Next
 
-    System.Runtime.InteropServices.Marshal.Copy(pixels, 0, Scan0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, True) 'Copies the pixel rows back to the image
 
     bmp.UnlockBits(bmd) 'Unlocks pixel data so it can be used again 
     Return bmp
@@ -960,11 +952,10 @@ Public Module Drawing
 
     'set addresses to pixel data with pf formating
     Dim bmd As System.Drawing.Imaging.BitmapData = bmp.LockBits(New Rectangle(0, 0, bmp.Width, bmp.Height), System.Drawing.Imaging.ImageLockMode.ReadWrite, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
-    Dim Scan0 As IntPtr = bmd.Scan0 ' gets memory address of the 1st line of pixels
     Dim size As Integer = bmp.Width * bmp.Height * 3 'The size of pixel data((size) base 1 )
     Dim pixels(size) As Byte 'Gets size'byte
 
-    System.Runtime.InteropServices.Marshal.Copy(Scan0, pixels, 0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, False) 'Copies the pixel rows to the array
 
     ' ShadeLvl 100 leaves colours unchanged and lower values darken. CByte rounds half to even, so
     ' a channel of 201 at level 50 gives 100.
@@ -990,7 +981,7 @@ Public Module Drawing
       pixels(Z + 2) = red
     Next
 
-    System.Runtime.InteropServices.Marshal.Copy(pixels, 0, Scan0, size) 'Copies [size] bytes to the array 'C2
+    CopyRows(bmd, pixels, True) 'Copies the pixel rows back to the image
 
     bmp.UnlockBits(bmd) 'Unlocks pixel data so it can be used again 
     Return bmp
