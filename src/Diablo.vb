@@ -200,17 +200,17 @@ Public Partial Class Diablo
         Else
             If ResType = 1 Then
                 Dim ClearMainScr As New Rectangle(0, 0, 320, 240)
-                DGr.FillRectangle(New SolidBrush(Color.Black), ClearMainScr)
+                DGr.FillRectangle(Brushes.Black, ClearMainScr)
             Else
                 Dim ClearMainScr As New Rectangle(0, 0, 640, 480)
-                DGr.FillRectangle(New SolidBrush(Color.Black), ClearMainScr)
+                DGr.FillRectangle(Brushes.Black, ClearMainScr)
             End If
             DiaMain.DrawMain(1)
         End If
 
-        DGr.FillRectangle(New SolidBrush(Color.Gray), SurroundBar)
-        DGr.FillRectangle(New SolidBrush(Color.ForestGreen), ProgBar)
-        DGr.DrawString("www.pocketgames.example    -    Pocket Diablo v0.7", New Font("Arial", 7, FontStyle.Regular), New SolidBrush(Color.White), SurroundBar.X + (20 * ResType), SurroundBar.Y - 1)
+        DGr.FillRectangle(Brushes.Gray, SurroundBar)
+        DGr.FillRectangle(Brushes.ForestGreen, ProgBar)
+        DGr.DrawString("www.pocketgames.example    -    Pocket Diablo v0.7", New Font("Arial", 7, FontStyle.Regular), Brushes.White, SurroundBar.X + (20 * ResType), SurroundBar.Y - 1)
     End Sub
 
     Private Sub Diablo_Closed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Closed
@@ -359,9 +359,9 @@ Public Partial Class Diablo
             If y >= (87 * ResType) And y < (108 * ResType) Then
                 If InGame = 0 Then
                     Status = 2
-                    DrGr.FillRectangle(New SolidBrush(Color.Black), New Rectangle(0, 0, Background.Width, Background.Height))
+                    DrGr.FillRectangle(Brushes.Black, New Rectangle(0, 0, Background.Width, Background.Height))
                     DiabDrawImage(ChooseChar, 46, 37)
-                    DrGr.DrawString("SELECT A CHARACTER", New Font("Arial", 9, FontStyle.Regular), New SolidBrush(Color.Gold), 150 * ResType, 47 * ResType)
+                    DrGr.DrawString("SELECT A CHARACTER", New Font("Arial", 9, FontStyle.Regular), Brushes.Gold, 150 * ResType, 47 * ResType)
                     DrawToScreen()
                     SoundPlay("titlslct.wav")
                     LoadItType()
@@ -389,8 +389,8 @@ Public Partial Class Diablo
                 Else
                     LoadCharName.Clear()
                 End If
-                DrGr.FillRectangle(New SolidBrush(Color.Black), New Rectangle(0, 0, Me.Width, Me.Height))
-                DrGr.DrawString("SELECT A CHARACTER", New Font("Arial", 9, FontStyle.Regular), New SolidBrush(Color.Gold), 80 * ResType, 47 * ResType)
+                DrGr.FillRectangle(Brushes.Black, New Rectangle(0, 0, Me.Width, Me.Height))
+                DrGr.DrawString("SELECT A CHARACTER", New Font("Arial", 9, FontStyle.Regular), Brushes.Gold, 80 * ResType, 47 * ResType)
                 Dim CharName As String = ""
                 Dim SaveFile As New System.IO.DirectoryInfo(MainLoc & "Save")
                 CharNo = 0
@@ -399,10 +399,10 @@ Public Partial Class Diablo
                 ' match the index arithmetic in StatusFiveClick.
                 For Each MainDirectory In SaveFile.GetDirectories
                     CharNo = CharNo + 1
-                    DrGr.DrawString(MainDirectory.Name, New Font("Arial", 7, FontStyle.Regular), New SolidBrush(Color.Gold), 80 * ResType, (50 + (CharNo * 12)) * ResType)
+                    DrGr.DrawString(MainDirectory.Name, New Font("Arial", 7, FontStyle.Regular), Brushes.Gold, 80 * ResType, (50 + (CharNo * 12)) * ResType)
                     LoadCharName.Add(MainDirectory.Name)
                 Next
-                DrGr.DrawString("CANCEL", New Font("Arial", 9, FontStyle.Regular), New SolidBrush(Color.Gold), 150 * ResType, 220 * ResType)
+                DrGr.DrawString("CANCEL", New Font("Arial", 9, FontStyle.Regular), Brushes.Gold, 150 * ResType, 220 * ResType)
 
                 DrawToScreen()
                 SoundPlay("titlslct.wav")
@@ -479,10 +479,10 @@ Public Partial Class Diablo
 
                 SystemSettings.ScreenOrientation = 1
 
-                DrGr.FillRectangle(New SolidBrush(Color.Black), New Rectangle(0, 0, Background.Width, Background.Height))
+                DrGr.FillRectangle(Brushes.Black, New Rectangle(0, 0, Background.Width, Background.Height))
 
                 DiabDrawImage(Done, 100, 115)
-                DrGr.DrawString("ENTER YOUR NAME", New Font("Arial", 9, FontStyle.Regular), New SolidBrush(Color.Gold), 100 * ResType, 47 * ResType)
+                DrGr.DrawString("ENTER YOUR NAME", New Font("Arial", 9, FontStyle.Regular), Brushes.Gold, 100 * ResType, 47 * ResType)
                 DrawToScreen()
             End If
         End If
@@ -498,12 +498,12 @@ Public Partial Class Diablo
                 ' starting the game.
                 If System.IO.File.Exists((MainLoc & "Save\" & PName.Text & "\Char.dia").Replace("\", "/")) = True Then
                     Status = 6
-                    DrGr.FillRectangle(New SolidBrush(Color.Black), New Rectangle(0, 0, Me.Width, Me.Height))
-                    DrGr.DrawString("CHARACTER NAME PROFILE ALREADY EXISTS", New Font("Arial", 9, FontStyle.Regular), New SolidBrush(Color.Gold), 20 * ResType, 7 * ResType)
-                    DrGr.DrawString("If you save using this character name, you will", New Font("Arial", 9, FontStyle.Regular), New SolidBrush(Color.Gold), 20 * ResType, 20 * ResType)
-                    DrGr.DrawString("overwrite any existing saves. Continue?", New Font("Arial", 9, FontStyle.Regular), New SolidBrush(Color.Gold), 20 * ResType, 33 * ResType)
-                    DrGr.DrawString("CANCEL", New Font("Arial", 9, FontStyle.Regular), New SolidBrush(Color.Gold), 180 * ResType, 190 * ResType)
-                    DrGr.DrawString("YES", New Font("Arial", 9, FontStyle.Regular), New SolidBrush(Color.Gold), 120 * ResType, 190 * ResType)
+                    DrGr.FillRectangle(Brushes.Black, New Rectangle(0, 0, Me.Width, Me.Height))
+                    DrGr.DrawString("CHARACTER NAME PROFILE ALREADY EXISTS", New Font("Arial", 9, FontStyle.Regular), Brushes.Gold, 20 * ResType, 7 * ResType)
+                    DrGr.DrawString("If you save using this character name, you will", New Font("Arial", 9, FontStyle.Regular), Brushes.Gold, 20 * ResType, 20 * ResType)
+                    DrGr.DrawString("overwrite any existing saves. Continue?", New Font("Arial", 9, FontStyle.Regular), Brushes.Gold, 20 * ResType, 33 * ResType)
+                    DrGr.DrawString("CANCEL", New Font("Arial", 9, FontStyle.Regular), Brushes.Gold, 180 * ResType, 190 * ResType)
+                    DrGr.DrawString("YES", New Font("Arial", 9, FontStyle.Regular), Brushes.Gold, 120 * ResType, 190 * ResType)
                     DrawToScreen()
                 Else
                     Menu.Dispose()
@@ -546,9 +546,9 @@ Public Partial Class Diablo
             Initialisegame("N")
         ElseIf x > (180 * ResType) And y > (190 * ResType) Then
             Status = 3
-            DrGr.FillRectangle(New SolidBrush(Color.Black), New Rectangle(0, 0, Background.Width, Background.Height))
+            DrGr.FillRectangle(Brushes.Black, New Rectangle(0, 0, Background.Width, Background.Height))
             DiabDrawImage(Done, 100, 115)
-            DrGr.DrawString("ENTER YOUR NAME", New Font("Arial", 9, FontStyle.Regular), New SolidBrush(Color.Gold), 100 * ResType, 47 * ResType)
+            DrGr.DrawString("ENTER YOUR NAME", New Font("Arial", 9, FontStyle.Regular), Brushes.Gold, 100 * ResType, 47 * ResType)
             DrawToScreen()
         End If
     End Sub

@@ -1859,7 +1859,7 @@ Public Module GameMenus
 
         Dim SectionWid As Integer = 150 * Diablo.ResType
 
-        DrGr.FillRectangle(New SolidBrush(Color.Black), New Rectangle(SectionWid, 195 * Diablo.ResType, 60, (24 * Diablo.ResType)))
+        DrGr.FillRectangle(Brushes.Black, New Rectangle(SectionWid, 195 * Diablo.ResType, 60, (24 * Diablo.ResType)))
         Dim y As Int16 = 195
 
         'Name

@@ -250,7 +250,7 @@ Finish:
             ' Text is centred on x 161 at 4 pixels per character. For example, a 19 character line
             ' gives 161 - 38 = 123. The backing box is sized from the armour class line.
             X1 = CType((161 - (4 * Len("Armour Class :   " & CStr(WriteMon.AC)) / 2)) * Diablo.ResType, Short)
-            DrGr.FillRectangle(New SolidBrush(Color.Black), New Rectangle(X1, 195 * Diablo.ResType, 4 * Len("Armour Class :   " & CStr(WriteMon.AC)), 24 * Diablo.ResType))
+            DrGr.FillRectangle(Brushes.Black, New Rectangle(X1, 195 * Diablo.ResType, 4 * Len("Armour Class :   " & CStr(WriteMon.AC)), 24 * Diablo.ResType))
             ' The name, damage and armour lines are drawn 8 pixels apart from y 195.
             Y1 = 195
 
