@@ -504,8 +504,8 @@ Public Class GameMenus
                 XOK = True : YOK = True
                 ' XOK tests the cells going down from (X, Y) for the item's height, and YOK tests
                 ' each column going right for its width over the item's full height. Any nonzero
-                ' cell counts as taken, whether
-                ' positive or negative. Running past row 3 or column 9 rejects the spot.
+                ' cell counts as taken, whether positive or negative. Running past row 3 or column
+                ' 9 rejects the spot.
                 For CheckXAdj = 0 To HeiAdd - 1
                     If Y + CheckXAdj > 3 Then
                         XOK = False : Exit For
