@@ -1147,29 +1147,29 @@ Public Module Map
         ' L1..L8 are the neighbours: L1 x+1, L2 x-1, L3 y+1, L4 y-1, L5 (+1,+1), L6 (-1,-1), L7
         ' (+1,-1), L8 (-1,+1). A neighbour beyond the grid is not looked up and stays 0, the dark
         ' code.
-        If DrX < 31 Then
+        If DrX < MapLen Then
             L1 = GetMapSquare(DrX + 1, DrY).CellBg
         End If
         If DrX > 0 Then
             L2 = GetMapSquare(DrX - 1, DrY).CellBg
         End If
-        If DrY < 31 Then
+        If DrY < MapLen Then
             L3 = GetMapSquare(DrX, DrY + 1).CellBg
         End If
         If DrY > 0 Then
             L4 = GetMapSquare(DrX, DrY - 1).CellBg
         End If
 
-        If (DrX < 31) And (DrY < 31) Then
+        If (DrX < MapLen) And (DrY < MapLen) Then
             L5 = GetMapSquare(DrX + 1, DrY + 1).CellBg
         End If
         If (DrX > 0) And (DrY > 0) Then
             L6 = GetMapSquare(DrX - 1, DrY - 1).CellBg
         End If
-        If (DrX < 31) And (DrY > 0) Then
+        If (DrX < MapLen) And (DrY > 0) Then
             L7 = GetMapSquare(DrX + 1, DrY - 1).CellBg
         End If
-        If (DrX > 0) And (DrY < 31) Then
+        If (DrX > 0) And (DrY < MapLen) Then
             L8 = GetMapSquare(DrX - 1, DrY + 1).CellBg
         End If
 
