@@ -68,7 +68,6 @@ Partial Public Module Items
                 ElseIf mMult < 0 Then
                     ItemList(ItemNo).Value = ItemList(ItemNo).Value / mMult
                 End If
-                If ItemList(ItemNo).Value < 1 Then ItemList(ItemNo).Value = 1
             ElseIf Ut <= 833 Then
                 'Suffix
                 ReDim tArry(0)
@@ -103,7 +102,6 @@ Partial Public Module Items
                 ElseIf mMult < 0 Then
                     ItemList(ItemNo).Value = ItemList(ItemNo).Value / mMult
                 End If
-                If ItemList(ItemNo).Value < 1 Then ItemList(ItemNo).Value = 1
             Else
                 'Both
                 ReDim tArry(0)
@@ -171,9 +169,9 @@ Partial Public Module Items
                 ElseIf mMult < 0 Then
                     ItemList(ItemNo).Value = ItemList(ItemNo).Value / mMult
                 End If
-                ' The value is kept at 1 or more.
-                If ItemList(ItemNo).Value < 1 Then ItemList(ItemNo).Value = 1
             End If
+            ' Whichever affixes were rolled, the value is kept at 1 or more.
+            If ItemList(ItemNo).Value < 1 Then ItemList(ItemNo).Value = 1
         End If
     End Sub
 
