@@ -295,6 +295,19 @@ Public Class DungeonTests
         End Try
     End Sub
 
+    ' Split sheets: the last frame of a walk or attack that runs on in W2.png or A2.png is cut from
+    ' that second sheet, as the frames before it are (it was cut past the sheet's end, blank).
+    <Theory>
+    <InlineData(1, "Mon1", True)>
+    <InlineData(6, "Mon2", True)>
+    <InlineData(13, "Mon2", False)>
+    Public Sub LastFrameOfASplitSheetShowsTheMonster(ByVal Level As Byte, ByVal Which As String, ByVal Walk As Boolean)
+        Enter(Level, 8, 8)
+        Dim frames As List(Of Image) = If(Walk, Kind(Which).MonWalk, Kind(Which).MonAttack)
+        Dim m As Integer = frames(0).Width \ 2
+        Assert.Equal(CType(frames(0), Bitmap).GetPixel(m, m), CType(frames(frames.Count - 1), Bitmap).GetPixel(m, m))
+    End Sub
+
     ' Job 7: a tap on gold or an item next to the hero takes it into the inventory.
     <Fact>
     Public Sub TapPicksUpGoldAndItems()

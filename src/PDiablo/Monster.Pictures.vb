@@ -107,6 +107,8 @@ Partial Public Module Monster
         ' 8 entries. 15 / 2 = 7.5 is not 8, so frame 15 is appended.
         If Mon1.MonWalk.Count <> (Mon1.MWalkFrames - 1) / Diablo.FrameSkip Then
             i = Mon1.MWalkFrames - 1
+            ' bm holds W2.png after a split walk, so i is taken relative to that sheet.
+            If Mon1.MWalkFrames > 104 Then i -= 104
             Mon1.MonWalk.Add(GetPicSection(bm, i * PerFr * Diablo.ResType, 0, PerFr * Diablo.ResType, bm.Height))
             If Mon1.MonName = "Corpse Captain" Then Mon1.MonWalk(Mon1.MonWalk.Count - 1) = RedToWhite(Mon1.MonWalk(Mon1.MonWalk.Count - 1))
             If GameVars.LevelNo = 8 Then Mon1.MonWalk(Mon1.MonWalk.Count - 1) = RedToYellow(Mon1.MonWalk(Mon1.MonWalk.Count - 1))
@@ -311,6 +313,7 @@ Partial Public Module Monster
         ' 1. For 16 frames at FrameSkip 2, 8 * 2 = 16 is not 15, so frame 15 is appended.
         If (Mon2.MonWalk.Count * Diablo.FrameSkip) <> (Mon2.MWalkFrames - 1) Then
             i = Mon2.MWalkFrames - 1
+            If Mon2.MonFolder <> "Mage" And Mon2.MWalkFrames > 104 Then i -= 104
             Mon2.MonWalk.Add(GetPicSection(bm, i * PerFr * Diablo.ResType, 0, PerFr * Diablo.ResType, bm.Height))
             If GameVars.LevelNo = 4 Then Mon2.MonWalk(Mon2.MonWalk.Count - 1) = RedToBlue(Mon2.MonWalk(Mon2.MonWalk.Count - 1))
             If GameVars.LevelNo = 5 Then Mon2.MonWalk(Mon2.MonWalk.Count - 1) = GoatRedToWhite(Mon2.MonWalk(Mon2.MonWalk.Count - 1))
@@ -377,6 +380,12 @@ Partial Public Module Monster
         End If
         If Mon2.MonAttack.Count <> (Mon2.MAttFrames - 1) / Diablo.FrameSkip Then
             i = Mon2.MAttFrames - 1
+            ' After a split attack bm holds A2.png, so i is taken relative to that sheet.
+            If Mon2.MonFolder = "Black Knight" Or Mon2.MonFolder = "Leoric" Then
+                i -= LHalf
+            ElseIf Mon2.MAttFrames > 104 Then
+                i -= 104
+            End If
             Mon2.MonAttack.Add(GetPicSection(bm, i * PerFr * Diablo.ResType, 0, PerFr * Diablo.ResType, bm.Height))
             If GameVars.LevelNo = 4 Then Mon2.MonAttack(Mon2.MonAttack.Count - 1) = RedToBlue(Mon2.MonAttack(Mon2.MonAttack.Count - 1))
             If GameVars.LevelNo = 5 Then Mon2.MonAttack(Mon2.MonAttack.Count - 1) = GoatRedToWhite(Mon2.MonAttack(Mon2.MonAttack.Count - 1))
