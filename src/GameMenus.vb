@@ -364,7 +364,7 @@ Public Class GameMenus
         'Draw Inv
         If InvScrOpen Then
             DrawInv()
-        Else : Diablo.Dr.DiabDrawImage(QuestScr, CharScr.Width, 0)
+        Else : Diablo.Dr.DiabDrawImage(QuestScr, CharScr.Width / Diablo.ResType, 0)
         End If
 
         If CharPicPrefix = "" Then CharPicPrefix = Diablo.Cr.CharVar.CharArmPrefix & Diablo.Cr.CharVar.CharWeapPrefix

@@ -15,19 +15,23 @@ Public Module Game
         End Get
     End Property
 
-    ''' <summary>Starts the program's form afresh, as a new run does: Diablo_Load runs.</summary>
-    Public Sub StartForm()
+    ''' <summary>
+    ''' Starts the program's form afresh, as a new run does: Diablo_Load runs, and takes the
+    ''' higher resolution on a screen wider than 320.
+    ''' </summary>
+    Public Sub StartForm(Optional ByVal Width As Integer = 320)
         If Global.PDiablo.My.MyProject.Forms.m_Diablo IsNot Nothing Then
             MainTimer.Enabled = False
             Global.PDiablo.My.MyProject.Forms.Diablo = Nothing
         End If
+        Form.ClientSize = New Size(Width, Width * 3 \ 4)
         Form.Show()
         Application.DoEvents()
     End Sub
 
     ''' <summary>A fresh form on the title menu.</summary>
-    Public Sub ToTitle()
-        StartForm()
+    Public Sub ToTitle(Optional ByVal Width As Integer = 320)
+        StartForm(Width)
         Form.Status = 0
     End Sub
 
@@ -53,7 +57,7 @@ Public Module Game
     End Sub
 
     ''' <summary>A new game from the title menu: class chooser row (0 warrior, 1 rogue, 2 sorcerer), name, Done.</summary>
-    Public Sub NewGame(ByVal ClassRow As Integer, Optional ByVal Name As String = "Tester")
+    Public Sub NewGame(ByVal ClassRow As Integer, Optional ByVal Name As String = "Tester", Optional ByVal Width As Integer = 320)
         ' A run of the program plays one new game; the modules' state from the last test's game is
         ' cleared as a fresh run has it (nothing in the game resets the hero's grid, belt and
         ' equipment, the talk box, the sell and repair modes or the chosen spell).
@@ -61,7 +65,7 @@ Public Module Game
         PerTalk = -1 : TalkAction = 0 : TalkCounter = 0
         GameMenus.SellItem = False : GameMenus.RepairItem = False
         Magic.ActiveSpell = -1 : Magic.CharMagPrefix = Nothing : Magic.MagRangedPic = Nothing
-        ToTitle()
+        ToTitle(Width)
         TapAt(100, 90)
         TapAt(50, 40 + 38 * ClassRow)
         Form.Controls.OfType(Of TextBox).Last.Text = Name

@@ -325,6 +325,26 @@ Public Class PanelTests
         Assert.True(MainTimer.Enabled)
     End Sub
 
+    ' Fault: at the higher resolution the quest log's sheet was drawn at twice its x, off the
+    ' frame, so the map showed through the list.
+    <Fact>
+    Public Sub QuestLogSheetLiesBesideTheCharacterSheetAtTheHigherResolution()
+        Const Flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static
+        ' The panels' sheets load once a run, at its resolution; CharScr is the loaded flag.
+        Dim Loaded As Reflection.FieldInfo = GetType(GameMenus).GetField("CharScr", Flags)
+        Loaded.SetValue(Nothing, Nothing)
+        Try
+            NewGame(0, "Tester", 640)
+            Assert.Equal(Of Byte)(2, Form.ResType)
+            TapAt(CharBtnX, LowBtnY)
+            Dim Sheet As Bitmap = CType(GetType(GameMenus).GetField("QuestScr", Flags).GetValue(Nothing), Bitmap)
+            Dim y As Integer = Sheet.Height - 5
+            Assert.Equal(Sheet.GetPixel(5, y), Frame().GetPixel(Frame().Width \ 2 + 5, y))
+        Finally
+            Loaded.SetValue(Nothing, Nothing)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub QuestLogTapAboveTheFirstRowDoesNothing()
         OpenQuestLog("Water=2")

@@ -557,7 +557,7 @@ Public Module GameMenus
         If InvScrOpen Then
             DrawInv()
         Else
-            DiabDrawImage(QuestScr, CharScr.Width, 0)
+            DiabDrawImage(QuestScr, CharScr.Width / Diablo.ResType, 0)
             DrawQuest()
         End If
 
