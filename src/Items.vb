@@ -73,7 +73,7 @@ Public Class Items
     ''' item's MagNo points here. The SByte fields hold -128 to 127.
     ''' </summary>
     Structure ItemAffects
-        Dim ItemListLocation As Byte
+        Dim ItemListLocation As Short
         Dim IncMana As Short
         Dim IncLife As Short
         Dim IncStr As SByte
@@ -715,8 +715,7 @@ Public Class Items
             CurrSize = ItemAff.Length
             ReDim Preserve ItemAff(CurrSize)
         End If
-        ' ItemListLocation is a Byte, so only ItemList indexes 0 to 255 can be linked back. The
-        ' returned slot index is what callers store in the item's MagNo.
+        ' The returned slot index is what callers store in the item's MagNo.
         ItemAff(CurrSize).ItemListLocation = ItemNo
         ItemAff(CurrSize).IncMana = 0
         ItemAff(CurrSize).IncLife = 0
@@ -1047,9 +1046,11 @@ Public Class Items
         Next Cnt
         Cnt = MyItem.Next(0, iStr.Length)
         ItemList(ItemNo).ItType = iStr(Cnt)
-        ' LoadItemDefaults resets MagNo to 0, so the writes below go to the ItemAff slot that
-        ' MagNo holds after this call.
+        ' LoadItemDefaults resets MagNo to 0, so the item's own ItemAff slot, which the writes
+        ' below go to, is kept across the call.
+        Dim MagNo As Short = ItemList(ItemNo).MagNo
         LoadItemDefaults(ItemNo)
+        ItemList(ItemNo).MagNo = MagNo
         ItemList(ItemNo).Count = 0
 
 
