@@ -178,8 +178,8 @@ Public Class GameMenus
         X = X / Diablo.ResType : Y = Y / Diablo.ResType
         ' Anything right of the character sheet belongs to the right-hand panel, and only the
         ' inventory takes clicks there.
-        If X > CharScr.Width Then
-            If InvScrOpen Then InvClick(X - CharScr.Width, Y)
+        If X > CharScr.Width / Diablo.ResType Then
+            If InvScrOpen Then InvClick(X - CharScr.Width / Diablo.ResType, Y)
         ElseIf CharScrOpen And Diablo.Cr.CharVar.DisbPoints > 0 Then
             ' Each class has a fixed ceiling for each base stat. The warrior stops at 250 Str, 50
             ' Mag, 60 Dex and 100 Vit, the rogue at 55, 70, 250 and 80, and the sorceror at 45,
@@ -550,7 +550,6 @@ Public Class GameMenus
 
     Sub InvClick(ByVal X As Short, ByVal Y As Short)
         Dim i As Byte, j As Byte
-        X = X / Diablo.ResType : Y = Y / Diablo.ResType
         If X >= 67 And X < 95 And Y >= 2 And Y < 30 Then 'Helmet
             Diablo.Cr.CharVar.ItHead = ItemClick(Diablo.Cr.CharVar.ItHead, "H", 0)
         ElseIf X >= 104 And X < 116 And Y >= 17 And Y < 31 Then  'Necklace
