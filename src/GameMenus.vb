@@ -129,7 +129,7 @@ Public Class GameMenus
             ElseIf Y >= 31 * Diablo.ResType And Y < 61 * Diablo.ResType Then
                 ' Spells in this list toggle SpellOnly on each tap, and the bottom panel is
                 ' redrawn when it turns off. Any other active spell clears SpellOnly and sets
-                ' CharAction to 4.
+                ' CharAction to 4; with none chosen (-1) the tap does nothing.
                 If Diablo.Ma.ActiveSpell = 1 Or Diablo.Ma.ActiveSpell = 2 Or Diablo.Ma.ActiveSpell = 3 Or Diablo.Ma.ActiveSpell = 6 Or Diablo.Ma.ActiveSpell = 8 Or Diablo.Ma.ActiveSpell = 9 Or Diablo.Ma.ActiveSpell = 10 Or Diablo.Ma.ActiveSpell = 11 Or Diablo.Ma.ActiveSpell = 12 Or Diablo.Ma.ActiveSpell = 13 Or Diablo.Ma.ActiveSpell = 17 Or Diablo.Ma.ActiveSpell = 18 Or Diablo.Ma.ActiveSpell = 23 Or Diablo.Ma.ActiveSpell = 25 Or Diablo.Ma.ActiveSpell = 26 Or Diablo.Ma.ActiveSpell = 27 Or Diablo.Ma.ActiveSpell = 28 Then
                     If Diablo.SpellOnly Then
                         Diablo.SpellOnly = False
@@ -137,7 +137,7 @@ Public Class GameMenus
                     Else
                         Diablo.SpellOnly = True
                     End If
-                Else
+                ElseIf Diablo.Ma.ActiveSpell <> -1 Then
                     Diablo.SpellOnly = False
                     Diablo.Cr.CharAction = 4
                 End If

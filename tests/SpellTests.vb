@@ -190,6 +190,16 @@ Public Class SpellTests
         Assert.Equal(New Point(12, 12), Hero())
     End Sub
 
+    ' Fault: with no spell chosen the spell button started a cast of Spells(-1), which threw in
+    ' the dungeon's timer.
+    <Fact>
+    Public Sub SpellButtonWithNoSpellChosenCastsNothing()
+        ToLevel1()
+        TapBar(297, 46)
+        Tick(100)
+        Assert.NotEqual(Of Byte)(4, DiabChar.CharAction)
+    End Sub
+
     <Fact>
     Public Sub HealingFromTheSpellButtonRaisesHp()
         ToLevel1()

@@ -243,7 +243,7 @@ Public Module GameMenus
                     Else
                         Diablo.SpellOnly = True
                     End If
-                Else
+                ElseIf Magic.ActiveSpell <> -1 Then
                     Diablo.SpellOnly = False
                     CharActCounter = 0
                     CharAction = PlayerAction.Casting
