@@ -698,6 +698,7 @@ Public Class GameMenus
     ''' </summary>
     Sub InvItClick(ByVal ItemNo As Short, ByVal InvX As Byte, ByVal InvY As Byte)
         Dim MoveOK As Boolean, ReDraw As Boolean
+        Dim AnchorX As Byte = InvX, AnchorY As Byte = InvY
 
         MoveOK = False : ReDraw = False
         If ItemNo < 0 Then ItemNo = -1 * ItemNo
@@ -714,12 +715,17 @@ Public Class GameMenus
                     If MoveOK Then SelectedItem = 0
                 Else
                     ' The clicked item leaves the grid before the held one is tried, so the held
-                    ' item may reuse its space. If that fails, the clicked item is put back with
-                    ' its anchor at the clicked cell, and the held item stays selected.
+                    ' item may reuse its space. If that fails, the clicked item is put back at its
+                    ' own anchor, and the held item stays selected.
+                    For Y As Byte = 0 To 3
+                        For X As Byte = 0 To 9
+                            If Diablo.Cr.CharVar.InvCells(X, Y) = ItemNo Then AnchorX = X : AnchorY = Y
+                        Next
+                    Next
                     RemoveFromInv(ItemNo) : MoveOK = AddToInvCell(MoveItem, InvX, InvY)
                 End If
                 If Not MoveOK Then
-                    If Diablo.It.ItemList(ItemNo).ItType <> "Gold" Then MoveOK = AddToInvCell(ItemNo, InvX, InvY)
+                    If Diablo.It.ItemList(ItemNo).ItType <> "Gold" Then MoveOK = AddToInvCell(ItemNo, AnchorX, AnchorY)
                     SelectedItem = MoveItem
                 Else : ReDraw = True : PlayInvSound(MoveItem)
                 End If

@@ -160,6 +160,20 @@ Public Class PanelTests
         Assert.Equal(New Point(-1, -1), CellOf(axe))
     End Sub
 
+    ' Fault: when the held item did not fit at a tapped lower cell, the tapped item was put back
+    ' with its top at that cell, which failed, and it was lost.
+    <Fact>
+    Public Sub HeldItemThatDoesNotFitLeavesTheTappedItemWhereItLay()
+        NewGame(0)
+        TapAt(InvBtnX, TopBtnY)
+        Dim sword As Short = NewItem("Short Sword"), axe As Short = NewItem("Axe")
+        Assert.True(AddToInvCell(axe, 7, 0))
+        Assert.True(AddToInvCell(sword, 5, 0))
+        TapGrid(7, 0)
+        TapGrid(5, 2)
+        Assert.Equal(New Point(5, 0), CellOf(sword))
+    End Sub
+
     <Fact>
     Public Sub HeldItemThatDoesNotFitOnAGoldPileLeavesThePile()
         NewGame(0)

@@ -1491,6 +1491,7 @@ Public Module GameMenus
     ''' </summary>
     Public Sub InvItClick(ByVal ItemNo As Int16, ByVal InvX As Byte, ByVal InvY As Byte)
         Dim Result As Boolean
+        Dim AnchorX As Byte = InvX, AnchorY As Byte = InvY
 
         Dim RedrawInv As Boolean = False
 
@@ -1520,13 +1521,18 @@ Public Module GameMenus
                     If Result Then SelectedItem = 0
                 Else
                     ' The target is lifted and the held item is placed with its anchor at the
-                    ' tapped cell. If it does not fit, the target goes back at the tapped cell and
+                    ' tapped cell. If it does not fit, the target goes back at its own anchor and
                     ' the held item stays on the cursor.
+                    For counterY As Byte = 0 To 3
+                        For counterX As Byte = 0 To 9
+                            If CharVar.InvCells(counterX, counterY) = ItemNo Then AnchorX = counterX : AnchorY = counterY
+                        Next
+                    Next
                     RemoveFromInv(ItemNo)
                     Result = AddToInvCell(TempItemNo, InvX, InvY)
                 End If
                 If Not Result Then
-                    If ItemList(ItemNo).ItType <> "Gold" Then Result = AddToInvCell(ItemNo, InvX, InvY)
+                    If ItemList(ItemNo).ItType <> "Gold" Then Result = AddToInvCell(ItemNo, AnchorX, AnchorY)
                     SelectedItem = TempItemNo
                 Else
                     RedrawInv = True
