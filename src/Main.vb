@@ -660,12 +660,15 @@ Public Class Main
 
         Dim ItemPicNo As Short
 
-        ' MaxHP and MaxMana must be nonzero, and RemoveHeight must fit an SByte. Above the
-        ' threshold 1 - top/DamagedHeight, only the top image is trimmed. For example, with an 8
-        ' px top at ResType 2 the threshold is 74/82, about 0.90, and full health shows 8 * (0.098
-        ' * 10), which rounds to 8 rows.
-        If Diablo.Cr.CharVar.CurrHP / Diablo.Cr.CharVar.MaxHP > (DamagedHeight - HBulbTop.Height) / DamagedHeight Then
-            RemoveHeight = HBulbTop.Height * (((Diablo.Cr.CharVar.CurrHP / Diablo.Cr.CharVar.MaxHP - (DamagedHeight - HBulbTop.Height) / DamagedHeight) * 10))
+        ' RemoveHeight must fit an SByte, so each share is held between empty and full (HP past
+        ' death, or above a maximum that an item lowered). Above the threshold 1 -
+        ' top/DamagedHeight, only the top image is trimmed. For example, with an 8 px top at
+        ' ResType 2 the threshold is 74/82, about 0.90, and full health shows 8 * (0.098 * 10),
+        ' which rounds to 8 rows.
+        Dim HPShare As Double = If(Diablo.Cr.CharVar.MaxHP > 0, Math.Min(1, Math.Max(0, Diablo.Cr.CharVar.CurrHP / Diablo.Cr.CharVar.MaxHP)), 0)
+        Dim ManaShare As Double = If(Diablo.Cr.CharVar.MaxMana > 0, Math.Min(1, Math.Max(0, Diablo.Cr.CharVar.CurrMana / Diablo.Cr.CharVar.MaxMana)), 0)
+        If HPShare > (DamagedHeight - HBulbTop.Height) / DamagedHeight Then
+            RemoveHeight = HBulbTop.Height * (((HPShare - (DamagedHeight - HBulbTop.Height) / DamagedHeight) * 10))
             ' A zero height is skipped rather than drawing an empty section.
             If RemoveHeight <> 0 Then
                 Diablo.Dr.DrawOverlay(Diablo.Dr.DrGr, New Rectangle(0, HBulbTop.Height - RemoveHeight, HBulbTop.Width, RemoveHeight), HBulbTop, 55, Diablo.Mp.MainTop.Height - RemoveHeight)  '    Draw bulb top
@@ -673,7 +676,7 @@ Public Class Main
         Else
             ' Below the threshold, the top RemoveHeight rows of the empty bulb are drawn over the
             ' fill. At half health that is 82 - 41 - 8 = 33 rows.
-            RemoveHeight = DamagedHeight - DamagedHeight * (Diablo.Cr.CharVar.CurrHP / Diablo.Cr.CharVar.MaxHP) - HBulbTop.Height
+            RemoveHeight = DamagedHeight - DamagedHeight * HPShare - HBulbTop.Height
             If RemoveHeight <> 0 Then
 
                 Bulb = Diablo.Dr.GetPicSection(HBulbEmpty, 0, 0, HBulbEmpty.Width, RemoveHeight)
@@ -682,13 +685,13 @@ Public Class Main
             End If
         End If
 
-        If Diablo.Cr.CharVar.CurrMana / Diablo.Cr.CharVar.MaxMana > (DamagedHeight - MBulbTop.Height) / DamagedHeight Then
-            RemoveHeight = MBulbTop.Height * (((Diablo.Cr.CharVar.CurrMana / Diablo.Cr.CharVar.MaxMana - (DamagedHeight - MBulbTop.Height) / DamagedHeight) * 10))
+        If ManaShare > (DamagedHeight - MBulbTop.Height) / DamagedHeight Then
+            RemoveHeight = MBulbTop.Height * (((ManaShare - (DamagedHeight - MBulbTop.Height) / DamagedHeight) * 10))
             If RemoveHeight <> 0 Then
                 Diablo.Dr.DrawOverlay(Diablo.Dr.DrGr, New Rectangle(0, MBulbTop.Height - RemoveHeight, MBulbTop.Width, RemoveHeight), MBulbTop, 238, Diablo.Mp.MainTop.Height - RemoveHeight)  '    Draw bulb top
             End If
         Else
-            RemoveHeight = DamagedHeight - DamagedHeight * (Diablo.Cr.CharVar.CurrMana / Diablo.Cr.CharVar.MaxMana) - MBulbTop.Height
+            RemoveHeight = DamagedHeight - DamagedHeight * ManaShare - MBulbTop.Height
             If RemoveHeight <> 0 Then
 
                 Bulb = Diablo.Dr.GetPicSection(MBulbEmpty, 0, 0, MBulbEmpty.Width, RemoveHeight)

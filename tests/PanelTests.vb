@@ -102,6 +102,23 @@ Public Class PanelTests
         Assert.True(OnGround(Bow))
     End Sub
 
+    ' Fault: a ring whose mana malus left the warrior a maximum of 0 overflowed the mana bulb's
+    ' height on the redraw, and the game stopped.
+    <Fact>
+    Public Sub RingThatTakesAllTheWarriorsManaIsWornWithTheBulbDrawn()
+        NewGame(0)
+        Dim Ring As Short = GiveItem("Ring")
+        Items.ItemList(Ring).MagNo = Items.DefaultMagicItem(Ring)
+        Items.AddPrefixInfo(Ring, "hyena")
+        Items.ItemAff(Items.ItemList(Ring).MagNo).IncMana = -10
+        TapAt(InvBtnX, TopBtnY)
+        Dim p As Point = CellOf(Ring)
+        TapGrid(p.X, p.Y)
+        TapSlot("Ring1")
+        Assert.Equal(Ring, DiabChar.CharVar.ItRing1)
+        Assert.Equal(0, CInt(DiabChar.CharVar.MaxMana))
+    End Sub
+
     <Theory>
     <InlineData(0, "Str", 250)>
     <InlineData(2, "Str", 45)>

@@ -43,19 +43,21 @@ Partial Public Module DiaMain
         'percentage of your max HP than
         'a empty tank was then draw
         'the red bulb etc
-        If CharVar.CurrHP / CharVar.MaxHP > (TopRdy - HBulbTop.Height) / TopRdy Then
-            ' MaxHP must be above zero, or this ratio cannot be converted by CSByte. The threshold
-            ' is the fill level of an empty top, (TopRdy - top height) / TopRdy. For example, with
-            ' TopRdy 41 and a top 4 high it is 37/41, about 0.902. At full HP, 4 * ((1 - 0.902) *
-            ' 10) is about 3.9, which rounds to 4 rows of the red top.
-            Temp = CSByte(HBulbTop.Height * ((CharVar.CurrHP / CharVar.MaxHP - ((TopRdy - HBulbTop.Height) / TopRdy)) * 10))
+        ' The share is held between empty and full, so HP past death, or above a maximum that an
+        ' item's bonus lowered, gives heights that fit the SByte.
+        Dim HPShare As Double = If(CharVar.MaxHP > 0, Math.Min(1, Math.Max(0, CharVar.CurrHP / CharVar.MaxHP)), 0)
+        If HPShare > (TopRdy - HBulbTop.Height) / TopRdy Then
+            ' The threshold is the fill level of an empty top, (TopRdy - top height) / TopRdy. For
+            ' example, with TopRdy 41 and a top 4 high it is 37/41, about 0.902. At full HP, 4 *
+            ' ((1 - 0.902) * 10) is about 3.9, which rounds to 4 rows of the red top.
+            Temp = CSByte(HBulbTop.Height * ((HPShare - ((TopRdy - HBulbTop.Height) / TopRdy)) * 10))
 
             ' The overlay is taken from the bottom Temp rows of the top image, so the liquid rises
             ' from the bottom as HP grows.
             If Temp <> 0 Then DrawOverlay(DrGr, New Rectangle(0, HBulbTop.Height - Temp, HBulbTop.Width, Temp), HBulbTop, 55, Map.MainTop.Height - Temp)
         Else
             'Find the whole led area
-            Temp = CSByte(TopRdy - (TopRdy * (CharVar.CurrHP / CharVar.MaxHP)) - HBulbTop.Height)
+            Temp = CSByte(TopRdy - (TopRdy * HPShare) - HBulbTop.Height)
             'If the bulb isnt empty draw the empty bulb
             If Temp <> 0 Then
                 ' Temp is the height of the empty part, counted from the top of the bulb. For
@@ -73,14 +75,15 @@ Partial Public Module DiaMain
         'percentage of your max MP than
         'a empty tank was then draw
         'the red bulb etc
-        If CharVar.CurrMana / CharVar.MaxMana > (TopRdy - MBulbTop.Height) / TopRdy Then
-            ' This works the same way as the HP bulb, and MaxMana must be above zero.
-            Temp = CSByte(MBulbTop.Height * ((CharVar.CurrMana / CharVar.MaxMana - ((TopRdy - MBulbTop.Height) / TopRdy)) * 10))
+        Dim ManaShare As Double = If(CharVar.MaxMana > 0, Math.Min(1, Math.Max(0, CharVar.CurrMana / CharVar.MaxMana)), 0)
+        If ManaShare > (TopRdy - MBulbTop.Height) / TopRdy Then
+            ' This works the same way as the HP bulb.
+            Temp = CSByte(MBulbTop.Height * ((ManaShare - ((TopRdy - MBulbTop.Height) / TopRdy)) * 10))
 
             If Temp <> 0 Then DrawOverlay(DrGr, New Rectangle(0, MBulbTop.Height - Temp, MBulbTop.Width, Temp), MBulbTop, 238, Map.MainTop.Height - Temp)
         Else
             'Find the whole led area
-            Temp = CSByte(TopRdy - (TopRdy * (CharVar.CurrMana / CharVar.MaxMana)) - MBulbTop.Height)
+            Temp = CSByte(TopRdy - (TopRdy * ManaShare) - MBulbTop.Height)
             'If the bulb isnt empty draw the empty bulb
             If Temp <> 0 Then
                 Dim Temp2 As Bitmap = GetPicSection(MBulbEmpty, 0, 0, CShort(MBulbEmpty.Width), Temp)
