@@ -139,16 +139,16 @@ Public Class QuestTests
         Take("Empyrean Band")
     End Sub
 
-    <Fact>
-    Public Sub ValorsBloodStonesOpenTheWayToArkainesValor()
+    ' Fault: the book read after the quest's end opened it again.
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Sub ValorsBloodStonesOpenTheWayToArkainesValor(ByVal BookFirst As Boolean)
         NewGameWith(Function() GameVars.ValorQuest > 0)
         Descend(5)
         StepOn(Cell(15))
         Assert.Equal(Of Byte)(35, GameVars.LevelNo)
-        Touch(14, 23)
-        Assert.StartsWith("Old book: the armour", Said())
-        Assert.Equal(Of Byte)(3, GameVars.ValorQuest)
-        Leave()
+        If BookFirst Then ReadBook(14, 23, "Old book: the armour", 3)
         KillAll()
         For i As Integer = 1 To 3
             Take("Blood Stone")
@@ -161,20 +161,21 @@ Public Class QuestTests
         Assert.Equal(Of Byte)(1, MapList(15, 11).CellBg)
         Take("Arkaine's Valor")
         Assert.Equal(Of Byte)(10, GameVars.ValorQuest)
+        If Not BookFirst Then ReadBook(14, 23, "Old book: the armour", 10)
     End Sub
 
-    <Fact>
-    Public Sub BlindWatchersFallAndLeaveTheOpticAmulet()
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Sub BlindWatchersFallAndLeaveTheOpticAmulet(ByVal BookFirst As Boolean)
         NewGameWith(Function() GameVars.BlindQuest > 0)
         Descend(7)
         StepOn(Cell(14))
         Assert.Equal(Of Byte)(36, GameVars.LevelNo)
-        Touch(14, 14)
-        Assert.StartsWith("Old book: the blind watchers", Said())
-        Assert.Equal(Of Byte)(3, GameVars.BlindQuest)
-        Leave()
+        If BookFirst Then ReadBook(14, 14, "Old book: the blind watchers", 3)
         KillAll()
         Assert.Equal(Of Byte)(10, GameVars.BlindQuest)
+        If Not BookFirst Then ReadBook(14, 14, "Old book: the blind watchers", 10)
         Take("Optic Amulet")
     End Sub
 
@@ -330,6 +331,14 @@ Public Class QuestTests
     Private Shared Function Said() As String
         Return String.Join(" ", TalkStrArr)
     End Function
+
+    ''' <summary>Reads the area's book at (x, y): its text, then the quest's state after it.</summary>
+    Private Shared Sub ReadBook(ByVal x As Integer, ByVal y As Integer, ByVal Text As String, ByVal State As Byte)
+        Touch(x, y)
+        Assert.StartsWith(Text, Said())
+        Assert.Equal(State, If(GameVars.LevelNo = 35, GameVars.ValorQuest, GameVars.BlindQuest))
+        Leave()
+    End Sub
 
     ''' <summary>The back band of the talk box.</summary>
     Private Shared Sub Leave()

@@ -303,11 +303,11 @@ Partial Public Module DiaMain
                             Case 14
                                 TalkString = 132
                                 SoundPlay(CharVar.SoundPrefix & "\Valor.wav")
-                                GameVars.ValorQuest = 3
+                                If GameVars.ValorQuest = 2 Then GameVars.ValorQuest = 3
                             Case 15
                                 TalkString = 141
                                 SoundPlay(CharVar.SoundPrefix & "\Blind.wav")
-                                GameVars.BlindQuest = 3
+                                If GameVars.BlindQuest = 2 Then GameVars.BlindQuest = 3
                             Case 16
                                 If GameVars.BoneQuest = 3 Then
                                     TalkString = 150
