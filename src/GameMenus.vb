@@ -8,18 +8,19 @@ Public Class GameMenus
     Private SpellBookPage As Byte = 1
 
     ''' <summary>
-    ''' Runs once, since later calls return while CharScr is set. The inventory background is chosen
-    ''' by CharPrefix at that first call.
+    ''' The inventory background (chosen by CharPrefix), the closed panels and the empty hand are
+    ''' set at every game start; the rest loads once, as later calls return while CharScr is set.
     ''' </summary>
     Sub LoadGameMenus()
+        InvScr = Diablo.Dr.DiabGetImage("Main\Inv" & Diablo.Cr.CharVar.CharPrefix & ".gif")
+        CharScrOpen = False : InvScrOpen = False : SpellScrOpen = False : QuestScrOpen = False
+        SelectedItem = 0
         If CharScr IsNot Nothing Then Exit Sub
 
         CharScr = Diablo.Dr.DiabGetImage("Main\Char.gif")
-        InvScr = Diablo.Dr.DiabGetImage("Main\Inv" & Diablo.Cr.CharVar.CharPrefix & ".gif")
         SpellScr = Diablo.Dr.DiabGetImage("Main\SpellBk.gif")
         QuestScr = Diablo.Dr.DiabGetImage("Main\Quest.gif")
         StatsUp = Diablo.Dr.DiabGetImage("Main\LvlButton.gif")
-        CharScrOpen = False : InvScrOpen = False : SpellScrOpen = False : QuestScrOpen = False
 
         ReDim SpellBtns(42)
         ' Collecting before and after slicing the spell strip keeps peak memory down. The strip is
