@@ -678,7 +678,9 @@ Public Class Items
                 Next Ctr
                 Ctr = MyItem.Next(0, iStr.Length)
                 ItemList(ItemNo).ItName += " of " + iStr(Ctr)
-                ItemList(ItemNo).Affects += vbCrLf
+                ' A space, not a line break: Item.dia holds an item a line, and a suffix with no
+                ' text (the fallback) would leave the break in Affects.
+                ItemList(ItemNo).Affects += " "
                 Me.AddSuffixInfo(ItemNo, iStr(Ctr))
             End If
         End If
