@@ -163,32 +163,22 @@ Public Class PanelTests
         Assert.Equal(0, CInt(DiabChar.CharVar.InvCells(9, 1)))
     End Sub
 
-    <Fact>
-    Public Sub HeldItemGoesOnlyWhereEveryCellItCoversIsFree()
+    ' The held 2x3 axe, tapped down on the other item's free neighbour or on its lower cell,
+    ' would cover that item or run off the grid: the axe stays in hand and the other item where
+    ' it lay (it was put back with its top at the tapped lower cell, which failed, and was lost).
+    <Theory>
+    <InlineData("Amulet", 6, 1, 5, 0)>
+    <InlineData("Short Sword", 5, 0, 5, 2)>
+    Public Sub HeldItemGoesOnlyWhereEveryCellItCoversIsFree(ByVal Other As String, ByVal ox As Integer, ByVal oy As Integer, ByVal tx As Integer, ByVal ty As Integer)
         NewGame(0)
         TapAt(InvBtnX, TopBtnY)
-        Dim amulet As Short = NewItem("Amulet"), axe As Short = NewItem("Axe")
+        Dim item As Short = NewItem(Other), axe As Short = NewItem("Axe")
         Assert.True(AddToInvCell(axe, 7, 0))
-        Assert.True(AddToInvCell(amulet, 6, 1))
+        Assert.True(AddToInvCell(item, ox, oy))
         TapGrid(7, 0)
-        ' At (5, 0) the 2x3 axe would cover (6, 1), where the amulet lies.
-        TapGrid(5, 0)
-        Assert.Equal(New Point(6, 1), CellOf(amulet))
+        TapGrid(tx, ty)
+        Assert.Equal(New Point(ox, oy), CellOf(item))
         Assert.Equal(New Point(-1, -1), CellOf(axe))
-    End Sub
-
-    ' Fault: when the held item did not fit at a tapped lower cell, the tapped item was put back
-    ' with its top at that cell, which failed, and it was lost.
-    <Fact>
-    Public Sub HeldItemThatDoesNotFitLeavesTheTappedItemWhereItLay()
-        NewGame(0)
-        TapAt(InvBtnX, TopBtnY)
-        Dim sword As Short = NewItem("Short Sword"), axe As Short = NewItem("Axe")
-        Assert.True(AddToInvCell(axe, 7, 0))
-        Assert.True(AddToInvCell(sword, 5, 0))
-        TapGrid(7, 0)
-        TapGrid(5, 2)
-        Assert.Equal(New Point(5, 0), CellOf(sword))
     End Sub
 
     <Fact>
